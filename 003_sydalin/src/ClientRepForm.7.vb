@@ -1,0 +1,264 @@
+Imports System.Data.Odbc
+
+Namespace sydalin
+Partial Friend Class ClientRepForm
+
+    Private Sub FillHanaTableFor2(ByVal sAddStr As String, ByVal aClientCode() As String, ByVal sDocStatus As String, Optional ByVal sFltr As String = "")
+
+        Dim sCon As String = ""
+        Dim odbcConn As OdbcConnection = Nothing
+        Dim odbcCommand As OdbcCommand = Nothing
+        Dim odbcDataReader As OdbcDataReader = Nothing
+
+        Try
+
+            Dim oSAPDbName As String = oAppSBO.Company.DatabaseName.ToString().ToUpper()
+
+            Dim sCardName As String = "CardName"
+            Dim sCardCode As String = "CardCode"
+            Dim sDocDate As String = "DocDate"
+            Dim sDocNum As String = "DocNum"
+            Dim sFrom As String
+
+
+            Dim sOrderCmd As String = ""
+
+            If m_sSortBy = "" Then
+                m_sSortBy = sCardCode
+                m_sOrderBy = "ASC"
+                sOrderCmd = m_sSortBy & " " & m_sOrderBy
+            Else
+                Select Case m_sSortBy
+                    Case oLng("Path", "Path")
+                        m_sSortBy = "Path"
+                    Case oLng("Date", "Date")
+                        m_sSortBy = sDocDate
+                    Case oLng("Description", "Description")
+                        m_sSortBy = "Description"
+                    Case oLng("Remarks", "Remarks")
+                        m_sSortBy = "Remarks"
+                    Case oLng("docnum", "Document Number")
+                        m_sSortBy = sDocNum
+                    Case oLng("client", "Client Number")
+                        m_sSortBy = sCardCode
+                    Case oLng("clname", "Client Name")
+                        m_sSortBy = sCardName
+                    Case Else
+                        m_sSortBy = sCardCode
+                End Select
+                If m_sSortBy = sDocNum Then
+                    sOrderCmd = m_sSortBy & " " & m_sOrderBy
+                Else
+                    sOrderCmd = m_sSortBy & " " & m_sOrderBy & "," & sDocNum & " " & m_sOrderBy
+                End If
+            End If
+            Dim oChk As SAPbouiCOM.CheckBox = oForm.Items.Item("Check3").Specific
+
+            Dim stboName As String = "ODLN"
+
+            sFrom = oSAPDbName & "." & stboName & " as sap "
+
+            If sAddStr <> "" Then
+                sFrom = "(SELECT * FROM " & oSAPDbName & "." & stboName & "  WHERE " & sAddStr & ") as sap "
+            End If
+
+            If oChk.Checked = True Then
+                sCon = "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderCmd & ")) #, " _
+                            & "ISNULL(Path ,N'') " & oLng("Path", "Path") & ", " _
+                            & sDocDate & " " & oLng("Date", "Date") & ", " _
+                            & "ISNULL(Description,N'') " & oLng("Description", "Description") & ", " _
+                            & "ISNULL(Remarks,N'') " & oLng("Remarks", "Remarks") & " , " _
+                            & sDocNum & " " & oLng("docnum", "Document Number") & ", N'" & oConfig.Tbl2Doc(stboName) & "' " & oLng("doctype", "Document Type") & " , " _
+                            & sCardCode & " " & oLng("client", "Client Number") & ", " _
+                            & sCardName & " " & oLng("clname", "Client Name") & " " _
+                            & " FROM " & m_sSyletorDB & "." & m_sTableName & " Right Join " & sFrom & "ON DocNumber LIKE " & oConfig.TableNameToItemName(stboName) _
+                            & " AND DocTable LIKE N'" & stboName & "' "
+            Else
+
+                sCon = "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderCmd & "))  #, " _
+                           & "Path " & oLng("Path", "Path") & ", " _
+                           & sDocDate & " " & oLng("Date", "Date") & ", " _
+                           & "Description " & oLng("Description", "Description") & ", " _
+                           & "Remarks " & oLng("Remarks", "Remarks") & ", " _
+                           & oConfig.TableNameToItemName(stboName) & " " & oLng("docnum", "Document Number") & ", N'" & oConfig.Tbl2Doc(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
+                           & sCardCode & " " & oLng("client", "Client Number") & ", " _
+                           & sCardName & " " & oLng("clname", "Client Name") & " " _
+                           & " FROM " & m_sSyletorDB & "." & m_sTableName & ", " & oSAPDbName & "." & stboName _
+                           & " WHERE DocNumber LIKE " & oConfig.TableNameToItemName(stboName) & " And DocTable LIKE N'" & stboName & "'"
+
+            End If
+
+            Dim oChk2 As SAPbouiCOM.CheckBox
+            oChk2 = oForm.Items.Item("Check2").Specific
+            If Not oChk2.Checked Then
+                If oChk.Checked Then
+                    sCon = sCon & " WHERE ("
+                Else
+                    sCon = sCon & " AND ("
+                End If
+                Dim i As Int64
+                For i = 0 To aClientCode.Length - 1
+                    Dim sClient As String = aClientCode(i)
+                    sClient = sClient.Replace("'", "''")
+                    sCon = sCon & sCardCode & " LIKE N'" & sClient & "'"
+                    If i < aClientCode.Length - 1 Then
+                        sCon = sCon & " OR "
+                    Else
+                        sCon = sCon & ")"
+                    End If
+                Next
+            End If
+
+            If sAddStr <> "" Then
+                sCon = sCon & " AND " & sAddStr
+            End If
+
+
+            Dim strWhereClause As String = ""
+
+            'check for name filter
+            If sFltr.Length > 0 Then
+
+                Dim oFltrRows As String() = sFltr.Split(New [Char]() {";"c, ","c, "."c, "*"c}, System.StringSplitOptions.RemoveEmptyEntries)
+                Dim bFirstLine As Boolean = True
+                For Each oRow As String In oFltrRows
+
+                    If bFirstLine = True Then
+                        strWhereClause = strWhereClause & " UPPER(Path) LIKE '%." & oRow.ToUpper.Replace("'", "''") & "'"
+                        bFirstLine = False
+                    Else
+                        strWhereClause = strWhereClause & " OR UPPER(Path) LIKE '%." & oRow.ToUpper.Replace("'", "''") & "'"
+                    End If
+                Next
+            End If
+
+            If strWhereClause.Length > 0 Then
+                sCon = sCon & " AND (" & strWhereClause & ")"
+            End If
+            'end
+
+            sCon = sCon & " UNION ALL "
+
+            stboName = "ORDR"
+            sFrom = oSAPDbName & "." & stboName
+
+            If sAddStr <> "" Then
+                sFrom = "(SELECT * FROM " & oSAPDbName & "." & stboName & "  WHERE " & sAddStr & ") "
+            End If
+
+            If oChk.Checked = True Then
+                sCon = sCon & "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderCmd & ")) #, " _
+                            & "ISNULL(Path ,N'') " & oLng("Path", "Path") & ", " _
+                            & sDocDate & " " & oLng("Date", "Date") & ", " _
+                            & "ISNULL(Description,N'') " & oLng("Description", "Description") & ", " _
+                            & "ISNULL(Remarks,N'') " & oLng("Remarks", "Remarks") & ", " _
+                            & sDocNum & " " & oLng("docnum", "Document Number") & ", N'" & oConfig.Tbl2Doc(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
+                            & sCardCode & " " & oLng("client", "Client Number") & ", " _
+                            & sCardName & " " & oLng("clname", "Client Name") & " " _
+                            & " FROM " & m_sSyletorDB & "." & m_sTableName & " Right Join " & sFrom & "ON DocNumber LIKE " & oConfig.TableNameToItemName(stboName) _
+                            & " AND DocTable LIKE N'" & stboName & "' "
+            Else
+                sCon = sCon & "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderCmd & ")) #, " _
+                          & "Path " & oLng("Path", "Path") & ", " _
+                           & sDocDate & " " & oLng("Date", "Date") & ", " _
+                          & "Description " & oLng("Description", "Description") & ", " _
+                          & "Remarks " & oLng("Remarks", "Remarks") & ", " _
+                          & oConfig.TableNameToItemName(stboName) & " " & oLng("docnum", "Document Number") & ", N'" & oConfig.Tbl2Doc(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
+                          & sCardCode & " " & oLng("client", "Client Number") & ", " _
+                          & sCardName & " " & oLng("clname", "Client Name") & " " _
+                          & " FROM " & m_sSyletorDB & "." & m_sTableName & ", " & oSAPDbName & "." & stboName _
+                          & " WHERE DocNumber LIKE " & oConfig.TableNameToItemName(stboName) & " And DocTable LIKE N'" & stboName & "'"
+            End If
+
+            If Not oChk2.Checked Then
+                If oChk.Checked Then
+                    sCon = sCon & " WHERE ("
+                Else
+                    sCon = sCon & " AND ("
+                End If
+                Dim i As Int64
+                For i = 0 To aClientCode.Length - 1
+                    Dim sClient As String = aClientCode(i)
+                    sClient = sClient.Replace("'", "''")
+                    sCon = sCon & sCardCode & " LIKE N'" & sClient & "'"
+                    If i < aClientCode.Length - 1 Then
+                        sCon = sCon & " OR "
+                    Else
+                        sCon = sCon & ")"
+                    End If
+
+                Next
+            End If
+
+            If sAddStr <> "" Then
+                sCon = sCon & " AND " & sAddStr
+            End If
+
+            BuildColumns(True)
+
+            oDataTable.Rows.Clear()
+
+            strWhereClause = ""
+
+            'check for name filter
+            If sFltr.Length > 0 Then
+
+                Dim oFltrRows As String() = sFltr.Split(New [Char]() {";"c, ","c, "."c, "*"c}, System.StringSplitOptions.RemoveEmptyEntries)
+                Dim bFirstLine As Boolean = True
+                For Each oRow As String In oFltrRows
+
+                    If bFirstLine = True Then
+                        strWhereClause = strWhereClause & " UPPER(Path) LIKE '%." & oRow.ToUpper.Replace("'", "''") & "'"
+                        bFirstLine = False
+                    Else
+                        strWhereClause = strWhereClause & " OR UPPER(Path) LIKE '%." & oRow.ToUpper.Replace("'", "''") & "'"
+                    End If
+                Next
+            End If
+
+            If strWhereClause.Length > 0 Then
+                sCon = sCon & " AND (" & strWhereClause & ")"
+            End If
+            'end
+
+            If sDocStatus <> "0" Then
+                If stboName = "OSCL" Then
+                    sCon = sCon & " AND ""status"" like '" & Replace(sDocStatus, "'", "''") & "'"
+                ElseIf stboName = "OCLG" Then
+                    If sDocStatus = "C" Then
+                        sCon = sCon & " AND ""Closed"" like 'Y'"
+                    Else
+                        sCon = sCon & " AND ""Closed"" like 'N'"
+                    End If
+
+                Else
+                    sCon = sCon & " AND ""DocStatus"" like '" & Replace(sDocStatus, "'", "''") & "'"
+                End If
+            End If
+
+            sCon = sCon & " ORDER BY " & sOrderCmd
+
+            odbcConn = New OdbcConnection(Me.SAPConnectionString)
+
+            odbcConn.Open()
+
+            oDataTable.ExecuteQuery(sCon)
+
+            odbcConn.Close()
+
+
+            oGrid.AutoResizeColumns()
+
+
+        Catch ex As Exception
+            LogInfo("Error in sub RepForm::FillHanaTableFor2: " & ex.Message & vbCrLf & "SQL Query : " & sCon)
+            LogInfo("Error in sub RepForm::FillHanaTableFor2: " & ex.Message & " SQL Query : " & sCon)
+        Finally
+            Cleanup(odbcDataReader, odbcCommand, odbcConn)
+        End Try
+
+    End Sub
+
+
+End Class
+End Namespace

@@ -1,0 +1,33 @@
+Imports System.Windows.Forms
+
+Imports SAPbouiCOM
+
+Imports sydalin.MyGlobal
+Imports sydalin.MyFormBase.FormBase
+
+Imports sydalin.RegFuncs
+
+Imports log4net
+Imports Microsoft.Win32
+
+
+Namespace sydalin
+''' <summary>
+''' Entry class of the add-in: create an instance, then call RunAddIn.
+''' </summary>
+Public Class Sydalin
+
+
+    Public Sub New()
+        MyBase.New()
+
+    End Sub
+
+    Public Sub RunAddIn()
+
+    End Sub
+
+
+End Class
+
+End Namespace
