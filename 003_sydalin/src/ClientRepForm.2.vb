@@ -61,7 +61,7 @@ Partial Friend Class ClientRepForm
             End With
 
             sPath = "Set the oForm properties"
-            oForm.Title = oLng.Caption(oForm.UniqueID, "Client Documents Report")
+            oForm.Title = oLng(oForm.UniqueID, "Client Documents Report")
             oForm.Width = 830
             oForm.Height = 550
 
@@ -77,7 +77,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             Dim oButton As SAPbouiCOM.Button
             oButton = oItem.Specific
-            oButton.Caption = oLng.Caption(oItem.UniqueID, "OK")
+            oButton.Caption = oLng(oItem.UniqueID, "OK")
 
             sPath = "Adding an Cancel button"
             ' The ID "2" is the one the SAP Business One client treats as the form's Cancel
@@ -89,7 +89,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             oItem.LinkTo = "OK"
             oButton = oItem.Specific
-            oButton.Caption = oLng.Caption(oItem.UniqueID, "Cancel")
+            oButton.Caption = oLng(oItem.UniqueID, "Cancel")
 
             sPath = "Adding an Print button"
             oItem = oForm.Items.Add("Print", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
@@ -99,7 +99,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             oItem.LinkTo = "2"
             oButton = oItem.Specific
-            oButton.Caption = oLng.Caption(oItem.UniqueID, "Print")
+            oButton.Caption = oLng(oItem.UniqueID, "Print")
 
             sPath = "Adding an eMail button"
             oItem = oForm.Items.Add("Email", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
@@ -109,7 +109,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             oItem.LinkTo = "Print"
             oButton = oItem.Specific
-            oButton.Caption = oLng.Caption(oItem.UniqueID, "Email")
+            oButton.Caption = oLng(oItem.UniqueID, "Email")
 
             sPath = "Adding an 'View Special PDF' button"
             oItem = oForm.Items.Add("Specpdf", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
@@ -119,7 +119,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             oItem.LinkTo = "Email"
             oButton = oItem.Specific
-            oButton.Caption = oLng.Caption(oItem.UniqueID, "View merged PDF file")
+            oButton.Caption = oLng(oItem.UniqueID, "View merged PDF file")
 
             sPath = "Adding an 'Export' button"
             oItem = oForm.Items.Add("Export", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
@@ -129,7 +129,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             oItem.LinkTo = "Specpdf"
             oButton = oItem.Specific
-            oButton.Caption = oLng.Caption(oItem.UniqueID, "Export")
+            oButton.Caption = oLng(oItem.UniqueID, "Export")
 
             ' The Delete item exists only when the configuration allows it, so code that looks it
             ' up cannot assume it is there.
@@ -142,7 +142,7 @@ Partial Friend Class ClientRepForm
                 oItem.Height = 19
                 oItem.LinkTo = "Export"
                 oButton = oItem.Specific
-                oButton.Caption = oLng.Caption(oItem.UniqueID, "Delete")
+                oButton.Caption = oLng(oItem.UniqueID, "Delete")
             End If
 
             ' Row n sits at pos0 + n*posincr. For example, row 3 is at 15 + 3*29 = 102.
@@ -201,7 +201,7 @@ Partial Friend Class ClientRepForm
             oItem.LinkTo = "cmbType"
             Dim oStatic As SAPbouiCOM.StaticText
             oStatic = oItem.Specific
-            oStatic.Caption = oLng.Caption("doc", "Document")
+            oStatic.Caption = oLng("doc", "Document")
 
             AddChooseFromList()
             sPath = "Adding control chooseFromList for Users"
@@ -227,7 +227,7 @@ Partial Friend Class ClientRepForm
             ochkFlExt = oItem.Specific
             ochkFlExt.DataBind.SetBound(True, "", "ChExt")
             ochkFlExt.Checked = False
-            ochkFlExt.Caption = oLng.Caption("ChExt", "Show only files with extension")
+            ochkFlExt.Caption = oLng("ChExt", "Show only files with extension")
 
             oItem = oForm.Items.Add("TxtExt", SAPbouiCOM.BoFormItemTypes.it_EDIT)
             oItem.Width = 150
@@ -262,7 +262,7 @@ Partial Friend Class ClientRepForm
             ochkFlExt = oItem.Specific
             ochkFlExt.DataBind.SetBound(True, "", "Check2")
             ochkFlExt.Checked = False
-            ochkFlExt.Caption = oLng.Caption("allCln", "All Clients")
+            ochkFlExt.Caption = oLng("allCln", "All Clients")
 
             oItem = oForm.Items.Add("Check3", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
             oItem.Width = 150
@@ -272,7 +272,7 @@ Partial Friend Class ClientRepForm
             ochkFlExt = oItem.Specific
             ochkFlExt.DataBind.SetBound(True, "", "Check3")
             ochkFlExt.Checked = False
-            ochkFlExt.Caption = oLng.Caption("misinc", "Include missing documents")
+            ochkFlExt.Caption = oLng("misinc", "Include missing documents")
 
 
             oItem = oForm.Items.Add("Check1", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
@@ -299,7 +299,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             oItem.LinkTo = "Text1"
             oStatic = oItem.Specific
-            oStatic.Caption = oLng.Caption("dateFrom", "From date")
+            oStatic.Caption = oLng("dateFrom", "From date")
 
 
             oItem = oForm.Items.Add("Text2", SAPbouiCOM.BoFormItemTypes.it_EDIT)
@@ -344,7 +344,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             oItem.LinkTo = "Text2"
             oStatic = oItem.Specific
-            oStatic.Caption = oLng.Caption("dateTo", "To date")
+            oStatic.Caption = oLng("dateTo", "To date")
 
             'Document Status Combo
             oItem = oForm.Items.Add("cmbStatus", SAPbouiCOM.BoFormItemTypes.it_COMBO_BOX)
@@ -358,9 +358,9 @@ Partial Friend Class ClientRepForm
             oitemtmp.Click(SAPbouiCOM.BoCellClickType.ct_Regular)
             oItem.Enabled = False
             ' The codes 0, 1 and 2 pair with All, Open and Closed.
-            oCombo.ValidValues.Add(oLng.Caption("all", "All"), "0")
-            oCombo.ValidValues.Add(oLng.Caption("open", "Open"), "1")
-            oCombo.ValidValues.Add(oLng.Caption("closed", "Closed"), "2")
+            oCombo.ValidValues.Add(oLng("all", "All"), "0")
+            oCombo.ValidValues.Add(oLng("open", "Open"), "1")
+            oCombo.ValidValues.Add(oLng("closed", "Closed"), "2")
 
             oItem = oForm.Items.Add("StStatu", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Width = 90
@@ -369,7 +369,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             oItem.LinkTo = "cmbStatus"
             oStatic = oItem.Specific
-            oStatic.Caption = oLng.Caption("docStat", "Document status")
+            oStatic.Caption = oLng("docStat", "Document status")
 
             oItem = oForm.Items.Add("ChFltr", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
             oItem.Width = 200
@@ -379,7 +379,7 @@ Partial Friend Class ClientRepForm
             ochkFlExt = oItem.Specific
             ochkFlExt.DataBind.SetBound(True, "", "ChFltr")
             ochkFlExt.Checked = False
-            ochkFlExt.Caption = oLng.Caption("Fltr", "Filter by Document Number")
+            ochkFlExt.Caption = oLng("Fltr", "Filter by Document Number")
 
             ' ChHide and ChShow become one option group at the GroupWith call, so only one can be
             ' selected. Each is still bound to its own data source. Both start disabled, as do
@@ -414,7 +414,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             oItem.LinkTo = "TxtHide"
             oStatic = oItem.Specific
-            oStatic.Caption = oLng.Caption("fltHide", "Hide documents starting with number")
+            oStatic.Caption = oLng("fltHide", "Hide documents starting with number")
 
             oItem = oForm.Items.Add("ChShow", SAPbouiCOM.BoFormItemTypes.it_OPTION_BUTTON)
             oItem.Width = 30
@@ -445,7 +445,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             oItem.LinkTo = "TxtShow"
             oStatic = oItem.Specific
-            oStatic.Caption = oLng.Caption("fltShow", "Show only documents starting with number")
+            oStatic.Caption = oLng("fltShow", "Show only documents starting with number")
 
             sPath = "Adding an Perform button"
             oItem = oForm.Items.Add("Perform", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
@@ -455,7 +455,7 @@ Partial Friend Class ClientRepForm
             oItem.Height = 19
             oItem.LinkTo = "add"
             oButton = oItem.Specific
-            oButton.Caption = oLng.Caption(oItem.UniqueID, "Perform")
+            oButton.Caption = oLng(oItem.UniqueID, "Perform")
 
             sPath = "Adding an Check Sequence button"
             oItem = oForm.Items.Add("chkseq", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
@@ -465,7 +465,7 @@ Partial Friend Class ClientRepForm
             oItem.Top = pos0 + 3 * posincr
             oItem.Height = 19
             oButton = oItem.Specific
-            oButton.Caption = oLng.Caption(oItem.UniqueID, "Check Sequence")
+            oButton.Caption = oLng(oItem.UniqueID, "Check Sequence")
 
 
             oItem = oForm.Items.Add("Static4", SAPbouiCOM.BoFormItemTypes.it_STATIC)
@@ -476,7 +476,7 @@ Partial Friend Class ClientRepForm
             oItem.LinkTo = "Text2"
             oStatic = oItem.Specific
             ' The counter starts at zero documents.
-            oStatic.Caption = oLng.Caption("Found", "Found") + " " + "0" + " " + oLng.Caption("Docs", "Documents")
+            oStatic.Caption = oLng("Found", "Found") + " " + "0" + " " + oLng("Docs", "Documents")
 
             oItem = oForm.Items.Add("doc_grid", SAPbouiCOM.BoFormItemTypes.it_GRID)
             oItem.Left = 30

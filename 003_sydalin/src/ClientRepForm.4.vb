@@ -10,7 +10,7 @@ Partial Friend Class ClientRepForm
     ''' for every form. The rest only reacts to after-action events of the form "ClientRep" whose
     ''' form type is not negative.
     ''' </summary>
-    Private Sub App_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+    Private Sub App_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles oAppSBO.ItemEvent
         If pVal.EventType = BoEventTypes.et_CHOOSE_FROM_LIST Then 'נבחר איש קשר בCFL
             Dim oCFLEvento As SAPbouiCOM.IChooseFromListEvent
             oCFLEvento = pVal

@@ -163,7 +163,7 @@ Partial Friend Class ClientRepForm
 
             ' we delete all the temp files in the folder and copy them there.
 
-            Dim sTempPath As String = oConfigTable("") & "\tempsi"
+            Dim sTempPath As String = oConfigTable.TempFolder("") & "\tempsi"
             ' The temp folder is emptied on every call, which also removes copies and the merged
             ' file left by the previous merge.
             If Directory.Exists(sTempPath) Then

@@ -68,7 +68,7 @@ Partial Friend Class ClientRepForm
                             & sDocDate & " " & oLng("Date", "Date") & ", " _
                             & "ISNULL(Description,N'') " & oLng("Description", "Description") & ", " _
                             & "ISNULL(Remarks,N'') " & oLng("Remarks", "Remarks") & " , " _
-                            & sDocNum & " " & oLng("docnum", "Document Number") & ", N'" & oConfig.Tbl2Doc(stboName) & "' " & oLng("doctype", "Document Type") & " , " _
+                            & sDocNum & " " & oLng("docnum", "Document Number") & ", N'" & oConfig(stboName) & "' " & oLng("doctype", "Document Type") & " , " _
                             & sCardCode & " " & oLng("client", "Client Number") & ", " _
                             & sCardName & " " & oLng("clname", "Client Name") & " " _
                             & " FROM " & m_sSyletorDB & "." & m_sTableName & " Right Join " & sFrom & "ON DocNumber LIKE " & oConfig.TableNameToItemName(stboName) _
@@ -80,7 +80,7 @@ Partial Friend Class ClientRepForm
                            & sDocDate & " " & oLng("Date", "Date") & ", " _
                            & "Description " & oLng("Description", "Description") & ", " _
                            & "Remarks " & oLng("Remarks", "Remarks") & ", " _
-                           & oConfig.TableNameToItemName(stboName) & " " & oLng("docnum", "Document Number") & ", N'" & oConfig.Tbl2Doc(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
+                           & oConfig.TableNameToItemName(stboName) & " " & oLng("docnum", "Document Number") & ", N'" & oConfig(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
                            & sCardCode & " " & oLng("client", "Client Number") & ", " _
                            & sCardName & " " & oLng("clname", "Client Name") & " " _
                            & " FROM " & m_sSyletorDB & "." & m_sTableName & ", " & oSAPDbName & "." & stboName _
@@ -152,7 +152,7 @@ Partial Friend Class ClientRepForm
                             & sDocDate & " " & oLng("Date", "Date") & ", " _
                             & "ISNULL(Description,N'') " & oLng("Description", "Description") & ", " _
                             & "ISNULL(Remarks,N'') " & oLng("Remarks", "Remarks") & ", " _
-                            & sDocNum & " " & oLng("docnum", "Document Number") & ", N'" & oConfig.Tbl2Doc(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
+                            & sDocNum & " " & oLng("docnum", "Document Number") & ", N'" & oConfig(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
                             & sCardCode & " " & oLng("client", "Client Number") & ", " _
                             & sCardName & " " & oLng("clname", "Client Name") & " " _
                             & " FROM " & m_sSyletorDB & "." & m_sTableName & " Right Join " & sFrom & "ON DocNumber LIKE " & oConfig.TableNameToItemName(stboName) _
@@ -163,7 +163,7 @@ Partial Friend Class ClientRepForm
                            & sDocDate & " " & oLng("Date", "Date") & ", " _
                           & "Description " & oLng("Description", "Description") & ", " _
                           & "Remarks " & oLng("Remarks", "Remarks") & ", " _
-                          & oConfig.TableNameToItemName(stboName) & " " & oLng("docnum", "Document Number") & ", N'" & oConfig.Tbl2Doc(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
+                          & oConfig.TableNameToItemName(stboName) & " " & oLng("docnum", "Document Number") & ", N'" & oConfig(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
                           & sCardCode & " " & oLng("client", "Client Number") & ", " _
                           & sCardName & " " & oLng("clname", "Client Name") & " " _
                           & " FROM " & m_sSyletorDB & "." & m_sTableName & ", " & oSAPDbName & "." & stboName _

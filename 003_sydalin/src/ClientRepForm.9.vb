@@ -132,7 +132,7 @@ Namespace sydalin
                 If sTableName = "OJDT" Then
                     If iClient.Checked Then
                         sHanaQry = "SELECT CAST(row_number() over (ORDER BY " & sOrderBy & ") AS nvarchar(10)) ""#"", ""PATH"" """ & oLng("Path", "Path") & """, """ & sJournalTable & """.""" & DocDateCol & """ """ & oLng("Date", "Date") & """, ""DESCRIPTION"" """ & _
-                       oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ , """ & sJournalTable & """.""" & DocNumCol & """ """ & oLng("docnum", "Document Number") & """, N'" & oConfig.Item(sTableName) & "' """ & oLng("doctype", "Document Type") & """ , """ & sJournalTable & """.""" & CardCodeCol & """ """ & oLng("client", "Client Number") & """, """ & CardNameCol & """ " & """" & oLng("clname", "Client Name") & """ FROM " & TargetCompanyDB & ".OCRD , " & m_sSyletorDB & "." & _
+                       oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ , """ & sJournalTable & """.""" & DocNumCol & """ """ & oLng("docnum", "Document Number") & """, N'" & oConfig(sTableName) & "' """ & oLng("doctype", "Document Type") & """ , """ & sJournalTable & """.""" & CardCodeCol & """ """ & oLng("client", "Client Number") & """, """ & CardNameCol & """ " & """" & oLng("clname", "Client Name") & """ FROM " & TargetCompanyDB & ".OCRD , " & m_sSyletorDB & "." & _
                          m_sTableName & " Right Join " & sFullJournalTable & " ON DocNumber LIKE """ & oConfig.TableNameToItemName(sTableName) & """ AND DocTable LIKE N'" & sTableName & "' "
 
                         If sAddStr <> "" Then
@@ -142,14 +142,14 @@ Namespace sydalin
                     Else
 
                         sHanaQry = "SELECT CAST(row_number() over (ORDER BY " & sOrderBy & ") AS nvarchar(10)) ""#"", ""PATH"" """ & oLng("Path", "Path") & """, """ & sJournalTable & """.""" & DocDateCol & """ """ & oLng("Date", "Date") & """, ""DESCRIPTION"" """ & _
-                        oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ ,""" & sJournalTable & """.""" & oConfig.TableNameToItemName(sTableName) & """ """ & oLng("docnum", "Document Number") & """ , N'" & oConfig.Item(sTableName) & "' """ & oLng("doctype", "Document Type") & """, """ & sJournalTable & """.""" & CardCodeCol & """ """ & oLng("client", "Client Number") & """, """ & CardNameCol & """ " & """" & oLng("clname", "Client Name") & """ FROM " & m_sSyletorDB & "." & _
+                        oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ ,""" & sJournalTable & """.""" & oConfig.TableNameToItemName(sTableName) & """ """ & oLng("docnum", "Document Number") & """ , N'" & oConfig(sTableName) & "' """ & oLng("doctype", "Document Type") & """, """ & sJournalTable & """.""" & CardCodeCol & """ """ & oLng("client", "Client Number") & """, """ & CardNameCol & """ " & """" & oLng("clname", "Client Name") & """ FROM " & m_sSyletorDB & "." & _
                            m_sTableName & ", " & TargetCompanyDB & "." & sJournalTable & "  , " & TargetCompanyDB & ".OCRD WHERE """ & sJournalTable & """.""" & CardCodeCol & """ = ""CardCode"" And DocNumber LIKE """ & oConfig.TableNameToItemName(sTableName) & """ And DocTable LIKE N'" & sTableName & "'"
                     End If
                 Else
 
                     If iClient.Checked Then
                         sHanaQry = "SELECT CAST(row_number() over (ORDER BY " & sOrderBy & ") AS nvarchar(10)) ""#"", ""PATH"" """ & oLng("Path", "Path") & """, """ & DocDateCol & """ """ & oLng("Date", "Date") & """, ""DESCRIPTION"" """ & _
-                          oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ , """ & DocNumCol & """ """ & oLng("docnum", "Document Number") & """, N'" & oConfig.Item(sTableName) & "' """ & oLng("doctype", "Document Type") & """ , """ & CardCodeCol & """ """ & oLng("client", "Client Number") & """, """ & _
+                          oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ , """ & DocNumCol & """ """ & oLng("docnum", "Document Number") & """, N'" & oConfig(sTableName) & "' """ & oLng("doctype", "Document Type") & """ , """ & CardCodeCol & """ """ & oLng("client", "Client Number") & """, """ & _
                           sTableName & """.""" & CardNameCol & """ " & """" & oLng("clname", "Client Name") & """ FROM " & m_sSyletorDB & "." & _
                           m_sTableName & " Right Join " & sFullJournalTable & " ON DocNumber LIKE """ & oConfig.TableNameToItemName(sTableName) & """ And DocTable Like N'" & sTableName & "' "
                         If sAddStr <> "" Then
@@ -157,7 +157,7 @@ Namespace sydalin
                         End If
                     Else
                         sHanaQry = "SELECT CAST(row_number() over (ORDER BY " & sOrderBy & ") As nvarchar(10)) ""#"", ""PATH"" """ & oLng("Path", "Path") & """, """ & DocDateCol & """ """ & oLng("Date", "Date") & """, ""DESCRIPTION"" """ & _
-                        oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ ,""" & oConfig.TableNameToItemName(sTableName) & """ """ & oLng("docnum", "Document Number") & """ , N'" & oConfig.Item(sTableName) & "' """ & oLng("doctype", "Document Type") & """ , """ & CardCodeCol & """ """ & oLng("client", "Client Number") & """, """ & _
+                        oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ ,""" & oConfig.TableNameToItemName(sTableName) & """ """ & oLng("docnum", "Document Number") & """ , N'" & oConfig(sTableName) & "' """ & oLng("doctype", "Document Type") & """ , """ & CardCodeCol & """ """ & oLng("client", "Client Number") & """, """ & _
                          sTableName & """.""" & CardNameCol & """ " & """" & oLng("clname", "Client Name") & """ FROM " & m_sSyletorDB & "." & _
                             m_sTableName & " , " & TargetCompanyDB & "." & sTableName & " WHERE DocNumber LIKE """ & oConfig.TableNameToItemName(sTableName) & """ And DocTable LIKE N'" & sTableName & "'"
                     End If

@@ -315,7 +315,7 @@ Partial Public Class ConfigForm
             Dim inputByteArray() As Byte
             inputByteArray = System.Text.Encoding.UTF8.GetBytes(stringToEncrypt)
             Dim ms As New System.IO.MemoryStream()
-            Dim iv() As Byte = {&H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0}
+            Dim iv() As Byte = {&H12, &H34, &H56, &H78, &H90, &HAB, &HCD, &HEF}
             Dim cs As New System.Security.Cryptography.CryptoStream(ms, des.CreateEncryptor(desKey, iv), System.Security.Cryptography.CryptoStreamMode.Write)
             cs.Write(inputByteArray, 0, inputByteArray.Length)
             cs.FlushFinalBlock()
@@ -334,7 +334,7 @@ Partial Public Class ConfigForm
             Dim des As New System.Security.Cryptography.DESCryptoServiceProvider()
             inputByteArray = Convert.FromBase64String(stringToDecrypt)
             Dim ms As New System.IO.MemoryStream()
-            Dim iv() As Byte = {&H0, &H0, &H0, &H0, &H0, &H0, &H0, &H0}
+            Dim iv() As Byte = {&H12, &H34, &H56, &H78, &H90, &HAB, &HCD, &HEF}
             Dim cs As New System.Security.Cryptography.CryptoStream(ms, des.CreateDecryptor(desKey, iv), System.Security.Cryptography.CryptoStreamMode.Write)
             cs.Write(inputByteArray, 0, inputByteArray.Length)
             cs.FlushFinalBlock()
@@ -475,7 +475,7 @@ Partial Public Class ConfigForm
 
             sDBType = INIRead(sPath, "Common", "DBType", "SQL")
             oCfg = New DB(oAppSBO, oLng, oSBOHandler.Is64)
-            sDelayDB = INIRead(sPath, "Common", "DBType", "Kill")
+            sDelayDB = INIRead(sPath, "Common", "Kill", "")
             bUseDelayed = IIf(sDelayDB = "False", False, True)
             oCfg.SetInformation(sDBType, bUseDelayed, sServer, sDB, sUser, sPass, sSBOServer, sSBODB, sSBOUser, sSBOPass, sCompanyCode)
             oCfg.DoModal(AddressOf CompleteBuildConnString)

@@ -640,6 +640,7 @@ L0:
         If Not oOptionBtn.Selected Then
             sDBType = "HANA"
         End If
+        bSQL = (sDBType = "SQL")
         Dim sConStr As String
         Dim oText As SAPbouiCOM.EditText
         oText = oDBInput.Items.Item("stxt1").Specific
@@ -744,8 +745,9 @@ L0:
                                 Dim executable As String = executing_assembly.Location
                                 executable = Path.Combine(Path.GetDirectoryName(executable), "SPEditor.exe")
                                 software_configuration.FileName = executable
+                                Dim sConStrSP As String = BuildConnectionString(False)
                                 Dim sSql As String = IIf(bSQL, "1", "0")
-                                software_configuration.Arguments = """" & GetSyletorDBName() & """" & " " & """" & BuildConnectionString(False) & """" & " " & """" & sSql & """"
+                                software_configuration.Arguments = """" & GetSyletorDBName() & """" & " " & """" & sConStrSP & """" & " " & """" & sSql & """"
                                 software_configuration.UseShellExecute = False
                                 software_configuration.RedirectStandardError = False
                                 software_configuration.RedirectStandardOutput = False
@@ -816,7 +818,7 @@ L0:
                                     .FilterIndex = 1
                                     .CheckFileExists = True
                                     .Multiselect = False
-                                    .InitialDirectory = Application.StartupPath
+                                    .InitialDirectory = System.Windows.Forms.Application.StartupPath
                                 End With
                                 Dim oDBClient As New CommonDialog
                                 If oDBClient.STAShowDialog(oDialogBox) <> DialogResult.OK Then
@@ -833,7 +835,7 @@ L0:
                                     .FilterIndex = 1
                                     .CheckFileExists = True
                                     .Multiselect = False
-                                    .InitialDirectory = Application.StartupPath
+                                    .InitialDirectory = System.Windows.Forms.Application.StartupPath
                                 End With
                                 Dim oDBClient As New CommonDialog
                                 If oDBClient.STAShowDialog(oDialogBox) <> DialogResult.OK Then
@@ -850,7 +852,7 @@ L0:
                                     .FilterIndex = 1
                                     .CheckFileExists = True
                                     .Multiselect = False
-                                    .InitialDirectory = Application.StartupPath
+                                    .InitialDirectory = System.Windows.Forms.Application.StartupPath
                                 End With
                                 Dim oDBClient As New CommonDialog
                                 If oDBClient.STAShowDialog(oDialogBox) <> DialogResult.OK Then
@@ -867,7 +869,7 @@ L0:
                                     .FilterIndex = 1
                                     .CheckFileExists = True
                                     .Multiselect = False
-                                    .InitialDirectory = Application.StartupPath
+                                    .InitialDirectory = System.Windows.Forms.Application.StartupPath
                                 End With
                                 Dim oDBClient As New CommonDialog
                                 If oDBClient.STAShowDialog(oDialogBox) <> DialogResult.OK Then
@@ -947,7 +949,7 @@ L0:
     End Function
     Private Function WriteInfoToIni() As Boolean
         Try
-            Dim sPath As String = Application.StartupPath + "\smadardb.ini"
+            Dim sPath As String = System.Windows.Forms.Application.StartupPath + "\smadardb.ini"
             Dim sFile As String
             Dim sINISection As String
 
@@ -1017,7 +1019,7 @@ L0:
         End Try
     End Function
     Private Function GetSyletorDBName() As String
-        Dim sPath As String = Application.StartupPath + "\smadardb.ini"
+        Dim sPath As String = System.Windows.Forms.Application.StartupPath + "\smadardb.ini"
         Dim sFile As String
         Dim sINISection As String
 

@@ -9,9 +9,6 @@ Partial Class DocsForm
     Private bSQL As Boolean = True
     Private SAPConnectionString As String = ""
     Private sTableName As String = ""
-    Private Property oCompany As SAPbouiCOM.Company = Nothing
-    Private ReadOnly Property oAppSBO As SAPbouiCOM.Application = Nothing
-    Private Property oForm As SAPbouiCOM.Form = Nothing
     Private bOrderDesc As Boolean = False
     Private sLastDoc As String = ""
     Private bLinks As Boolean = False

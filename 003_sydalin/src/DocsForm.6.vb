@@ -8,7 +8,7 @@ Partial Class DocsForm
     ''' One handler serves both the ScanDocs form and the business document forms it is linked to.
     ''' Setting BubbleEvent to False cancels the UI's default processing of the event.
     ''' </summary>
-    Private Sub App_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+    Private Sub App_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles oAppSBO.ItemEvent
         ' Updated before each risky step and written to the log if an exception is caught.
         Dim sFuncName As String = ""
         Dim oProgressBar As SAPbouiCOM.ProgressBar = Nothing

@@ -287,7 +287,7 @@ Partial Friend Class DocsForm
     ''' Reloads only after a data load has finished on the related form. Events before the action
     ''' and events for other forms are ignored.
     ''' </summary>
-    Private Sub SBO_Application_FormDataEvent(ByRef BOInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
+    Private Sub SBO_Application_FormDataEvent(ByRef BOInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles oAppSBO.FormDataEvent
         If BOInfo.BeforeAction Then Exit Sub
         If oForm Is Nothing Then Exit Sub
         If oRelatedForm Is Nothing Then Exit Sub

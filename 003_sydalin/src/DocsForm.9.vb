@@ -24,10 +24,6 @@ Partial Friend Class DocsForm
             End Get
         End Property
     End Class
-    Private Structure TableSpecData
-        Public Code As String
-        Public Name As String
-    End Structure
 #End Region
 
 #Region ""

@@ -71,7 +71,7 @@ Class EmailForm
             Globals.KillObject(oCreationPackage)
 
             sCurrentProc = "Set the oForm properties"
-            oForm.Title = oLng.Translate(oForm.UniqueID, "Contact Persons to card number ")
+            oForm.Title = oLng(oForm.UniqueID, "Contact Persons to card number ")
             oForm.Width = 700
             oForm.Height = 400
 
@@ -92,7 +92,7 @@ Class EmailForm
             item.Height = 19
             but = item.Specific
             but.Type = SAPbouiCOM.BoButtonTypes.bt_Caption
-            but.Caption = oLng.Translate(item.UniqueID, "Send E-mail")
+            but.Caption = oLng(item.UniqueID, "Send E-mail")
 
             sCurrentProc = "Adding an Cancel button"
             item = oForm.Items.Add("cancel", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
@@ -103,7 +103,7 @@ Class EmailForm
             item.Height = 19
             but = item.Specific
             but.Type = SAPbouiCOM.BoButtonTypes.bt_Caption
-            but.Caption = oLng.Translate(item.UniqueID, "Cancel")
+            but.Caption = oLng(item.UniqueID, "Cancel")
 
             Dim f_grid As SAPbouiCOM.Item
 
@@ -176,7 +176,7 @@ Class EmailForm
 
         gcol = oGrid.Columns.Item("Person")
         gcol.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        gcol.TitleObject.Caption = oLng.Translate(gcol.UniqueID, "Person")
+        gcol.TitleObject.Caption = oLng(gcol.UniqueID, "Person")
         gcol.Editable = True
         ' The three checkbox columns take 3 × 30 = 90, and the rest is split four ways. For
         ' example, a grid width of 650 gives (650 - 90) / 4 - 10 = 130. AutoResizeColumns below
@@ -185,19 +185,19 @@ Class EmailForm
 
         gcol = oGrid.Columns.Item("Email")
         gcol.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        gcol.TitleObject.Caption = oLng.Translate(gcol.UniqueID, "Email")
+        gcol.TitleObject.Caption = oLng(gcol.UniqueID, "Email")
         gcol.Editable = True
         gcol.Width = ((f_grid.Width - 90) / 4) - 10
 
         gcol = oGrid.Columns.Item("Position")
         gcol.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        gcol.TitleObject.Caption = oLng.Translate(gcol.UniqueID, "Position")
+        gcol.TitleObject.Caption = oLng(gcol.UniqueID, "Position")
         gcol.Editable = True
         gcol.Width = ((f_grid.Width - 90) / 4) - 10
 
         gcol = oGrid.Columns.Item("Phone")
         gcol.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        gcol.TitleObject.Caption = oLng.Translate(gcol.UniqueID, "Phone")
+        gcol.TitleObject.Caption = oLng(gcol.UniqueID, "Phone")
         gcol.Editable = True
         gcol.Width = ((f_grid.Width - 90) / 4) - 10
 
@@ -300,7 +300,7 @@ Catcher:
                 Do While oDataReader.Read = True
                     ' All rows share the document's CardCode, so setting the title on every row
                     ' gives the same result.
-                    oForm.Title = oLng.Translate(oForm.UniqueID, "Contacts for Card ") + oDataReader("CardCode").ToString
+                    oForm.Title = oLng(oForm.UniqueID, "Contacts for Card ") + oDataReader("CardCode").ToString
                     ' Adds one empty row. iRowCount holds its zero-based index for the cells
                     ' below.
                     oDataTable.Rows.Add(1)
@@ -361,7 +361,7 @@ Catcher:
                     ' A row that throws is logged, and reading goes on with the next row instead
                     ' of ending the load.
                     Try
-                        oForm.Title = oLng.Translate(oForm.UniqueID, "Contacts for Card ") + oDataReader("CardCode").ToString
+                        oForm.Title = oLng(oForm.UniqueID, "Contacts for Card ") + oDataReader("CardCode").ToString
                         oDataTable.Rows.Add(1)
                         oDataTable.Columns.Item("To").Cells.Item(iRowCount).Value = "0"
                         oDataTable.Columns.Item("CC").Cells.Item(iRowCount).Value = "0"
@@ -396,7 +396,7 @@ Catcher:
     ''***************************************************************************************
     'Application event section
     ''****************************************************************************************
-    Private Sub App_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+    Private Sub App_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles oAppSBO.ItemEvent
         Dim sCurrentProc As String = ""
 
         ' Only after-action events are handled, so the default handling of clicks and unloads

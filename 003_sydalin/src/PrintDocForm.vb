@@ -14,7 +14,7 @@ Friend Class PrintDocForm
     Private oGrid As SAPbouiCOM.Grid = Nothing
     Private oConfig As SyletorInterfaceConfig = Nothing
     Private oConfigTable As ConfigTable = Nothing
-    Private oLng As sydalin.TransTable = Nothing
+    Private oLng As Global.sydalin.TransTable = Nothing
     Private m_sTableName As String = ""
 
     Private oDataTable As SAPbouiCOM.DataTable
@@ -39,7 +39,7 @@ Friend Class PrintDocForm
 
     Private m_sSortBy As String = ""
     Private m_sOrderBy As String = "ASC"
-    Private oHandler As sydalin.SBOHandler
+    Private oHandler As Global.sydalin.SBOHandler
 
     Private Sub FillPrintersCombo()
         Dim sDefaultPrinter As String

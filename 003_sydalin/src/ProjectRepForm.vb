@@ -1254,7 +1254,7 @@ ERROR_HANDLER:
             ' The temp folder is deleted with its contents and created again on every merge. Only
             ' the files of the current merge are in it, and the previous merged_file_list.pdf is
             ' gone.
-            sTmpDir = String.Concat(oConfigTable(""), "\tempsi")
+            sTmpDir = String.Concat(oConfigTable.TempFolder(""), "\tempsi")
 
             If Directory.Exists(sTmpDir) Then Directory.Delete(sTmpDir, True)
             Directory.CreateDirectory(sTmpDir)

@@ -30,7 +30,7 @@ Partial Friend Class RepForm
 
         GridColumn = oGridTypes.Columns.Item("DocType")
         GridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        GridColumn.TitleObject.Caption = oLng.GetTrans("DocType", "Doc Type")
+        GridColumn.TitleObject.Caption = oLng("DocType", "Doc Type")
         GridColumn.RightJustified = True
 
         GridColumn = oGridTypes.Columns.Item("FormNum")
@@ -41,7 +41,7 @@ Partial Friend Class RepForm
 
         GridColumn = oGridTypes.Columns.Item("Check")
         GridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_CheckBox
-        GridColumn.TitleObject.Caption = oLng.GetTrans("ok", "ok")
+        GridColumn.TitleObject.Caption = oLng("ok", "ok")
 
         ' The row counter is the index of the row just appended, so it must advance only inside an
         ' If that added a row. For example, if "139" is not enabled and "140" is, the "140" row is

@@ -8,7 +8,7 @@ Partial Friend Class RepForm
     ''' Item event handler for the report form. It covers sorting, opening documents, enabling
     ''' filters, running the query, saving defaults, printing and exporting.
     ''' </summary>
-    Private Sub App_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+    Private Sub App_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles oAppSBO.ItemEvent
 
         Dim oMatrix As SAPbouiCOM.Matrix
 

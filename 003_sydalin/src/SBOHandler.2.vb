@@ -346,7 +346,7 @@ Partial Public Class SBOHandler
                 sSAPPass = Decrypt(sSAPPass)
             End If
 
-            sHana = INIRead(sFileSyletorDB, "Common", "DBType", "Kill")
+            sHana = INIRead(sFileSyletorDB, "Common", "Kill", "")
             bHana = IIf(sHana = "False", False, True)
 
             Dim pDB As DB = New DB(App, oLng, m_b64)
@@ -512,7 +512,7 @@ Partial Public Class SBOHandler
         sSAPuser = INIRead(sFileSyletorDB, sSection, "UserID")
         sPass = INIRead(sFileSyletorDB, sSection, "Password")
         If sPass = "" Then
-            sPass = InputBox("Insert password for " & sDBName)
+            sPass = Interaction.InputBox("Insert password for " & sDBName)
             INIWrite(sFileSyletorDB, sSection, "Password", Encrypt(sPass))
         Else
             sPass = Decrypt(sPass)
@@ -559,7 +559,7 @@ Partial Public Class SBOHandler
         sUser = INIRead(sFileSyletorDB, sDBSection, "UserID")
         sPass = INIRead(sFileSyletorDB, sDBSection, "Password")
         If sPass = "" Then
-            sPass = InputBox("Insert password for " & sDBName)
+            sPass = Interaction.InputBox("Insert password for " & sDBName)
             INIWrite(sFileSyletorDB, sDBSection, "Password", Encrypt(sPass))
         Else
             sPass = Decrypt(sPass)

@@ -1,7 +1,6 @@
 Namespace sydalin
 Partial Public Class SBOHandler
 
-    Private Shared Property App As SAPbouiCOM.Application
 
     Public Sub New(ByVal oApp As SAPbouiCOM.Application)
         App = oApp
@@ -10,7 +9,7 @@ Partial Public Class SBOHandler
 
     Public Shared Function Decrypt(ByVal stringToDecrypt As String) As String
         ' now the sensitive string you want to decrypt:
-        Dim key As String = "YOUR_DES_KEY"
+        Dim key As String = "<ENCRYPTION_KEY>"
         Dim inputByteArray(stringToDecrypt.Length) As Byte
         Dim cs As Security.Cryptography.CryptoStream
 
@@ -50,7 +49,7 @@ Partial Public Class SBOHandler
 
     Private Shared Function Encrypt(ByVal stringToEncrypt As String) As String
         ' now the sensitive string you want to encrypt:
-        Dim key As String = "YOUR_DES_KEY"
+        Dim key As String = "<ENCRYPTION_KEY>"
         Dim cs As Security.Cryptography.CryptoStream
 
         Try
@@ -88,7 +87,7 @@ Partial Public Class SBOHandler
         End Try
     End Function
 
-    Private Shared Sub App_AppEvent(ByVal EventType As SAPbouiCOM.BoAppEventTypes)
+    Private Shared Sub App_AppEvent(ByVal EventType As SAPbouiCOM.BoAppEventTypes) Handles App.AppEvent
         Select Case EventType
             Case SAPbouiCOM.BoAppEventTypes.aet_ShutDown, SAPbouiCOM.BoAppEventTypes.aet_ServerTerminition
 

@@ -243,7 +243,7 @@ Partial Public Class SBOHandler
     End Sub
 
 
-    Private Shared Sub App_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
+    Private Shared Sub App_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles App.FormDataEvent
         Try
 
             ' Only after-action add and update events are handled; the document number exists only

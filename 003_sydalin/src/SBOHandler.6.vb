@@ -291,7 +291,7 @@ Partial Public Class SBOHandler
         Return sDocEntry
     End Function
 
-    Private Shared Sub App_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+    Private Shared Sub App_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles App.ItemEvent
         ' This holds the last step reached, so the log names where an exception came from.
         ' Exceptions here are logged only.
         Dim sSectionToLogAfter = "Start Event"
@@ -470,7 +470,7 @@ Partial Public Class SBOHandler
     Private Shared Function INIRead(ByVal INIPath As String, _
     ByVal SectionName As String, _
     ByVal KeyName As String, _
-    ByVal DefaultValue As String) As String
+    Optional ByVal DefaultValue As String = "") As String
         ' Read KeyName value from INI file.
         Dim nLength As Int32
         Dim astrReturn As Object

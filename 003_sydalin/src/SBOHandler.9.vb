@@ -10,7 +10,7 @@ Partial Public Class SBOHandler
     ''' Custom menus are handled before the action runs. The listed system menu IDs are handled only
     ''' after the action, once the form mode has changed.
     ''' </summary>
-    Private Shared Sub App_MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
+    Private Shared Sub App_MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean) Handles App.MenuEvent
 
         Dim MenuUID As String
         Dim oForm As SAPbouiCOM.Form

@@ -23,8 +23,13 @@ Public Class Sydalin
 
     End Sub
 
-    Public Sub RunAddIn()
+    Public Shared Sub Main()
+        Dim oAddIn As New Sydalin()
+        oAddIn.RunAddIn()
+    End Sub
 
+    Public Sub RunAddIn()
+        SBOHandler.PrivateMain(Environment.Is64BitProcess)
     End Sub
 
 

@@ -224,7 +224,7 @@ errHandler:
 
 
     Private Function Decrypt(ByVal stringToDecrypt As String) As String
-        Dim key As String = "YOUR_DES_KEY"
+        Dim key As String = "<ENCRYPTION_KEY>"
         Dim inputByteArray(stringToDecrypt.Length) As Byte
 
         Try

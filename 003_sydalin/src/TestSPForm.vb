@@ -172,7 +172,7 @@ L0:
 
 #Region "Helpers"
     Private Function Decrypt(ByVal stringToDecrypt As String) As String
-        Dim sEncryptionKey As String = "YOUR_ENCRYPTION_KEY"
+        Dim sEncryptionKey As String = "<ENCRYPTION_KEY>"
         Dim byteInput() As Byte = New Byte(stringToDecrypt.Length) {}
         Try
             Dim key() As Byte = System.Text.Encoding.UTF8.GetBytes(Left(sEncryptionKey, 8))
