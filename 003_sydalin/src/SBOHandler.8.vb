@@ -373,7 +373,7 @@ Partial Public Class SBOHandler
         If pForm Is Nothing Then
             pForm = New DocsForm(App, Nothing, oConfig, Handler, sConStr, sSAPConStr, GetSyletorDBName(), bSQL)
         Else
-            pForm.Show()
+            pForm.Show(Nothing)
         End If
     End Sub
 
