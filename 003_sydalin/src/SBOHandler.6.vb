@@ -457,7 +457,7 @@ Partial Public Class SBOHandler
         Dim lngSize As Long = fiConfigFile.Length
         Dim lpString As String = Space(lngSize)
 
-        nLength = GetPrivateProfileString(vbNullString, vbNullString, "", lpString, lpString.Length, INIPath)
+        nLength = GetPrivateProfileString(IntPtr.Zero, IntPtr.Zero, "", lpString, lpString.Length, INIPath)
         If nLength > 0 Then
             ' Scheiben von Return-Information: Sektionen
             astrReturn = lpString.Split(vbNullChar)

@@ -1,0 +1,102 @@
+#!/usr/bin/env python3
+# Stands in for: the SAP HANA server's SQL port. Listens where MariaDB's ODBC driver connects
+# (127.0.0.1:3306; it reads no SERVERNODE), relays the MariaDB protocol to the stand-in's MariaDB
+# over its socket and rewrites, in each statement the client sends
+# (COM_QUERY, COM_STMT_PREPARE), only the HANA forms MariaDB cannot read (MAPS below).
+# Usage: proxy.py <MariaDB socket>   (port: $HANA_PORT, default 3306)
+import os, re, socket, sys, threading
+
+MAPS = [
+    (r'\bCREATE\s+COLUMN\s+TABLE\b', 'CREATE TABLE'),
+    (r'\bGENERATED\s+BY\s+DEFAULT\s+AS\s+IDENTITY\s*(\([^()]*\))?', 'AUTO_INCREMENT UNIQUE'),
+    (r'\bAS\s+NVARCHAR\s*\(', 'AS NCHAR('),
+    # HANA's public synonym PROCEDURES for SYS.PROCEDURES
+    (r'\b(FROM|JOIN)\s+PROCEDURES\b(?!\s*\.)', r'\1 SYS.PROCEDURES'),
+    # SPEditor sends back the shown definition of an existing procedure: it replaces it
+    (r'^(\s*)CREATE\s+PROCEDURE\b', r'\1CREATE OR REPLACE PROCEDURE'),
+]
+MAPS = [(re.compile(p, re.I), r) for p, r in MAPS]
+
+
+def map_sql(sql):
+    for p, r in MAPS:
+        sql = p.sub(r, sql)
+    return sql
+
+
+def read(sock, n):
+    buf = b''
+    while len(buf) < n:
+        part = sock.recv(n - len(buf))
+        if not part:
+            raise EOFError
+        buf += part
+    return buf
+
+
+def client_to_server(cli, srv):
+    try:
+        while True:
+            head = read(cli, 4)
+            size = int.from_bytes(head[:3], 'little')
+            body = read(cli, size)
+            # seq 0 starts a command; the handshake's packets have other numbers
+            if head[3] == 0 and size < 0xffffff and body[:1] in (b'\x03', b'\x16'):
+                sql = body[1:].decode('utf-8', 'surrogateescape')
+                new = map_sql(sql)
+                if new != sql:
+                    print('mapped:', new, file=sys.stderr, flush=True)
+                    body = body[:1] + new.encode('utf-8', 'surrogateescape')
+                    head = len(body).to_bytes(3, 'little') + head[3:]
+            srv.sendall(head + body)
+    except (EOFError, OSError):
+        pass
+    finally:
+        for s in (cli, srv):
+            try:
+                s.shutdown(socket.SHUT_RDWR)
+            except OSError:
+                pass
+
+
+def server_to_client(srv, cli):
+    try:
+        while True:
+            data = srv.recv(65536)
+            if not data:
+                break
+            cli.sendall(data)
+    except OSError:
+        pass
+    finally:
+        for s in (cli, srv):
+            try:
+                s.shutdown(socket.SHUT_RDWR)
+            except OSError:
+                pass
+
+
+def serve(listener, upstream):
+    while True:
+        cli, _ = listener.accept()
+        srv = socket.socket(socket.AF_UNIX)
+        try:
+            srv.connect(upstream)
+        except OSError:
+            cli.close()
+            continue
+        threading.Thread(target=client_to_server, args=(cli, srv), daemon=True).start()
+        threading.Thread(target=server_to_client, args=(srv, cli), daemon=True).start()
+
+
+def main():
+    upstream = sys.argv[1]
+    tcp = socket.socket()
+    tcp.setsockopt(socket.SOL_SOCKET, socket.SO_REUSEADDR, 1)
+    tcp.bind(('127.0.0.1', int(os.environ.get('HANA_PORT', '3306'))))
+    tcp.listen(64)
+    serve(tcp, upstream)
+
+
+if __name__ == '__main__':
+    main()
