@@ -40,9 +40,10 @@ Class SignsRepForm
     Private Shared ReadOnly aDocTables() As String = {"OPCH", "ORPC", "OPDN", "ORPD", "OPOR"}
     ''' <summary>
     ''' Query columns in grid order after the tick column "Sel". They are also the grid's column
-    ''' ids, and the only names a header double-click may sort by.
+    ''' ids, and the only names a header double-click may sort by. The query gives DocTable as the
+    ''' table code and the grid shows the document type's name there.
     ''' </summary>
-    Private Shared ReadOnly aColumns() As String = {"CardCode", "CardName", "NumAtCard", "DocNum", "DocType", "Signs", "Path"}
+    Private Shared ReadOnly aColumns() As String = {"CardCode", "CardName", "NumAtCard", "DocNum", "DocTable", "Signs", "Path"}
 
     Public Sub New(ByRef app As SAPbouiCOM.Application, ByRef parent As SAPbouiCOM.Form, ByRef oCfg As SyletorInterfaceConfig, ByRef oSBO As SBOHandler, ByVal sConStr As String, ByVal sSAPConStr As String, ByVal sSyletorDB As String, ByVal SQL As Boolean)
         Try
@@ -270,7 +271,7 @@ Class SignsRepForm
         oGrid.Columns.Item("CardName").TitleObject.Caption = oLng("cardname", "Vendor name")
         oGrid.Columns.Item("NumAtCard").TitleObject.Caption = oLng("ncard", "Vendor's number")
         oGrid.Columns.Item("DocNum").TitleObject.Caption = oLng("docnum", "Document Number")
-        oGrid.Columns.Item("DocType").TitleObject.Caption = oLng("doctype", "Document Type")
+        oGrid.Columns.Item("DocTable").TitleObject.Caption = oLng("doctype", "Document Type")
         oGrid.Columns.Item("Signs").TitleObject.Caption = oLng("signs", "Number of signs")
         oGrid.Columns.Item("Path").TitleObject.Caption = oLng("path", "Path")
     End Sub
@@ -314,7 +315,7 @@ Class SignsRepForm
                 & ", d." & Q("CardName") & " AS " & Q("CardName") _
                 & ", d." & Q("NumAtCard") & " AS " & Q("NumAtCard") _
                 & ", d." & Q("DocNum") & " AS " & Q("DocNum") _
-                & ", N'" & oConfig(sTable).Replace("'", "''") & "' AS " & Q("DocType") _
+                & ", '" & sTable & "' AS " & Q("DocTable") _
                 & ", s." & QScan("Signs") & " AS " & Q("Signs") _
                 & ", s." & QScan("Path") & " AS " & Q("Path") _
                 & " FROM " & sScan & " s, " & sDoc & " d" _
@@ -395,6 +396,7 @@ Class SignsRepForm
                     For i As Integer = 0 To aColumns.Length - 1
                         oDataTable.SetValue(aColumns(i), iRow, If(rd.IsDBNull(i), "", rd.GetValue(i).ToString.Trim))
                     Next
+                    oDataTable.SetValue("DocTable", iRow, oConfig(CStr(oDataTable.GetValue("DocTable", iRow))))
                     iRow += 1
                 End While
                 oGrid.AutoResizeColumns()
@@ -447,7 +449,7 @@ Class SignsRepForm
     ''' search field, as the other reports do.
     ''' </summary>
     Private Sub OpenDocument(ByVal iRow As Integer)
-        Dim sDocType As String = CStr(oDataTable.GetValue("DocType", iRow))
+        Dim sDocType As String = CStr(oDataTable.GetValue("DocTable", iRow))
         Dim sDocNum As String = CStr(oDataTable.GetValue("DocNum", iRow))
         Dim oMenuItem As SAPbouiCOM.MenuItem = oAppSBO.Menus.Item(oConfig.DocTypeToMenu(sDocType))
         oMenuItem.Activate()
