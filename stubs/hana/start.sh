@@ -1,7 +1,7 @@
 #!/bin/bash
 # Stands in for: starting the SAP HANA server. Starts MariaDB (data in $HANA_DATA, default
 # /tmp/hana-stand-in, made on the first run; it listens on its socket only) with HANA-like options
-# (server.cnf), creates the SYS views and the SYSTEM user (sys.sql), and starts proxy.py on
+# (server.cnf), creates the SYS views and the SYSTEM user (sys.sql), the SAP demo company (company.sql), and starts proxy.py on
 # 127.0.0.1:3306. Does nothing that is already done. ODBC programs need ODBCSYSINI=<this folder>
 # to find the HDBODBC / HDBODBC32 drivers (odbcinst.ini).
 set -e
@@ -23,6 +23,8 @@ if ! up; then
   up || { echo "MariaDB did not start, see $D/mysqld.log"; tail "$D/mysqld.log"; exit 1; }
 fi
 mariadb --no-defaults --socket="$SOCK" -uroot <"$HERE/sys.sql"
+mariadb --no-defaults --socket="$SOCK" -uroot -e 'USE SBODEMO' 2>/dev/null ||
+  mariadb --no-defaults --socket="$SOCK" -uroot <"$HERE/company.sql"   # the SAP demo company
 proxy() { [ -f "$D/proxy.pid" ] && kill -0 "$(cat "$D/proxy.pid")" 2>/dev/null &&
   (exec 3<>/dev/tcp/127.0.0.1/${HANA_PORT:-3306}) 2>/dev/null; }
 if ! proxy; then
