@@ -63,26 +63,26 @@ Partial Friend Class ClientRepForm
             End If
 
             If oChk.Checked = True Then
-                sCon = "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderCmd & ")) #, " _
-                            & "ISNULL(Path ,N'') " & oLng("Path", "Path") & ", " _
-                            & sDocDate & " " & oLng("Date", "Date") & ", " _
-                            & "ISNULL(Description,N'') " & oLng("Description", "Description") & ", " _
-                            & "ISNULL(Remarks,N'') " & oLng("Remarks", "Remarks") & " , " _
-                            & sDocNum & " " & oLng("docnum", "Document Number") & ", N'" & oConfig(stboName) & "' " & oLng("doctype", "Document Type") & " , " _
-                            & sCardCode & " " & oLng("client", "Client Number") & ", " _
-                            & sCardName & " " & oLng("clname", "Client Name") & " " _
+                sCon = "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
+                            & "IFNULL(Path ,N'') """ & oLng("Path", "Path") & """, " _
+                            & sDocDate & " """ & oLng("Date", "Date") & """, " _
+                            & "IFNULL(Description,N'') """ & oLng("Description", "Description") & """, " _
+                            & "IFNULL(Remarks,N'') """ & oLng("Remarks", "Remarks") & """ , " _
+                            & sDocNum & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(stboName) & "' """ & oLng("doctype", "Document Type") & """ , " _
+                            & sCardCode & " """ & oLng("client", "Client Number") & """, " _
+                            & sCardName & " """ & oLng("clname", "Client Name") & """ " _
                             & " FROM " & m_sSyletorDB & "." & m_sTableName & " Right Join " & sFrom & "ON DocNumber LIKE " & oConfig.TableNameToItemName(stboName) _
                             & " AND DocTable LIKE N'" & stboName & "' "
             Else
 
-                sCon = "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderCmd & "))  #, " _
-                           & "Path " & oLng("Path", "Path") & ", " _
-                           & sDocDate & " " & oLng("Date", "Date") & ", " _
-                           & "Description " & oLng("Description", "Description") & ", " _
-                           & "Remarks " & oLng("Remarks", "Remarks") & ", " _
-                           & oConfig.TableNameToItemName(stboName) & " " & oLng("docnum", "Document Number") & ", N'" & oConfig(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
-                           & sCardCode & " " & oLng("client", "Client Number") & ", " _
-                           & sCardName & " " & oLng("clname", "Client Name") & " " _
+                sCon = "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
+                           & "Path """ & oLng("Path", "Path") & """, " _
+                           & sDocDate & " """ & oLng("Date", "Date") & """, " _
+                           & "Description """ & oLng("Description", "Description") & """, " _
+                           & "Remarks """ & oLng("Remarks", "Remarks") & """, " _
+                           & oConfig.TableNameToItemName(stboName) & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(stboName) & "' """ & oLng("doctype", "Document Type") & """, " _
+                           & sCardCode & " """ & oLng("client", "Client Number") & """, " _
+                           & sCardName & " """ & oLng("clname", "Client Name") & """ " _
                            & " FROM " & m_sSyletorDB & "." & m_sTableName & ", " & oSAPDbName & "." & stboName _
                            & " WHERE DocNumber LIKE " & oConfig.TableNameToItemName(stboName) & " And DocTable LIKE N'" & stboName & "'"
 
@@ -147,25 +147,25 @@ Partial Friend Class ClientRepForm
             End If
 
             If oChk.Checked = True Then
-                sCon = sCon & "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderCmd & ")) #, " _
-                            & "ISNULL(Path ,N'') " & oLng("Path", "Path") & ", " _
-                            & sDocDate & " " & oLng("Date", "Date") & ", " _
-                            & "ISNULL(Description,N'') " & oLng("Description", "Description") & ", " _
-                            & "ISNULL(Remarks,N'') " & oLng("Remarks", "Remarks") & ", " _
-                            & sDocNum & " " & oLng("docnum", "Document Number") & ", N'" & oConfig(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
-                            & sCardCode & " " & oLng("client", "Client Number") & ", " _
-                            & sCardName & " " & oLng("clname", "Client Name") & " " _
+                sCon = sCon & "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
+                            & "IFNULL(Path ,N'') """ & oLng("Path", "Path") & """, " _
+                            & sDocDate & " """ & oLng("Date", "Date") & """, " _
+                            & "IFNULL(Description,N'') """ & oLng("Description", "Description") & """, " _
+                            & "IFNULL(Remarks,N'') """ & oLng("Remarks", "Remarks") & """, " _
+                            & sDocNum & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(stboName) & "' """ & oLng("doctype", "Document Type") & """, " _
+                            & sCardCode & " """ & oLng("client", "Client Number") & """, " _
+                            & sCardName & " """ & oLng("clname", "Client Name") & """ " _
                             & " FROM " & m_sSyletorDB & "." & m_sTableName & " Right Join " & sFrom & "ON DocNumber LIKE " & oConfig.TableNameToItemName(stboName) _
                             & " AND DocTable LIKE N'" & stboName & "' "
             Else
-                sCon = sCon & "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderCmd & ")) #, " _
-                          & "Path " & oLng("Path", "Path") & ", " _
-                           & sDocDate & " " & oLng("Date", "Date") & ", " _
-                          & "Description " & oLng("Description", "Description") & ", " _
-                          & "Remarks " & oLng("Remarks", "Remarks") & ", " _
-                          & oConfig.TableNameToItemName(stboName) & " " & oLng("docnum", "Document Number") & ", N'" & oConfig(stboName) & "' " & oLng("doctype", "Document Type") & ", " _
-                          & sCardCode & " " & oLng("client", "Client Number") & ", " _
-                          & sCardName & " " & oLng("clname", "Client Name") & " " _
+                sCon = sCon & "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
+                          & "Path """ & oLng("Path", "Path") & """, " _
+                           & sDocDate & " """ & oLng("Date", "Date") & """, " _
+                          & "Description """ & oLng("Description", "Description") & """, " _
+                          & "Remarks """ & oLng("Remarks", "Remarks") & """, " _
+                          & oConfig.TableNameToItemName(stboName) & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(stboName) & "' """ & oLng("doctype", "Document Type") & """, " _
+                          & sCardCode & " """ & oLng("client", "Client Number") & """, " _
+                          & sCardName & " """ & oLng("clname", "Client Name") & """ " _
                           & " FROM " & m_sSyletorDB & "." & m_sTableName & ", " & oSAPDbName & "." & stboName _
                           & " WHERE DocNumber LIKE " & oConfig.TableNameToItemName(stboName) & " And DocTable LIKE N'" & stboName & "'"
             End If
@@ -236,7 +236,9 @@ Partial Friend Class ClientRepForm
                 End If
             End If
 
-            sCon = sCon & " ORDER BY " & sOrderCmd
+            ' A UNION is sorted by its result columns, so the sort key goes by its place in the select list.
+            Dim aOutCols() As String = {"#", "Path", sDocDate, "Description", "Remarks", sDocNum, "", sCardCode, sCardName}
+            sCon = sCon & " ORDER BY " & (Array.IndexOf(aOutCols, m_sSortBy) + 1) & " " & m_sOrderBy & If(m_sSortBy = sDocNum, "", ", 6 " & m_sOrderBy)
 
             odbcConn = New OdbcConnection(Me.SAPConnectionString)
 
