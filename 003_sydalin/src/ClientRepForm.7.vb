@@ -143,7 +143,7 @@ Partial Friend Class ClientRepForm
             sFrom = oSAPDbName & "." & stboName
 
             If sAddStr <> "" Then
-                sFrom = "(SELECT * FROM " & oSAPDbName & "." & stboName & "  WHERE " & sAddStr & ") "
+                sFrom = "(SELECT * FROM " & oSAPDbName & "." & stboName & "  WHERE " & sAddStr & ") as sap "
             End If
 
             If oChk.Checked = True Then

@@ -182,7 +182,8 @@ Public Class Items
 
     Friend Function Find(uid As String) As Item
         Dim it = List.Find(Function(x) x.UniqueID = uid)
-        If it Is Nothing AndAlso form.IsHost Then it = Add(uid, BoFormItemTypes.it_EDIT)
+        ' Items 1 and 2 of the client's forms are its OK/Add/Find and Cancel buttons.
+        If it Is Nothing AndAlso form.IsHost Then it = Add(uid, If(uid = "1" OrElse uid = "2", BoFormItemTypes.it_BUTTON, BoFormItemTypes.it_EDIT))
         Return it
     End Function
 
