@@ -746,7 +746,7 @@ ERROR_HANDLER:
                                     If sFilePath = "" Then Exit Sub
                                     sLog += " " & sFilePath
                                     System.Diagnostics.Process.Start(sFilePath)
-                                ElseIf pVal.ColUID = "DocNum" Then
+                                ElseIf pVal.ColUID = oLng("docnum", "Document Number") Then
                                     Dim sDocNo As String
                                     ' Column 4 is DocNum. The number is typed into item "5" of the
                                     ' form opened by menu "1540" in find mode, and item "1" is
@@ -952,7 +952,7 @@ ERROR_HANDLER:
                             If bSQL Then
                                 FillTable(sAddStr, sExt)
                             Else
-                                FillHanaTable(sAddStr, sExt, "")
+                                FillHanaTable(sTbl, sAddStr, sExt)
                             End If
 
                             total = oGrid.Rows.Count
@@ -1876,29 +1876,10 @@ SubExit:
                     sSort = """" & m_sSortBy & """ " & m_sOrderBy & ",""" & sDocNum & """ " & m_sOrderBy
                 End If
             End If
-            oChk2 = oForm.Items.Item("Check3").Specific
             sPrefix = ""
             sPrefix = sCompCode & "." & sViewName
 
-            If oChk2.Checked Then
-                ' row_number uses the same ordering as the final ORDER BY, so the "#" column
-                ' counts rows in display order.
-                sSQLStr = "SELECT CAST(row_number() over (ORDER BY " & sSort & ") AS nvarchar(10)) ""#"", ""PATH"" """ & oLng("Path", "Path") & """, """ & sViewName & """." & """" & sDocDate & """ """ & oLng("Date", "Date") & """, ""DESCRIPTION"" """ & oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ , """ & sViewName & """." & """" & sDocNum & """ """ & oLng("docnum", "Document Number") & """, N'" & oConfig(sTableName) & "' """ & oLng("doctype", "Document Type") & """" & " , """ & sViewName & """." & """" & sCardCode & """ """ & oLng("client", "Client Number") & """, """ & sCardName & """ """ & oLng("clname", "Client Name") & """ FROM " & sCompCode & ".OCRD , " & m_sSyletorDB & "." & m_sTableName & " Right Join " & sPrefix & " ON DocNumber LIKE """ & oConfig.TableNameToItemName(sTableName) & """ AND DocTable LIKE N'" & sTableName & "' "
-                If sAddStr <> "" Then
-                    sSQLStr = sSQLStr & "AND " & sAddStr
-                End If
-            Else
-                sSQLStr = "SELECT CAST(row_number() over (ORDER BY " & sSort & ") AS nvarchar(10)) ""#"", ""PATH"" """ & oLng("Path", "Path") & """, """ & sViewName & """." & """" & sDocDate & """ """ & oLng("Date", "Date") & """, ""DESCRIPTION"" """ & oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ ,""" & sViewName & """." & """" & oConfig.TableNameToItemName(sTableName) & """ """ & oLng("docnum", "Document Number") & """ , N'" & oConfig(sTableName) & "' """ & oLng("doctype", "Document Type") & """, """ & sViewName & """." & """" & sCardCode & """ """ & oLng("client", "Client Number") & """, """ & sCardName & """ """ & oLng("clname", "Client Name") & """ FROM " & m_sSyletorDB & "." & m_sTableName & ", " & sCompCode & "." & sViewName & "  , " & sCompCode & ".OCRD WHERE """ & sViewName & """." & """" & sCardCode & """ = ""CardCode"" And DocNumber LIKE """ & oConfig.TableNameToItemName(sTableName) & """ And DocTable LIKE N'" & sTableName & "'"
-            End If
-
-            oChk = oForm.Items.Item("Check2").Specific
-            If Not oChk.Checked And oForm.Items.Item("Check2").Enabled Then
-                If oChk2.Checked Then
-                    sSQLStr = sSQLStr & " WHERE ""CardCode"" = ""ShortName"" AND ("
-                Else
-                    sSQLStr = sSQLStr & " AND ("
-                End If
-            End If
+            sSQLStr = "SELECT ""PATH"" """ & oLng("Path", "Path") & """, """ & sViewName & """." & """" & sDocDate & """ """ & oLng("Date", "Date") & """, ""DESCRIPTION"" """ & oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ ,""" & sViewName & """." & """" & oConfig.TableNameToItemName(sTableName) & """ """ & oLng("docnum", "Document Number") & """ , N'" & oConfig(sTableName) & "' """ & oLng("doctype", "Document Type") & """, """ & sViewName & """." & """" & sCardCode & """ """ & oLng("client", "Client Number") & """, """ & sCardName & """ """ & oLng("clname", "Client Name") & """, CAST(row_number() over (ORDER BY " & sSort & ") AS nvarchar(10)) ""#"" FROM " & m_sSyletorDB & "." & m_sTableName & ", " & sCompCode & "." & sViewName & "  , " & sCompCode & ".OCRD WHERE """ & sViewName & """." & """" & sCardCode & """ = ""CardCode"" And DocNumber LIKE """ & oConfig.TableNameToItemName(sTableName) & """ And DocTable LIKE N'" & sTableName & "'"
 
             If sAddStr <> "" Then
                 sSQLStr = sSQLStr & " AND " & sAddStr
