@@ -1,0 +1,124 @@
+Imports System.Diagnostics
+
+' User Documents (ClientRep), Project Documents (ProjectRep) and Customer documents collection
+' (DocCol) reports, on the demo company's documents with scanned files of our own.
+Public Class ClientRepTests
+    Private ReadOnly sDir As String = NewFolder()
+
+    ' Scanned files on invoices 3002 (C30000) and 3003 (C40000), delivery 2001 (C20000), order 1002
+    ' (C30000) and journal entry 1 (C20000, project 1001/24).
+    Public Sub New()
+        Dim sTable As String = Syletor & ".SCANDOCS_" & Company
+        Query("DELETE FROM " & sTable)
+        For Each r In {({"3002", "OINV", "inv3002.pdf", "seq 7"}), ({"3003", "OINV", "inv3003.txt", "seq 9"}),
+                        ({"2001", "ODLN", "dln2001.pdf", ""}), ({"1002", "ORDR", "rdr1002.pdf", ""}), ({"1", "OJDT", "jdt1.pdf", ""})}
+            Dim sFile As String = Path.Combine(sDir, r(2))
+            File.WriteAllText(sFile, "%PDF-1.4" & vbLf)
+            Query("INSERT INTO " & sTable & " (DocNumber, DocTable, Remarks, Description, Path, Signs) VALUES ('" & r(0) & "', '" & r(1) & "', 'r', '" & r(3) & "', '" & sFile & "', 0)")
+        Next
+    End Sub
+
+    Private Const Invoices As String = "menu ClientRep" & vbLf & "combo ClientRep cmbType 133" & vbLf & "click ClientRep cmbType" & vbLf &
+        "cfl ClientRep grClients[CardCode,0] C30000 C40000" & vbLf & "click ClientRep Perform" & vbLf
+
+    Private Function Rows(ByVal sOut As String, ByVal sForm As String) As List(Of String)
+        Dim sShown As String = sOut.Substring(sOut.LastIndexOf("[form " & sForm & "]"))
+        sShown = sShown.Substring(sShown.IndexOf("doc_grid:"))
+        Return sShown.Split({vbLf}, StringSplitOptions.None).Skip(2).TakeWhile(Function(l) l.StartsWith("   ")).ToList()
+    End Function
+
+    <Fact>
+    Public Sub ChosenClientsInvoicesAreListedAndSortedByAColumnTitle()
+        Dim sOut As String = Run(sDir, Invoices & "show ClientRep" & vbLf & "dblclick ClientRep ""doc_grid[Document Number,-1]""" & vbLf & "show ClientRep" & vbLf)
+        Dim sFirst As String = sOut.Substring(0, sOut.IndexOf("> dblclick"))
+        Assert.Contains("Found 2 Documents", sFirst)
+        Dim lst = Rows(sFirst, "ClientRep")
+        Assert.Equal(2, lst.Count)
+        Assert.Contains("inv3002.pdf", lst(0)) : Assert.Contains("| 3002 |", lst(0)) : Assert.Contains("C30000", lst(0))
+        Assert.Contains("| 3003 |", lst(1))
+        lst = Rows(sOut, "ClientRep")
+        Assert.Contains("| 3003 |", lst(0))
+        Assert.Contains("| 3002 |", lst(1))
+    End Sub
+
+    <Fact>
+    Public Sub DeliveriesAndOrdersOfAllClientsAreListedTogether()
+        Dim sOut As String = Run(sDir, "menu ClientRep" & vbLf & "combo ClientRep cmbType 0" & vbLf & "click ClientRep cmbType" & vbLf &
+                                 "click ClientRep Check2" & vbLf & "click ClientRep Perform" & vbLf & "show ClientRep" & vbLf)
+        Dim lst = Rows(sOut, "ClientRep")
+        Assert.Equal(2, lst.Count)
+        Assert.Contains("dln2001.pdf", lst(0)) : Assert.Contains("C20000", lst(0))
+        Assert.Contains("rdr1002.pdf", lst(1)) : Assert.Contains("C30000", lst(1))
+    End Sub
+
+    <Fact>
+    Public Sub DoubleClickOnADocumentNumberFindsItInItsForm()
+        Dim sOut As String = Run(sDir, Invoices & "menuform 2053 133" & vbLf & "dblclick ClientRep ""doc_grid[Document Number,1]""" & vbLf & "show" & vbLf)
+        Dim sForm As String = sOut.Substring(sOut.LastIndexOf("[form "))
+        Assert.Contains("type=133", sForm)
+        Assert.Contains("mode=fm_FIND_MODE", sForm)
+        Assert.Contains("8: edit ""3003""", sForm)
+    End Sub
+
+    <Fact>
+    Public Sub PrintAndMergedPdfEndAtTheLicenceCheck()
+        Dim sOut As String = Run(sDir, Invoices & "click ClientRep Print" & vbLf & "wait 1500" & vbLf & "click ClientRep Specpdf" & vbLf)
+        Assert.Contains("Try to join selected documents : " & Path.Combine(sDir, "inv3002.pdf") & "," & Path.Combine(sDir, "inv3003.txt"), sOut)
+        Assert.Equal(2, sOut.Split({"QuickPDF not licensed"}, StringSplitOptions.None).Length - 1)
+    End Sub
+
+    <Fact>
+    Public Sub EmailAttachesTheListedFiles()
+        Run(sDir, Invoices & "click ClientRep Email" & vbLf)
+        Dim sMail As String = File.ReadAllText(Directory.GetFiles(Path.Combine(sDir, "outbox")).Single())
+        Assert.Contains("Attachment: " & Path.Combine(sDir, "inv3002.pdf"), sMail)
+        Assert.Contains("Attachment: " & Path.Combine(sDir, "inv3003.txt"), sMail)
+    End Sub
+
+    <Fact>
+    Public Sub CheckSequenceShowsTheNumbersOfTheDescriptions()
+        Dim sOut As String = Run(sDir, Invoices & "click ClientRep chkseq" & vbLf & "show chkseq" & vbLf)
+        Assert.Contains("From number: 7    To number: 9", sOut)
+        Assert.Contains("Missing numbers: 8", sOut)
+    End Sub
+
+    ' The save dialog is a Windows Forms window: xdotool types the file name into it.
+    <Fact>
+    Public Sub ExportWritesTheListAsCsv()
+        Dim sCsv As String = Path.Combine(sDir, "rep.csv")
+        Dim answer = Threading.Tasks.Task.Run(Sub()
+                                                 Dim p = Process.Start(New ProcessStartInfo("bash", "-c ""W=$(timeout 60 xdotool search --sync --onlyvisible --name 'Save' | head -1); sleep 1; xdotool type --window $W '" & sCsv & "'; xdotool key --window $W Return""") With {.UseShellExecute = False, .RedirectStandardError = True})
+                                                 p.StandardError.ReadToEnd()
+                                                 p.WaitForExit()
+                                             End Sub)
+        Run(sDir, Invoices & "click ClientRep Export" & vbLf)
+        answer.Wait()
+        Dim lines = File.ReadAllLines(sCsv)
+        Assert.Equal(3, lines.Length)
+        Assert.StartsWith("#,Path,Date,Description,Remarks,Document Number,", lines(0).TrimStart(ChrW(&HFEFF)))
+        Assert.Contains(Path.Combine(sDir, "inv3002.pdf") & ",", lines(1))
+    End Sub
+
+    <Fact>
+    Public Sub ProjectDocumentsListJournalEntriesAndMailTheirFiles()
+        Dim sOut As String = Run(sDir, "menu ProjectRep" & vbLf & "click ProjectRep Perform" & vbLf & "show ProjectRep" & vbLf &
+                                 "click ProjectRep Print" & vbLf & "wait 1500" & vbLf & "click ProjectRep Email" & vbLf)
+        Dim lst = Rows(sOut, "ProjectRep")
+        Assert.Single(lst)
+        Assert.StartsWith("   0 | " & Path.Combine(sDir, "jdt1.pdf") & " |", lst(0))
+        Assert.Contains("QuickPDF not licensed", sOut)
+        Dim sMail As String = File.ReadAllText(Directory.GetFiles(Path.Combine(sDir, "outbox")).Single())
+        Assert.Contains("Attachment: " & Path.Combine(sDir, "jdt1.pdf"), sMail)
+    End Sub
+
+    <Fact>
+    Public Sub CustomerCollectionListsAllDocumentsOfTheChosenClient()
+        Dim sOut As String = Run(sDir, "menu DocCol" & vbLf & "cfl DocCol Button C30000" & vbLf & "click DocCol Perform" & vbLf & "show DocCol" & vbLf &
+                                 "click DocCol Print" & vbLf & "wait 1500" & vbLf)
+        Dim lst = Rows(sOut, "DocCol")
+        Assert.Equal(2, lst.Count)
+        Assert.Contains(lst, Function(l) l.Contains("inv3002.pdf"))
+        Assert.Contains(lst, Function(l) l.Contains("rdr1002.pdf"))
+        Assert.Contains("QuickPDF not licensed", sOut)
+    End Sub
+End Class
