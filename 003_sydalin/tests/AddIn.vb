@@ -11,8 +11,8 @@ Public Module AddIn
     Public Const Server As String = "127.0.0.1:30015"
     Private sIni As String
 
-    Public Function ConnectionString() As String
-        Return "db=" & Company & ";user=manager;lang=ln_English;odbc=DRIVER={HDBODBC};SERVERNODE=" & Server & ";UID=SYSTEM;PWD=hana;DATABASE=" & Company
+    Public Function ConnectionString(Optional ByVal sLang As String = "ln_English") As String
+        Return "db=" & Company & ";user=manager;lang=" & sLang & ";odbc=DRIVER={HDBODBC};SERVERNODE=" & Server & ";UID=SYSTEM;PWD=hana;DATABASE=" & Company
     End Function
 
     ' The DB dialog's answers on the first start (HANA, both databases on the stand-in).
@@ -43,9 +43,9 @@ Public Module AddIn
     End Function
 
     ' Starts the add-on in sDir, feeds it the script and returns what the client printed.
-    Public Function Run(ByVal sDir As String, ByVal sScript As String) As String
+    Public Function Run(ByVal sDir As String, ByVal sScript As String, Optional ByVal sLang As String = "ln_English") As String
         StartHana()
-        Dim psi As New ProcessStartInfo("mono", "sydalin.exe """ & ConnectionString() & """")
+        Dim psi As New ProcessStartInfo("mono", "sydalin.exe """ & ConnectionString(sLang) & """")
         psi.WorkingDirectory = sDir
         psi.UseShellExecute = False
         psi.RedirectStandardInput = True

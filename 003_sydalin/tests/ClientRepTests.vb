@@ -111,10 +111,11 @@ Public Class ClientRepTests
         Assert.Contains("Attachment: " & Path.Combine(sDir, "jdt1.pdf"), sMail)
     End Sub
 
+    ' The collection's outer query names its columns in Hebrew, as the Hebrew client's captions are.
     <Fact>
     Public Sub CustomerCollectionListsAllDocumentsOfTheChosenClient()
         Dim sOut As String = Run(sDir, "menu DocCol" & vbLf & "cfl DocCol Button C30000" & vbLf & "click DocCol Perform" & vbLf & "show DocCol" & vbLf &
-                                 "click DocCol Print" & vbLf & "wait 1500" & vbLf)
+                                 "click DocCol Print" & vbLf & "wait 1500" & vbLf, "ln_Hebrew")
         Dim lst = Rows(sOut, "DocCol")
         Assert.Equal(2, lst.Count)
         Assert.Contains(lst, Function(l) l.Contains("inv3002.pdf"))
