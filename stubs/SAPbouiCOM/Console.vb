@@ -23,7 +23,8 @@
 '   activate FORM                 bring a form to the front (et_FORM_ACTIVATE)
 '   data FORM load|add|update     the form's record is loaded, added or updated (FormDataEvent)
 '   close FORM                    close a form (et_FORM_CLOSE, then et_FORM_UNLOAD)
-'   show [FORM]                   print a form (default: the active one): items, values, grid rows
+'   show [FORM]                   print a form (default: the active one): items, values, grid rows,
+'                                 its form menu (checked entries [x])
 '   forms                         list the open forms
 '   menus [UID]                   print the menu tree (under UID): ids and captions
 '   trace on|off                  print every event delivered to the add-on
@@ -363,7 +364,7 @@ Friend Module Host
             ElseIf TypeOf s Is StaticText Then
                 d = "static """ & CType(s, StaticText).Caption & """"
             ElseIf TypeOf s Is Button Then
-                d = "button """ & CType(s, Button).Caption & """"
+                d = "button """ & CType(s, Button).Caption & """" & If(CType(s, Button).Image = "", "", " image=" & IO.Path.GetFileName(CType(s, Button).Image.Replace("\", "/")))
             ElseIf TypeOf s Is CheckBox Then
                 d = "check " & If(CType(s, CheckBox).Checked, "[x]", "[ ]") & " """ & CType(s, CheckBox).Caption & """"
             ElseIf TypeOf s Is OptionBtn Then
@@ -381,11 +382,12 @@ Friend Module Host
             Console.WriteLine("  {0}: {1}{2}{3}", it.UniqueID, d, If(it.Visible, "", " (hidden)"), If(it.Enabled, "", " (disabled)"))
             If TypeOf s Is Grid AndAlso CType(s, Grid).DataTable IsNot Nothing Then ShowGrid(s)
         Next
+        If f.Menu.List.Count > 0 Then Console.WriteLine("  form menu:") : ShowMenus(f.Menu, "    ")
     End Sub
 
     Private Sub ShowMenus(ms As Menus, indent As String)
         For Each m In ms.List
-            Console.WriteLine("{0}{1} ""{2}""{3}{4}", indent, m.UID, m.Caption, If(m.Type = BoMenuType.mt_POPUP, " >", ""), If(m.Enabled, "", " (disabled)"))
+            Console.WriteLine("{0}{1} ""{2}""{3}{4}{5}", indent, m.UID, m.Caption, If(m.Type = BoMenuType.mt_POPUP, " >", ""), If(m.Enabled, "", " (disabled)"), If(m.Checked, " [x]", ""))
             ShowMenus(m.SubMenus, indent & "  ")
         Next
     End Sub

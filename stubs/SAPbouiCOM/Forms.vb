@@ -1,7 +1,8 @@
 ' Stand-in for the SAP Business One UI API (SAPbouiCOM): forms, items and the controls behind
 ' Item.Specific (edit, static, button, check box, option button, combo box, grid, matrix), in memory.
 ' Forms of the client itself (opened from the console or by a menu of the client) are "host" forms:
-' their item lists belong to the client, so an item asked for the first time is made as an edit.
+' their item lists belong to the client, so an item of the client (its UID a number, as the client's
+' own items are) asked for the first time is made as an edit; other UIDs are the add-on's own items.
 
 Imports System.Collections
 Imports System.Collections.Generic
@@ -182,7 +183,7 @@ Public Class Items
 
     Friend Function Find(uid As String) As Item
         Dim it = List.Find(Function(x) x.UniqueID = uid)
-        If it Is Nothing AndAlso form.IsHost Then it = Add(uid, BoFormItemTypes.it_EDIT)
+        If it Is Nothing AndAlso form.IsHost AndAlso IsHostId(uid) Then it = Add(uid, BoFormItemTypes.it_EDIT)
         Return it
     End Function
 

@@ -18,9 +18,21 @@ MAPS = [
 MAPS = [(re.compile(p, re.I), r) for p, r in MAPS]
 
 
+# HANA folds unquoted identifiers to upper case, so the columns of a table it creates are named in
+# upper case (a reader's GetName gives "PATHTOXML"); MariaDB keeps them as written.
+CREATE_TABLE = re.compile(r'^(\s*CREATE\s+(?:COLUMN\s+)?TABLE\s+[^(]*\()(.*)$', re.I | re.S)
+WORD = re.compile(r'"[^"]*"|\'[^\']*\'|[A-Za-z_][A-Za-z0-9_]*')
+# HANA's SELECT TOP n (one statement): MariaDB's LIMIT n at its end
+TOP = re.compile(r'^(\s*SELECT\s+)TOP\s+(\d+)\s+(.*?)\s*;?\s*$', re.I | re.S)
+
+
 def map_sql(sql):
     for p, r in MAPS:
         sql = p.sub(r, sql)
+    m = CREATE_TABLE.match(sql)
+    if m:
+        sql = m.group(1) + WORD.sub(lambda w: w.group(0) if w.group(0)[0] in '"\'' else w.group(0).upper(), m.group(2))
+    sql = TOP.sub(r'\1\3 LIMIT \2', sql)
     return sql
 
 
