@@ -137,6 +137,7 @@ Partial Public Class SBOHandler
             oFilter.AddEx("ClientRep")
             oFilter.AddEx("ProjectRep")
             oFilter.AddEx("DocCol")
+            oFilter.AddEx("inputbox")
         End If
     End Sub
 
