@@ -223,13 +223,13 @@ Partial Friend Class DocsForm
                     End If
 
                     If sSortBy = "" Then
-                        sSQL &= " ORDER BY 'Date' DESC,'Time' DESC"
+                        sSQL &= " ORDER BY Date DESC, Time DESC"
                     Else
                         If bOrderDesc = True Then
-                            sSQL &= " ORDER BY '" & sSortBy.Replace("'", "''") & "' DESC"
+                            sSQL &= " ORDER BY " & sSortBy & " DESC"
                             bOrderDesc = False
                         Else
-                            sSQL &= " ORDER BY '" & sSortBy.Replace("'", "''") & "'"
+                            sSQL &= " ORDER BY " & sSortBy
                             bOrderDesc = True
                         End If
                     End If
