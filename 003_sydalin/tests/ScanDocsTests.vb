@@ -150,4 +150,14 @@ Public Class ScanDocsTests
             End Try
         End Using
     End Sub
+    <Fact>
+    Public Sub DeleteRowsAndFilesRemovesTheRowAndTheFile()
+        Dim sPdf As String = Scans()
+        Settings("AllowDeleteFiles = 'Y'")
+        Dim sOut As String = Run(sDir, Invoice & "menu mnuDocs_F_1" & vbLf & "click ScanDocs doc_grid[Path,0]" & vbLf & "answer 2" & vbLf & "click ScanDocs delete" & vbLf & "show ScanDocs" & vbLf)
+        Settings("AllowDeleteFiles = '0'")
+        Assert.Contains("doc_grid: grid 0 rows", sOut)
+        Assert.False(File.Exists(sPdf))
+        Assert.Empty(Query("SELECT Code FROM """ & Syletor & """.""SCANDOCS_SBODEMO"" WHERE DocNumber = '3001'"))
+    End Sub
 End Class
