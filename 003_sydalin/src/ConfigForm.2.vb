@@ -325,9 +325,8 @@ Partial Public Class ConfigForm
             oItem.Top = iTf + 8 * iTm + 160 + 110
             oItem.Height = 20
             oStatic = oItem.Specific
-            ' A missing or unloadable dll throws here and jumps to the Catch, so the grid columns,
-            ' the lock state and the password box below are never set up on that form.
-            Dim dll As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom("sydalin.dll")
+            ' The add-on's own assembly is the program itself (sydalin.exe), as in the full path above.
+            Dim dll As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(System.Windows.Forms.Application.ExecutablePath)
             Dim llver As Version = dll.GetName().Version
             oStatic.Caption = "Current dll Version : " + llver.ToString
 

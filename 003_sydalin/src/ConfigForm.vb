@@ -35,7 +35,7 @@ Partial Public Class ConfigForm
         bSQL = SQL
         sDBName = DBName
         ' The company database name is appended so each company gets its own name.
-        sTableName = "FenraviaSet_" & oAppSBO.Company.DatabaseName.ToString
+        sTableName = "SmadSet_" & oAppSBO.Company.DatabaseName.ToString
 
         ' Runs last, so every field it may use is assigned above; its failures go to the status
         ' bar and log and are not raised to the caller.
@@ -60,7 +60,7 @@ errHandler:
     Private Sub ResizeForm()
         Try
             ' Looks the form up again by its unique ID so the layout applies to the open instance.
-            oForm = oAppSBO.Forms.Item("FenraviaSet")
+            oForm = oAppSBO.Forms.Item("SmadSet")
             Dim top As Long
             Dim height As Long
             ' Header rows start at 15 and step 29 px: 15, 44, 73.

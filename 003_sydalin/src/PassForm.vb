@@ -148,7 +148,7 @@ Public Class PassForm
         End If
         ' Masking happens before the platform acts. The character goes to the buffer, an asterisk
         ' goes to the field, and BubbleEvent = False stops the real character from appearing.
-        If pVal.EventType = SAPbouiCOM.BoEventTypes.et_CHARACTER_PRESSED And (pVal.ItemUID = "old" Or pVal.ItemUID = "new1" Or pVal.ItemUID = "new2") Then
+        If pVal.EventType = SAPbouiCOM.BoEventTypes.et_KEY_DOWN And (pVal.ItemUID = "old" Or pVal.ItemUID = "new1" Or pVal.ItemUID = "new2") Then
             If pVal.Before_Action Then
                 Select Case pVal.CharPressed
                     ' Tab passes through so focus can move between fields.
