@@ -18,9 +18,17 @@ MAPS = [
 MAPS = [(re.compile(p, re.I), r) for p, r in MAPS]
 
 
+# HANA folds unquoted names to upper case: a new table's unquoted column names are stored, and
+# come back in result sets (SELECT *), in upper case
+CREATE_TABLE = re.compile(r'^\s*CREATE\s+TABLE\b', re.I)
+COLUMN_NAME = re.compile(r'([(,]\s*)([A-Za-z_]\w*)(?=\s+[A-Za-z])')
+
+
 def map_sql(sql):
     for p, r in MAPS:
         sql = p.sub(r, sql)
+    if CREATE_TABLE.match(sql):
+        sql = COLUMN_NAME.sub(lambda m: m.group(1) + m.group(2).upper(), sql)
     return sql
 
 
