@@ -1,15 +1,25 @@
 #!/bin/bash
 # Stands in for: starting the SAP HANA server. Starts MariaDB (data in $HANA_DATA, default
 # /tmp/hana-stand-in, made on the first run; it listens on its socket only) with HANA-like options
-# (server.cnf), creates the SYS views and the SYSTEM user (sys.sql), the SAP demo company (company.sql), and starts proxy.py on
-# 127.0.0.1:3306. Does nothing that is already done. ODBC programs need ODBCSYSINI=<this folder>
-# to find the HDBODBC / HDBODBC32 drivers (odbcinst.ini).
+# (server.cnf), builds the ODBC driver (hdbodbc.c), creates the SYS views and the SYSTEM user
+# (sys.sql), the SAP demo company (company.sql), and starts proxy.py on 127.0.0.1:3306. Does
+# nothing that is already done. ODBC programs need ODBCSYSINI=<this folder> to find the HDBODBC /
+# HDBODBC32 drivers (odbcinst.ini).
 set -e
 HERE=$(cd "$(dirname "$0")" && pwd)
 D=${HANA_DATA:-/tmp/hana-stand-in}
 SOCK=$D/mysqld.sock
 mkdir -p "$D"
 exec 9>"$D/start.lock"; flock 9   # one start at a time (test runs may overlap)
+# The ODBC driver that odbcinst.ini names: MariaDB's, repaired by hdbodbc.c (read why there);
+# built at a fixed path, since odbcinst.ini needs one whatever folder the repo is in.
+SO=/tmp/hdbodbc/libhdbodbc.so ODBCLIB=/usr/lib/x86_64-linux-gnu/odbc
+if [ ! -f "$SO" ] || [ "$HERE/hdbodbc.c" -nt "$SO" ]; then
+  mkdir -p "${SO%/*}"
+  gcc -O2 -fPIC -shared -o "$SO.$$" "$HERE/hdbodbc.c" -Wl,--no-as-needed -L"$ODBCLIB" \
+    -l:libmaodbc.so -Wl,-rpath,"$ODBCLIB" -l:libmariadb.so.3
+  mv -f "$SO.$$" "$SO"
+fi
 OPTS=(--defaults-file="$HERE/server.cnf" --datadir="$D/db" --user="$(id -un)")
 if [ ! -d "$D/db/mysql" ]; then
   mariadb-install-db "${OPTS[@]}" --skip-test-db --auth-root-authentication-method=socket \
