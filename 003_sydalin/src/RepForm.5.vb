@@ -413,8 +413,8 @@ Partial Friend Class RepForm
                             End If
 
                             oItem = oForm.Items.Item("cmbStatus")
-                            Dim sStatus As String = ""
-                            ' Status rules: a disabled combo leaves sStatus as "", no selection
+                            Dim sStatus As String = "0"
+                            ' Status rules: a disabled combo leaves sStatus as "0" (All), no selection
                             ' gives "0", "1" becomes "O" and "2" becomes "C". Any other
                             ' description, such as those from FillStatusCombo, passes through
                             ' unchanged. Only OSCL, OCLG and the ship-code group receive this

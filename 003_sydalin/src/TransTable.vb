@@ -484,13 +484,16 @@ Public Class TransTable
     End Function
 
     ''' <summary>
-    ''' Reverse lookup from a label in the current UI language to its key. It reads the table, not
-    ''' the in-memory list.
+    ''' Reverse lookup from a label in the current UI language to its key: first in the in-memory
+    ''' list, where every label given so far is kept, then in the table.
     ''' </summary>
     Public Function GetWord(ByVal sWord As String) As String
         Dim B1Lang As String = LangField
         Dim strSQL As String = ""
         Dim str As String = ""
+        For Each oPair As KeyValuePair(Of String, String) In dictionary
+            If oPair.Value = sWord Then Return oPair.Key
+        Next
         ' Open connection.
         If m_bSQL Then
             Dim connection As SqlClient.SqlConnection = Nothing
@@ -580,10 +583,10 @@ Public Class TransTable
     Public Sub AddWord(ByVal sWord As String, ByVal sWordId As String, Optional ByVal sLang As String = "")
 
         Try
-            ' Keys are lowercased both when added and when looked up. Adding a key that already
-            ' exists throws and is swallowed, so the first text stored for a key is kept and later
-            ' ones are dropped.
-            dictionary.Add(LCase(sWordId), sWord)
+            ' Keys are compared without case and kept as first given, for GetWord. Adding a key
+            ' that already exists throws and is swallowed, so the first text stored for a key is
+            ' kept and later ones are dropped.
+            dictionary.Add(sWordId, sWord)
         Catch ex As Exception
 
         End Try
@@ -591,10 +594,10 @@ Public Class TransTable
     End Sub
 
     ''' <summary>
-    ''' Maps the lowercased text ID to its label. Field initializers run before the constructor
+    ''' Maps the text ID, in any case, to its label. Field initializers run before the constructor
     ''' body, so this is ready when LoadData runs.
     ''' </summary>
-    Private dictionary As New Dictionary(Of String, String)
+    Private dictionary As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private Function SelectValue(ByVal sWordId As String) As String
         Try
             ' A missing key throws here and becomes an empty string, with one log entry per miss.
