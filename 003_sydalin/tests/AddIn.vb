@@ -1,5 +1,10 @@
 Imports System.Diagnostics
 
+' All test classes share one Syletor schema: the settings rows and the SCANDOCS table. Run them one
+' after another. In parallel, the first starts of a fresh schema each insert a "default" settings
+' row, and the add-on's HANA settings load stops at the second one.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' Runs the add-on as the SAP client starts it: bin/ copied to a fresh folder, the connection string
 ' on the command line, the user's actions (the SAP client stand-in's console) on standard input, and
 ' the company database on the HANA stand-in (stubs/hana/start.sh, started here if it is down).

@@ -1,11 +1,16 @@
 Imports System.Diagnostics
 
 ' Scanned Documents and the add-on's buttons on a business document (an A/R invoice, form type 133),
-' run from the SAP client console. Tests of one class run one after another: they share the
-' settings row of the user "manager" in the Syletor schema.
+' run from the SAP client console. They share the settings row of the user "manager" in the
+' Syletor schema. The add-on creates that row when the user first opens a document: done once here,
+' so that the tests' settings have a row to change on a fresh schema too.
 Public Class ScanDocsTests
     Private Const Invoice As String = "open 133 """" 8=3001 10=20/03/2024 @DocEntry=1" & vbLf
     Private ReadOnly sDir As String = NewFolder()
+
+    Shared Sub New()
+        Run(NewFolder(), Invoice)
+    End Sub
 
     Private Shared Sub Settings(ByVal sSet As String)
         Query("UPDATE """ & Syletor & """.""SMADSET_SBODEMO"" SET " & sSet & " WHERE UserName = 'manager'")
@@ -80,9 +85,10 @@ Public Class ScanDocsTests
         Settings("FormsHideButtons = ''")
     End Sub
 
-    <Fact(Skip:="needs the HANA stand-in's proxy with the SELECT TOP n mapping (stubs/hana/proxy.py of this branch) running")>
+    <Fact>
     Public Sub IndicatorShowsWhetherTheDocumentHasFiles()
         Scans()
+        Settings("AllowCheckExist = 'Y'")
         Dim sOut As String = Run(sDir, Invoice & "show F_1" & vbLf & "open 133 """" 8=9999 10=01/01/2024" & vbLf & "show F_2" & vbLf)
         Assert.Contains("ind_btn: button """" image=exist.bmp", sOut)
         Assert.Contains("ind_btn: button """" image=notexist.bmp", sOut)
