@@ -1,9 +1,5 @@
 Imports System.Diagnostics
 
-' The test classes share the Syletor schema's tables (each empties and fills SCANDOCS), so they run
-' one after another.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ' Documents Report (DocsRep: the documents that have no scanned file) and Signs Report (SignsRep),
 ' on the demo company's documents with scanned files of our own.
 Public Class DocsRepTests

@@ -1,10 +1,6 @@
 Imports System.Diagnostics
 Imports System.Text.RegularExpressions
 
-' The test classes share one Syletor schema, and saving the settings form writes every user's row
-' back: classes run one after another, so that no class changes settings under another's run.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ' The settings form (menu ConfTab, form SmadSet) and Test Queries (menu TestQuery), as a user runs
 ' them in the SAP client's console.
 Public Class SettingsTests
