@@ -533,12 +533,7 @@ Public Class ChooseFromListCollection
     End Function
     Default Public ReadOnly Property Item(Index As Object) As ChooseFromList
         Get
-            If TypeOf Index Is String Then
-                Dim c = List.Find(Function(x) x.UID = CStr(Index))
-                If c Is Nothing Then Throw New ArgumentException("Choose from list not found: " & CStr(Index))
-                Return c
-            End If
-            Return List(CInt(Index))
+            Return ByKey(List, Index, Function(x) x.UID, "Choose from list not found: ")
         End Get
     End Property
 End Class

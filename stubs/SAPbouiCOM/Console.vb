@@ -41,6 +41,16 @@ Friend Module Host
     Private ui As System.Windows.Forms.Control
     Private formCount As Integer
 
+    ' A collection's default member: by its key (a String) or by its 0-based position.
+    Friend Function ByKey(Of T As Class)(list As List(Of T), index As Object, key As Func(Of T, String), what As String) As T
+        If TypeOf index Is String Then
+            Dim x = list.Find(Function(o) key(o) = CStr(index))
+            If x Is Nothing Then Throw New ArgumentException(what & CStr(index))
+            Return x
+        End If
+        Return list(CInt(index))
+    End Function
+
     Friend Function IsHostId(id As String) As Boolean
         Return id <> "" AndAlso Regex.IsMatch(id, "^-?[0-9]+$")
     End Function

@@ -96,12 +96,7 @@ Public Class DataTables
     End Function
     Default Public ReadOnly Property Item(Index As Object) As DataTable
         Get
-            If TypeOf Index Is String Then
-                Dim t = List.Find(Function(x) x.UID = CStr(Index))
-                If t Is Nothing Then Throw New ArgumentException("Data table not found: " & CStr(Index))
-                Return t
-            End If
-            Return List(CInt(Index))
+            Return ByKey(List, Index, Function(x) x.UID, "Data table not found: ")
         End Get
     End Property
     Public ReadOnly Property Count As Integer

@@ -513,12 +513,7 @@ Public Class Columns
     Friend ReadOnly List As New List(Of Column)
     Default Public ReadOnly Property Item(Index As Object) As Column
         Get
-            If TypeOf Index Is String Then
-                Dim c = List.Find(Function(x) x.UID = CStr(Index))
-                If c Is Nothing Then Throw New ArgumentException("Column not found: " & CStr(Index))
-                Return c
-            End If
-            Return List(CInt(Index))
+            Return ByKey(List, Index, Function(x) x.UID, "Column not found: ")
         End Get
     End Property
 End Class
@@ -665,12 +660,7 @@ Public Class GridColumns
     Default Public ReadOnly Property Item(Index As Object) As GridColumn
         Get
             grid.Sync()
-            If TypeOf Index Is String Then
-                Dim c = List.Find(Function(x) x.UniqueID = CStr(Index))
-                If c Is Nothing Then Throw New ArgumentException("Grid column not found: " & CStr(Index))
-                Return c
-            End If
-            Return List(CInt(Index))
+            Return ByKey(List, Index, Function(x) x.UniqueID, "Grid column not found: ")
         End Get
     End Property
     Public ReadOnly Property Count As Integer
