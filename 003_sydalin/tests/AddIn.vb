@@ -73,12 +73,16 @@ Public Module AddIn
         End Using
     End Sub
 
-    ' Runs one statement on the HANA stand-in and returns the first column of each row.
-    Public Function Query(ByVal sSQL As String) As List(Of String)
+    ' Runs one statement on the HANA stand-in, the values bound to its "?" in order, and returns the
+    ' first column of each row.
+    Public Function Query(ByVal sSQL As String, ByVal ParamArray values() As Object) As List(Of String)
         Dim lst As New List(Of String)
         Using con As New System.Data.Odbc.OdbcConnection("DRIVER={HDBODBC};SERVERNODE=" & Server & ";UID=SYSTEM;PWD=hana")
             con.Open()
             Using cmd As New System.Data.Odbc.OdbcCommand(sSQL, con)
+                For Each v In values
+                    cmd.Parameters.AddWithValue("?", v)
+                Next
                 Using rd = cmd.ExecuteReader()
                     While rd.Read()
                         lst.Add(If(rd.IsDBNull(0), "", rd.GetValue(0).ToString()))

@@ -115,7 +115,10 @@ Public Class ScanDocsTests
         Scans()
         Dim sNew As String = Path.Combine(sDir, "contract.pdf")
         File.WriteAllBytes(sNew, SmallPdf())
-        Settings("AllowFolderLink = '0'")
+        Dim sShare As String = Path.Combine(sDir, "share")
+        Directory.CreateDirectory(sShare)
+        Settings("AllowFolderLink = '0', ToShare = 'Y'")
+        Query("UPDATE " & Syletor & ".SMADSET_" & Company & " SET ShrFldr = ? WHERE UserName = 'default'", sShare)
         Dim answer = Threading.Tasks.Task.Run(Sub()
                                                   Dim p = Process.Start(New ProcessStartInfo("bash", "-c ""W=$(timeout 60 xdotool search --sync --onlyvisible --name 'Add Document' | head -1); sleep 1; xdotool type --window $W '" & sNew & "'; xdotool key --window $W Return""") With {.UseShellExecute = False, .RedirectStandardError = True})
                                                   p.StandardError.ReadToEnd()
@@ -124,8 +127,11 @@ Public Class ScanDocsTests
         Dim sOut As String = Run(sDir, Invoice & "menu mnuDocs_F_1" & vbLf & "click ScanDocs add" & vbLf & "type inputbox desc Contract" & vbLf &
                                  "type inputbox rems ""first page""" & vbLf & "click inputbox adddesc" & vbLf & "show ScanDocs" & vbLf)
         answer.Wait()
-        Assert.Contains("contract.pdf | חשבוניות מס | first page | Contract", sOut)
-        Assert.Equal("Contract", Query("SELECT Description FROM """ & Syletor & """.""SCANDOCS_SBODEMO"" WHERE Path = '" & sNew & "'")(0))
+        Settings("ToShare = '0'")
+        ' copied to the share folder, under the path the add-on writes (with its "\")
+        Assert.Contains(sShare & "\contract.pdf | חשבוניות מס | first page | Contract", sOut)
+        Assert.True(File.Exists(Path.Combine(sShare, "contract.pdf")))
+        Assert.Equal("Contract", Query("SELECT Description FROM """ & Syletor & """.""SCANDOCS_SBODEMO"" WHERE Path = ?", sShare & "\contract.pdf")(0))
     End Sub
 
     <Fact>

@@ -92,6 +92,17 @@ Public Class SettingsTests
         Assert.Equal("/in/xml", DefaultRow("PathToXML"))
     End Sub
 
+    ' Scanned files linked to a card (C30000) and an item (S001) by code are linked by DocEntry after.
+    <Fact>
+    Public Sub UpdateLinksReplacesCardAndItemCodesWithTheirDocEntry()
+        Dim sDir As String = Folder()
+        Dim sScans As String = Syletor & ".SCANDOCS_" & Company
+        Query("DELETE FROM " & sScans & " WHERE DocTable IN ('OCRD', 'OITM')")
+        Query("INSERT INTO " & sScans & " (DocNumber, DocTable, Path, Signs) VALUES (?, 'OCRD', 'c.pdf', 0), (?, 'OITM', 'i.pdf', 0)", "C30000", "S001")
+        Assert.Contains("Items and Client Cards updated successfully", Run(sDir, "menu ConfTab" & vbLf & "click SmadSet upid" & vbLf))
+        Assert.Equal({"2", "3"}, Query("SELECT DocNumber FROM " & sScans & " WHERE DocTable IN ('OCRD', 'OITM') ORDER BY DocTable"))
+    End Sub
+
     <Fact>
     Public Sub DBParametersOpensTheDBDialogWithTheSettings()
         Dim sOut As String = Run(Folder(), "menu ConfTab" & vbLf & "click SmadSet db" & vbLf & "show dbinp" & vbLf)

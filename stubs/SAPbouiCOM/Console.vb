@@ -7,7 +7,8 @@
 '
 '   menu UID                      choose a menu (MenuEvent before/after; a client menu opens its form)
 '   menuform UID FORMTYPE         declare the form type that client menu UID opens
-'   click FORM ITEM               click (et_CLICK; buttons, check boxes, option buttons: et_ITEM_PRESSED)
+'   click FORM ITEM               click (et_CLICK; buttons, check boxes, option buttons: et_ITEM_PRESSED;
+'                                 button "2" then closes the form, unless the add-on cancelled)
 '   dblclick FORM ITEM            double click (et_DOUBLE_CLICK)
 '   link FORM ITEM                press a link arrow (et_MATRIX_LINK_PRESSED)
 '   type FORM ITEM TEXT           replace the text: keys each character (et_KEY_DOWN,
@@ -238,7 +239,9 @@ Friend Module Host
                 press = Sub() dt.SetValue(col, row, If(CStr(dt.GetValue(col, row)) = "Y", "N", "Y"))
             End If
         End If
-        If press IsNot Nothing Then Pair(f, BoEventTypes.et_ITEM_PRESSED, it.UniqueID, col, row, press)
+        If press Is Nothing OrElse Not Pair(f, BoEventTypes.et_ITEM_PRESSED, it.UniqueID, col, row, press) Then Return
+        ' The client closes a form when its item "2" (Cancel) was pressed and not cancelled.
+        If it.UniqueID = "2" AndAlso TypeOf spec Is Button Then f.Close()
     End Sub
 
     Private Function KeyCode(k As String) As Integer

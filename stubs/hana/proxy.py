@@ -24,6 +24,23 @@ CREATE_TABLE = re.compile(r'^(\s*CREATE\s+(?:COLUMN\s+)?TABLE\s+[^(]*\()(.*)$', 
 WORD = re.compile(r'"[^"]*"|\'[^\']*\'|[A-Za-z_][A-Za-z0-9_]*')
 # HANA's SELECT TOP n (one statement): MariaDB's LIMIT n at its end
 TOP = re.compile(r'^(\s*SELECT\s+)TOP\s+(\d+)\s+(.*?)\s*;?\s*$', re.I | re.S)
+# HANA's UPDATE t SET ... FROM a, b WHERE ...: MariaDB's UPDATE a, b SET ... WHERE ... (t joins the
+# list unless it is in it). Matched on a copy with strings and parentheses blanked out.
+UPDATE_FROM = re.compile(r'^(\s*UPDATE\s+)(\S+)\s+(SET\s.*?)\s+FROM\s+(.*?)(\s+WHERE\s.*)?$', re.I | re.S)
+NESTED = re.compile(r"'[^']*'|\([^()]*\)")
+
+
+def update_from(sql):
+    blank, n = sql, 1
+    while n:
+        blank, n = NESTED.subn(lambda w: '_' * len(w.group(0)), blank)
+    m = UPDATE_FROM.match(blank)
+    if not m:
+        return sql
+    part = lambda i: sql[m.start(i):m.end(i)] if m.start(i) >= 0 else ''
+    names = [n.strip().replace('"', '').upper() for n in part(4).split(',')]
+    tables = part(4) if part(2).replace('"', '').upper() in names else part(2) + ', ' + part(4)
+    return part(1) + tables + ' ' + part(3) + part(5)
 
 
 def map_sql(sql):
@@ -33,6 +50,7 @@ def map_sql(sql):
     if m:
         sql = m.group(1) + WORD.sub(lambda w: w.group(0) if w.group(0)[0] in '"\'' else w.group(0).upper(), m.group(2))
     sql = TOP.sub(r'\1\3 LIMIT \2', sql)
+    sql = update_from(sql)
     return sql
 
 

@@ -13,7 +13,7 @@ mkdir -p "$D"
 exec 9>"$D/start.lock"; flock 9   # one start at a time (test runs may overlap)
 # The ODBC driver that odbcinst.ini names: MariaDB's, repaired by hdbodbc.c (read why there);
 # built at a fixed path, since odbcinst.ini needs one whatever folder the repo is in.
-SO=/tmp/hdbodbc/libhdbodbc.so ODBCLIB=/usr/lib/x86_64-linux-gnu/odbc
+SO=/tmp/hdbodbc/libhdbodbc.so ODBCLIB=/usr/lib/$(gcc -print-multiarch)/odbc
 if [ ! -f "$SO" ] || [ "$HERE/hdbodbc.c" -nt "$SO" ]; then
   mkdir -p "${SO%/*}"
   gcc -O2 -fPIC -shared -o "$SO.$$" "$HERE/hdbodbc.c" -Wl,--no-as-needed -L"$ODBCLIB" \
