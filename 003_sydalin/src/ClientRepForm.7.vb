@@ -140,7 +140,7 @@ Partial Friend Class ClientRepForm
             sCon = sCon & " UNION ALL "
 
             stboName = "ORDR"
-            sFrom = oSAPDbName & "." & stboName
+            sFrom = oSAPDbName & "." & stboName & " as sap "
 
             If sAddStr <> "" Then
                 sFrom = "(SELECT * FROM " & oSAPDbName & "." & stboName & "  WHERE " & sAddStr & ") as sap "

@@ -1099,6 +1099,7 @@ Public Class ConfigTable
           oConn.Close()
           Return
         End If
+        Return
         ' ODBC binds the "?" markers by position, not by name. Both dates get today, so the order
         ' of the two date parameters has no effect. VALUES without a column list follows the
         ' table's column order, so this list must change whenever CreateTable's columns change.
@@ -1305,9 +1306,8 @@ Public Class ConfigTable
     End Set
   End Property
   ''' <summary>
-  ''' Makes sure the user has a row, then writes one column straight to the database. m_UsersLists
-  ''' is not updated, so SelectValue keeps returning the old value until BuildLocalArray runs again.
-  ''' A getter that found "" therefore writes its fallback again on every read until then. A failed
+  ''' Makes sure the user has a row, then writes one column straight to the database and sets the
+  ''' same value in m_UsersLists, so SelectValue returns what was written. A failed
   ''' write is only logged and shown on the status bar, and the caller gets no signal.
   ''' </summary>
   Private Sub AddValue(ByVal sField As String, ByVal sUserName As String, ByVal sValue As String)
@@ -1341,6 +1341,8 @@ Public Class ConfigTable
         oreader = ocmd.ExecuteReader(CommandBehavior.CloseConnection)
         oreader.Close()
         SqlConnection.ClearPool(oConn)
+        If Not m_UsersLists.ContainsKey(sUserName) Then m_UsersLists.Add(sUserName, New Dictionary(Of String, String))
+        m_UsersLists(sUserName)(sField) = If(sValue, "")
       Catch ex As Exception
         oAppSBO.SetStatusBarMessage("Error : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
         Globals.LogInfo("Error in sub ConfigTable::AddValue in field " & sField & " : " & ex.Message & vbCrLf & "SQL Query : " & query)
@@ -1369,6 +1371,8 @@ Public Class ConfigTable
         ocmd.Parameters.AddWithValue("@UserName", sUserName)
         oreader = ocmd.ExecuteReader(CommandBehavior.CloseConnection)
         oreader.Close()
+        If Not m_UsersLists.ContainsKey(sUserName) Then m_UsersLists.Add(sUserName, New Dictionary(Of String, String))
+        m_UsersLists(sUserName)(sField.ToUpper) = If(sValue, "")
       Catch ex As Exception
         oAppSBO.SetStatusBarMessage("Error : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
         Globals.LogInfo("Error in sub ConfigTable::AddValue in field " & sField & " : " & ex.Message & vbCrLf & "SQL Query : " & query)

@@ -683,7 +683,7 @@ Error_Handler:
                             If pVal.ColUID = "#" Then
                                 Exit Sub
                             End If
-                            m_sSortBy = "[" & pVal.ColUID & "]"
+                            m_sSortBy = If(bSQL, "[" & pVal.ColUID & "]", """" & pVal.ColUID & """")
                             If m_sOrderBy = "ASC" Then
                                 m_sOrderBy = "DESC"
                             Else

@@ -544,7 +544,7 @@ Partial Class DocsForm
                                 End If
 
                                 oProgressBar.Stop()
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oProgressBar)
+                                KillObject(oProgressBar)
                                 oProgressBar = Nothing
 
                                 Dim upImagePath As String = Application.StartupPath & "\upsign.png"
@@ -575,7 +575,7 @@ Partial Class DocsForm
             ' would remain on the status bar.
             If Not IsNothing(oProgressBar) Then
                 oProgressBar.Stop()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oProgressBar)
+                KillObject(oProgressBar)
                 oProgressBar = Nothing
             End If
 

@@ -33,9 +33,8 @@ Public Class Globals
                 ' CStr on a DateTime uses the current culture's date format, so the prefix format
                 ' depends on the machine settings.
                 msg = CStr(dt) & " " & msg
-                ' The log sits next to the host process executable, named "<exe path>.log", rather
-                ' than next to this assembly.
-                Dim curr_file As String = (Process.GetCurrentProcess.MainModule.FileName())
+                ' The log sits next to the add-on's program, named "<exe path>.log".
+                Dim curr_file As String = (System.Windows.Forms.Application.ExecutablePath)
                 Dim log_file_name As String = curr_file & ".log"
                 If Not File.Exists(log_file_name) Then
                     Using file = New StreamWriter(New FileStream(log_file_name, FileMode.Create, FileAccess.Write))
@@ -109,7 +108,7 @@ Public Class Globals
             Try
                 Dim dt As DateTime = DateTime.Now
                 msg = CStr(dt) & " " & msg
-                Dim curr_file As String = (Process.GetCurrentProcess.MainModule.FileName())
+                Dim curr_file As String = (System.Windows.Forms.Application.ExecutablePath)
                 Dim log_file_name As String = curr_file & ".log"
                 If Not File.Exists(log_file_name) Then
                     Using file = New StreamWriter(New FileStream(log_file_name, FileMode.Create, FileAccess.Write))

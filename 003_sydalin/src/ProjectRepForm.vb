@@ -746,7 +746,7 @@ ERROR_HANDLER:
                                     If sFilePath = "" Then Exit Sub
                                     sLog += " " & sFilePath
                                     System.Diagnostics.Process.Start(sFilePath)
-                                ElseIf pVal.ColUID = oLng("docnum", "Document Number") Then
+                                ElseIf pVal.ColUID = "DocNum" Or pVal.ColUID = oLng("docnum", "Document Number") Then
                                     Dim sDocNo As String
                                     ' Column 4 is DocNum. The number is typed into item "5" of the
                                     ' form opened by menu "1540" in find mode, and item "1" is

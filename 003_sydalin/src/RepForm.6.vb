@@ -69,16 +69,16 @@ Partial Class RepForm
                 End If
             Else
                 If sFromNo = "" And sToNo <> "" Then
-                    ' The HANA branch wraps the column name in double quotes, and quoted
-                    ' identifiers in HANA are case-sensitive. The SQL Server branch uses the bare
-                    ' name.
-                    BuildAddQueryString = """" + sNumName + """" + " < N" & "'" & sToNo & "'"
+                    ' The HANA branch wraps the column name (and a table before it, e.g.
+                    ' "OPCH"."DocNum") in double quotes, and quoted identifiers in HANA are
+                    ' case-sensitive. The SQL Server branch uses the bare name.
+                    BuildAddQueryString = """" + sNumName.Replace(".", """.""") + """" + " < N" & "'" & sToNo & "'"
 
                 ElseIf sToNo = "" And sFromNo <> "" Then
-                    BuildAddQueryString = """" + sNumName + """" + " > N" & "'" & sFromNo & "'"
+                    BuildAddQueryString = """" + sNumName.Replace(".", """.""") + """" + " > N" & "'" & sFromNo & "'"
 
                 ElseIf sToNo <> "" And sFromNo <> "" Then
-                    BuildAddQueryString = """" + sNumName + """" + " BETWEEN N" & "'" & sFromNo & "' AND N'" & sToNo & "'"
+                    BuildAddQueryString = """" + sNumName.Replace(".", """.""") + """" + " BETWEEN N" & "'" & sFromNo & "' AND N'" & sToNo & "'"
 
                 End If
             End If
@@ -94,7 +94,7 @@ Partial Class RepForm
                 ' in.
                 BuildAddQueryString = BuildAddQueryString + " " + sDateName + " BETWEEN N'" & dFromDate.ToString("yyyy-MM-dd") & "' AND N'" & dToDate.ToString("yyyy-MM-dd") & "'"
             Else
-                BuildAddQueryString = BuildAddQueryString + " " + """" + sDateName + """" + " BETWEEN N'" & dFromDate.ToString("yyyy-MM-dd") & "' AND N'" & dToDate.ToString("yyyy-MM-dd") & "'"
+                BuildAddQueryString = BuildAddQueryString + " " + """" + sDateName.Replace(".", """.""") + """" + " BETWEEN N'" & dFromDate.ToString("yyyy-MM-dd") & "' AND N'" & dToDate.ToString("yyyy-MM-dd") & "'"
             End If
         End If
 

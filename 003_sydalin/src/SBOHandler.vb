@@ -138,6 +138,7 @@ Partial Public Class SBOHandler
             oFilter.AddEx("ProjectRep")
             oFilter.AddEx("DocCol")
             oFilter.AddEx("inputbox")
+            oFilter.AddEx("SignsRep")
         End If
     End Sub
 

@@ -462,8 +462,8 @@ Class SignsRepForm
     End Sub
 
     ''' <summary>
-    ''' The add-on's filter delivers clicks, double-clicks, choose-from-list, combo selections and
-    ''' unload for this form. Everything is handled after the client's action.
+    ''' The add-on's filter delivers clicks, item presses, double-clicks, choose-from-list, combo
+    ''' selections and unload for this form. Everything is handled after the client's action.
     ''' </summary>
     Private Sub App_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles oAppSBO.ItemEvent
         If FormUID <> "SignsRep" Or oForm Is Nothing Then Exit Sub
@@ -515,8 +515,6 @@ Class SignsRepForm
                             SelectAll(True)
                         Case "Unsel"
                             SelectAll(False)
-                        Case "doc_grid"
-                            If pVal.ColUID = "Sel" Then UpdateTotal()
                         Case "2"
                             ' The client may already have closed it through its own Cancel.
                             Try
@@ -524,6 +522,10 @@ Class SignsRepForm
                             Catch
                             End Try
                     End Select
+
+                Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
+                    ' A tick in the grid has changed by now (not yet on its click).
+                    If pVal.ItemUID = "doc_grid" AndAlso pVal.ColUID = "Sel" Then UpdateTotal()
 
                 Case SAPbouiCOM.BoEventTypes.et_FORM_UNLOAD
                     ' Show builds the form again next time.

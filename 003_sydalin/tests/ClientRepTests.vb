@@ -42,13 +42,18 @@ Public Class ClientRepTests
     End Sub
 
     <Fact>
-    Public Sub DeliveriesAndOrdersOfAllClientsAreListedTogether()
+    Public Sub DeliveriesAndOrdersOfAllClientsAreListedTogetherWithOrWithoutFiles()
         Dim sOut As String = Run(sDir, "menu ClientRep" & vbLf & "combo ClientRep cmbType 0" & vbLf & "click ClientRep cmbType" & vbLf &
-                                 "click ClientRep Check2" & vbLf & "click ClientRep Perform" & vbLf & "show ClientRep" & vbLf)
-        Dim lst = Rows(sOut, "ClientRep")
+                                 "click ClientRep Check2" & vbLf & "click ClientRep Perform" & vbLf & "show ClientRep" & vbLf &
+                                 "click ClientRep Check3" & vbLf & "click ClientRep Perform" & vbLf & "show ClientRep" & vbLf)
+        Dim lst = Rows(sOut.Substring(0, sOut.IndexOf("> click ClientRep Check3")), "ClientRep")
         Assert.Equal(2, lst.Count)
         Assert.Contains("dln2001.pdf", lst(0)) : Assert.Contains("C20000", lst(0))
         Assert.Contains("rdr1002.pdf", lst(1)) : Assert.Contains("C30000", lst(1))
+        ' with the documents that have no file: order 1001 and delivery 2002
+        lst = Rows(sOut, "ClientRep")
+        Assert.Equal(4, lst.Count)
+        Assert.Matches("^   0 \| 1 \|  \| [^|]+\|  \|  \| 1001 \|", lst(0))
     End Sub
 
     <Fact>
@@ -113,13 +118,17 @@ Public Class ClientRepTests
 
     ' The collection's outer query names its columns in Hebrew, as the Hebrew client's captions are.
     <Fact>
-    Public Sub CustomerCollectionListsAllDocumentsOfTheChosenClient()
+    Public Sub CustomerCollectionListsAllDocumentsOfTheChosenClientAndSortsThem()
         Dim sOut As String = Run(sDir, "menu DocCol" & vbLf & "cfl DocCol Button C30000" & vbLf & "click DocCol Perform" & vbLf & "show DocCol" & vbLf &
-                                 "click DocCol Print" & vbLf & "wait 1500" & vbLf, "ln_Hebrew")
-        Dim lst = Rows(sOut, "DocCol")
+                                 "click DocCol Print" & vbLf & "wait 1500" & vbLf & "dblclick DocCol doc_grid[מספר,-1]" & vbLf &
+                                 "click DocCol Perform" & vbLf & "show DocCol" & vbLf, "ln_Hebrew")
+        Dim lst = Rows(sOut.Substring(0, sOut.IndexOf("> dblclick")), "DocCol")
         Assert.Equal(2, lst.Count)
         Assert.Contains(lst, Function(l) l.Contains("inv3002.pdf"))
         Assert.Contains(lst, Function(l) l.Contains("rdr1002.pdf"))
         Assert.Contains("QuickPDF not licensed", sOut)
+        ' sorted by the number (מספר), descending, and still after a second Perform
+        lst = Rows(sOut, "DocCol")
+        Assert.Contains("| 3002 |", lst(0)) : Assert.Contains("| 1002 |", lst(1))
     End Sub
 End Class

@@ -61,6 +61,17 @@ Public Class DocsRepTests
         Assert.Equal("הזמנות|תעודות משלוח", Query("SELECT RepDocType FROM " & Syletor & ".SMADSET_" & Company & " WHERE UserName = 'manager'").Single())
     End Sub
 
+    ' Deliveries with the vendor invoices (row 12, whose columns the query names with their table),
+    ' numbers 2002 to 9000: delivery 2002 (the vendor invoices have files).
+    <Fact>
+    Public Sub SeveralTypesWithAPurchaseTypeAreFilteredByNumber()
+        Dim sOut As String = Run(sDir, "menu DocsRep" & vbLf & "click DocsRep gridTypes[Check,12]" & vbLf & "click DocsRep Check2" & vbLf &
+                                 "type DocsRep Text3 2002" & vbLf & "type DocsRep Text4 9000" & vbLf & "click DocsRep Perform" & vbLf & "show DocsRep" & vbLf)
+        Dim lst = Rows(sOut, "DocsRep")
+        Assert.Single(lst)
+        Assert.Contains("| 2002 |", lst(0))
+    End Sub
+
     ' The save dialog is a Windows Forms window: xdotool types the file name into it.
     <Fact>
     Public Sub ExportWritesTheListAsCsv()
@@ -78,17 +89,19 @@ Public Class DocsRepTests
         Assert.StartsWith("1,2001,10/03/2024,Cohen Building Ltd,C20000,", lines(1))
     End Sub
 
-    ' All vendors, then only the documents with 2 signs.
+    ' All vendors (the total follows the ticks), then only the documents with 2 signs.
     <Fact>
     Public Sub SignsReportListsTheSignsOfTheVendorsDocuments()
         Dim sOut As String = Run(sDir, "menu SignsRep" & vbLf & "click SignsRep Perform" & vbLf & "show SignsRep" & vbLf &
-                                 "click SignsRep optSigns" & vbLf & "type SignsRep txtSigns 2" & vbLf & "click SignsRep Perform" & vbLf & "show SignsRep" & vbLf)
-        Dim sFirst As String = sOut.Substring(0, sOut.IndexOf("> click SignsRep optSigns"))
+                                 "click SignsRep doc_grid[Sel,0]" & vbLf & "show SignsRep" & vbLf & "click SignsRep optSigns" & vbLf & "type SignsRep txtSigns 2" & vbLf & "click SignsRep Perform" & vbLf & "show SignsRep" & vbLf)
+        Dim sFirst As String = sOut.Substring(0, sOut.IndexOf("> click SignsRep doc_grid"))
         Dim lst = Rows(sFirst, "SignsRep")
         Assert.Equal(2, lst.Count)
         Assert.Contains("| V10000 |", lst(0)) : Assert.Contains("| INV-5531 | 8001 |", lst(0)) : Assert.Contains("| 2 |", lst(0))
         Assert.Contains("| V20000 |", lst(1)) : Assert.Contains("| 8002 |", lst(1))
         Assert.Contains("Total: Documents 2, Number of signs 2", sFirst)
+        ' the total once the tick of 8001 (2 signs) is off
+        Assert.Contains("Total: Documents 1, Number of signs 0", sOut.Substring(sOut.IndexOf("> click SignsRep doc_grid")))
         lst = Rows(sOut, "SignsRep")
         Assert.Single(lst)
         Assert.Contains("| 8001 |", lst(0))

@@ -78,9 +78,11 @@ Public Class ScanDocsTests
     <Fact>
     Public Sub ShowHideButtonsSavesTheChoice()
         Settings("FormsHideButtons = ''")
-        Dim sOut As String = Run(sDir, Invoice & "menu mnuBtnShow_F_1" & vbLf & "show F_1" & vbLf)
+        Dim sOut As String = Run(sDir, Invoice & "menu mnuBtnShow_F_1" & vbLf & "show F_1" & vbLf & "open 133 """" 8=3002 10=25/03/2024 @DocEntry=2" & vbLf & "show F_2" & vbLf)
         Assert.Contains("scan_btn: button ""Scan..."" (hidden)", sOut)
         Assert.Contains("mnuBtnShow_F_1 ""Show syletor buttons""" & vbLf, sOut.Replace(vbCr, ""))
+        ' and on the next invoice opened in the same run
+        Assert.Contains("scan_btn: button ""Scan..."" (hidden)", sOut.Substring(sOut.IndexOf("> show F_2")))
         Assert.Equal("133", Query("SELECT FormsHideButtons FROM """ & Syletor & """.""SMADSET_SBODEMO"" WHERE UserName = 'manager'")(0))
         Settings("FormsHideButtons = ''")
     End Sub
@@ -147,15 +149,18 @@ Public Class ScanDocsTests
     End Sub
 
     <Fact>
-    Public Sub SignStartsSignPDFAndCountsTheSign()
+    Public Sub SignStartsSignPDFForEachFileAndCountsTheSigns()
         Dim sPdf As String = Scans()
         Using service As Process = Process.Start(New ProcessStartInfo("python3", """" & Path.Combine(sDir, "signservice.py") & """ 0") With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Try
                 Dim sPort As String = service.StandardOutput.ReadLine().Split(":"c).Last()
                 Settings("IP = '127.0.0.1', Port = " & sPort & ", Channel = 'chan-1', SignerPath = '" & Path.Combine(sDir, "SignPDF.exe") & "'")
-                Dim sOut As String = Run(sDir, Invoice & "menu mnuDocs_F_1" & vbLf & "click ScanDocs doc_grid[Path,0]" & vbLf & "click ScanDocs sign" & vbLf)
+                ' no row selected: the invoice's file and the delivery's (linked) are both signed
+                Dim sOut As String = Run(sDir, Invoice & "menu mnuDocs_F_1" & vbLf & "click ScanDocs Show" & vbLf & "click ScanDocs sign" & vbLf & "show ScanDocs" & vbLf)
                 Assert.Contains(sPdf & " successfully signed.", sOut)
-                Assert.Equal("1", Query("SELECT Signs FROM """ & Syletor & """.""SCANDOCS_SBODEMO"" WHERE DocNumber = '3001'")(0))
+                Assert.Contains("Sign process completed for 2 documents. 2 signed successfully, 0 failed.", sOut)
+                Assert.Contains("sign: button """" image=upsign.png", sOut)
+                Assert.Equal({"1", "1"}, Query("SELECT Signs FROM """ & Syletor & """.""SCANDOCS_SBODEMO"" WHERE DocNumber IN ('3001', '2001')"))
                 Assert.Contains("/Type /Sig", File.ReadAllText(sPdf))
             Finally
                 service.Kill()

@@ -67,12 +67,12 @@ Public Class SettingsTests
     Public Sub ChangedPasswordLocksTheFormAndOnlyTheRightLoginUnlocksIt()
         Dim sDir As String = Folder()
         Dim sOut As String = Run(sDir, "menu ConfTab" & vbLf & "click SmadSet ch_pass" & vbLf & "type passinp new1 abc" & vbLf &
-            "type passinp new2 abc" & vbLf & "show passinp" & vbLf & "click passinp pass" & vbLf)
+            "type passinp new2 abc" & vbLf & "show passinp" & vbLf & "click passinp pass" & vbLf & "close SmadSet" & vbLf &
+            "menu ConfTab" & vbLf & "click SmadSet add" & vbLf & "type SmadSet pass abd" & vbLf & "click SmadSet login" & vbLf &
+            "click SmadSet add" & vbLf & "click SmadSet pass" & vbLf & "type SmadSet pass abc" & vbLf & "click SmadSet login" & vbLf & "show SmadSet" & vbLf)
         Assert.Contains("new1: edit ""***""", sOut)
         Assert.Contains("Password successfully changed", sOut)
         Assert.Equal("abc", DefaultRow("Pass"))
-        sOut = Run(sDir, "menu ConfTab" & vbLf & "click SmadSet add" & vbLf & "type SmadSet pass abd" & vbLf & "click SmadSet login" & vbLf &
-            "click SmadSet add" & vbLf & "click SmadSet pass" & vbLf & "type SmadSet pass abc" & vbLf & "click SmadSet login" & vbLf & "show SmadSet" & vbLf)
         Assert.Contains("item add on SmadSet is disabled", sOut)
         Assert.Contains("Login is failed", sOut)
         Assert.Equal(2, Regex.Matches(sOut, "item add on SmadSet is disabled").Count)
@@ -84,10 +84,13 @@ Public Class SettingsTests
     Public Sub ExportWritesTheUsersAndImportSetsTheirPaths()
         Dim sDir As String = Folder()
         Dim sCsv As String = Path.Combine(sDir, "in.csv")
-        File.WriteAllText(sCsv, "default,/in/send,/in/xml" & vbLf & "nobody" & vbLf)
+        File.WriteAllText(sCsv, "default,/in/send,/in/xml" & vbLf & "nobody" & vbLf & "dana,/in/dsend,/in/dxml" & vbLf)
         RunAnswering(sDir, "menu ConfTab" & vbLf & "click SmadSet Export" & vbLf, "Users list file", Path.Combine(sDir, "out.csv"))
         Assert.Contains("default,", File.ReadAllText(Path.Combine(sDir, "out.csv")))
-        RunAnswering(sDir, "menu ConfTab" & vbLf & "click SmadSet import" & vbLf, "Users list file", sCsv)
+        Query("DELETE FROM " & sTable & " WHERE UserName = 'dana'")
+        Dim sOut As String = RunAnswering(sDir, "menu ConfTab" & vbLf & "click SmadSet import" & vbLf, "Users list file", sCsv)
+        Assert.DoesNotContain("Error", sOut)
+        Assert.Equal({"/in/dxml"}, Query("SELECT PathToXML FROM " & sTable & " WHERE UserName = 'dana'"))
         Assert.Equal("/in/send", DefaultRow("PathToSendXML"))
         Assert.Equal("/in/xml", DefaultRow("PathToXML"))
     End Sub
@@ -117,10 +120,13 @@ Public Class SettingsTests
             "menu TestQuery" & vbLf & "type login pass_box 0267" & vbLf & "click login OK" & vbLf &
             "type TestQuery Query ""SELECT UserName FROM " & sTable & " WHERE UserName = 'default'""" & vbLf &
             "click TestQuery Run" & vbLf & "show TestQuery" & vbLf & "click TestQuery SAP" & vbLf &
-            "type TestQuery Query ""SELECT 'sap' AS src""" & vbLf & "click TestQuery Run" & vbLf & "show TestQuery" & vbLf, "^OK$", "")
+            "type TestQuery Query ""SELECT 'sap' AS src""" & vbLf & "click TestQuery Run" & vbLf & "show TestQuery" & vbLf &
+            "type TestQuery Query ""SELECT nosuch""" & vbLf & "click TestQuery Run" & vbLf, "^OK$", "")
         Assert.Contains("[SAP message] The password is wrong", sOut)
         Assert.Matches("> forms\s+> menu TestQuery", sOut)
         Assert.Matches("Grid: grid 1 rows\s+\| UserName\s+0 \| default", sOut)
         Assert.Matches("Grid: grid 1 rows\s+\| src\s+0 \| sap", sOut)
+        ' the bad query is logged beside the add-on
+        Assert.Contains("SQL Query : SELECT nosuch", File.ReadAllText(Path.Combine(sDir, "sydalin.exe.log")))
     End Sub
 End Class
