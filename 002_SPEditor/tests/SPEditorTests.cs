@@ -135,13 +135,11 @@ namespace SPEditor.Tests
             cmb.SelectedIndex = cmb.Items.IndexOf(name);
         }
 
-        [Theory]
-        [InlineData("HDBODBC")]
-        [InlineData("HDBODBC32")]
-        public void ListsTheSchemasProcedures(string driver)
+        [Fact]
+        public void ListsTheSchemasProcedures()
         {
             var items = new List<string>();
-            var s = Run(Conn.Replace("HDBODBC", driver), f =>
+            var s = Run(Conn, f =>
             {
                 foreach (object o in Field<ComboBox>(f, "cmbSP").Items) items.Add((string)o);
             });

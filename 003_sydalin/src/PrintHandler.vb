@@ -109,16 +109,14 @@ Public Class PrintHandler
     End Function
 
     ''' <summary>
-    ''' Draws one line of cells. A Hebrew report runs from the right edge to the left, as the
-    ''' add-on's forms do; any other from left to right.
+    ''' Draws one line of cells, from left to right.
     ''' </summary>
-    Private Sub DrawLine(ByVal g As Graphics, ByVal aTexts() As String, ByVal aWidths() As Single, ByVal oFont As Font, ByVal oFormat As StringFormat, ByVal oBounds As RectangleF, ByVal fY As Single, ByVal bRtl As Boolean)
-        Dim fX As Single = If(bRtl, oBounds.Right, oBounds.Left)
+    Private Sub DrawLine(ByVal g As Graphics, ByVal aTexts() As String, ByVal aWidths() As Single, ByVal oFont As Font, ByVal oFormat As StringFormat, ByVal oBounds As RectangleF, ByVal fY As Single)
+        Dim fX As Single = oBounds.Left
         Dim fHeight As Single = oFont.GetHeight(g)
         For i As Integer = 0 To aTexts.Length - 1
-            If bRtl Then fX -= aWidths(i)
             g.DrawString(aTexts(i), oFont, Brushes.Black, New RectangleF(fX + 2, fY, Math.Max(aWidths(i) - 4, 1), fHeight), oFormat)
-            If Not bRtl Then fX += aWidths(i)
+            fX += aWidths(i)
         Next
     End Sub
 
@@ -133,13 +131,11 @@ Public Class PrintHandler
         Dim iCols As Integer = ColumnCount()
         Dim iRows As Integer = RowCount()
         Dim aWidths() As Single = ColumnWidths(oBounds.Width)
-        Dim bRtl As Boolean = System.Text.RegularExpressions.Regex.IsMatch(ReportTitle & "", "[\u0590-\u05FF]")
         Dim fY As Single = oBounds.Top
 
         Using oTitleFont As New Font("Arial", 14, FontStyle.Bold), oHeadFont As New Font("Arial", 9, FontStyle.Bold), oFont As New Font("Arial", 9)
             Dim oFormat As New StringFormat(StringFormatFlags.NoWrap)
             oFormat.Trimming = StringTrimming.EllipsisCharacter
-            If bRtl Then oFormat.FormatFlags = oFormat.FormatFlags Or StringFormatFlags.DirectionRightToLeft
             Dim oCentre As New StringFormat(oFormat)
             oCentre.Alignment = StringAlignment.Center
             Dim fLine As Single = oFont.GetHeight(g) + 4
@@ -153,7 +149,7 @@ Public Class PrintHandler
                 Dim sName As String = DataSetToPrint.Columns.Item(i).Name
                 aTexts(i) = Translate(sName, sName)
             Next
-            DrawLine(g, aTexts, aWidths, oHeadFont, oFormat, oBounds, fY, bRtl)
+            DrawLine(g, aTexts, aWidths, oHeadFont, oFormat, oBounds, fY)
             fY += fLine
             g.DrawLine(Pens.Black, oBounds.Left, fY - 2, oBounds.Right, fY - 2)
 
@@ -163,7 +159,7 @@ Public Class PrintHandler
                 For i As Integer = 0 To iCols - 1
                     aTexts(i) = CellText(i, m_iRow)
                 Next
-                DrawLine(g, aTexts, aWidths, oFont, oFormat, oBounds, fY, bRtl)
+                DrawLine(g, aTexts, aWidths, oFont, oFormat, oBounds, fY)
                 fY += fLine
                 m_iRow += 1
             Loop

@@ -1,5 +1,3 @@
-Imports System.Diagnostics
-
 ' All test classes share one Syletor schema: the settings rows and the SCANDOCS table. Run them one
 ' after another. In parallel, the first starts of a fresh schema each insert a "default" settings
 ' row, and the add-on's HANA settings load stops at the second one.
@@ -15,6 +13,14 @@ Public Module AddIn
     Public ReadOnly Syletor As String = If(Environment.GetEnvironmentVariable("SYDALIN_TEST_SCHEMA"), "SYLETOR")
     Public Const Server As String = "127.0.0.1:30015"
     Private sIni As String
+    Private ReadOnly lstFolders As New List(Of String)
+
+    ' Removes the folders that NewFolder made (again, should a later run have written into one), and
+    ' the files that the add-on's images make beside them: written through GDI+, which keeps the
+    ' "\" of a path, they are named "<folder>\<image>". Each test calls it when it ends (AddInTest).
+    Public Sub RemoveFolders()
+        Process.Start("bash", "-c ""rm -rf " & String.Join(" ", lstFolders.Select(Function(d) "'" & d & "'*")) & """").WaitForExit()
+    End Sub
 
     Public Function ConnectionString(Optional ByVal sLang As String = "ln_English") As String
         Return "db=" & Company & ";user=manager;lang=" & sLang & ";odbc=DRIVER={HDBODBC};SERVERNODE=" & Server & ";UID=SYSTEM;PWD=hana;DATABASE=" & Company
@@ -33,6 +39,7 @@ Public Module AddIn
     Public Function NewFolder(Optional ByVal bIni As Boolean = True) As String
         Dim sDir As String = Path.Combine(Path.GetTempPath(), "sydalin-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sDir)
+        lstFolders.Add(sDir)
         For Each f As String In Directory.GetFiles(Bin)
             File.Copy(f, Path.Combine(sDir, Path.GetFileName(f)))
         Next
@@ -66,6 +73,28 @@ Public Module AddIn
         End Using
     End Function
 
+    ' Runs the add-on while each Windows Forms window titled sTitle (a file dialog, or a message
+    ' box's OK button) that opens is answered from the same X display: sTyped typed, then Enter.
+    Public Function RunAnswering(ByVal sDir As String, ByVal sScript As String, ByVal sTitle As String, ByVal sTyped As String) As String
+        Dim sType As String = If(sTyped = "", "", "xdotool type --window $w '" & sTyped & "'; ")
+        Dim sAnswer As String = "while true; do for w in $(xdotool search --onlyvisible --name '" & sTitle & "' 2>/dev/null); do sleep 0.5; " &
+            sType & "xdotool key --window $w Return; done; sleep 0.5; done"
+        Using p As Process = Process.Start(New ProcessStartInfo("bash", "-c """ & sAnswer & """") With {.UseShellExecute = False, .RedirectStandardError = True})
+            Try
+                Return Run(sDir, sScript)
+            Finally
+                p.Kill()
+            End Try
+        End Using
+    End Function
+
+    ' The rows of doc_grid in the last "show" of form sForm.
+    Public Function Rows(ByVal sOut As String, ByVal sForm As String) As List(Of String)
+        Dim sShown As String = sOut.Substring(sOut.LastIndexOf("[form " & sForm & "]"))
+        sShown = sShown.Substring(sShown.IndexOf("doc_grid:"))
+        Return sShown.Split({vbLf}, StringSplitOptions.None).Skip(2).TakeWhile(Function(l) l.StartsWith("   ")).ToList()
+    End Function
+
     Public Sub StartHana()
         Using p As Process = Process.Start(New ProcessStartInfo("bash", """" & Path.Combine(Root, "stubs", "hana", "start.sh") & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
             p.StandardOutput.ReadToEnd()
@@ -93,3 +122,11 @@ Public Module AddIn
         Return lst
     End Function
 End Module
+
+' A test of the add-on: its folders under the temporary folder go when it ends.
+Public MustInherit Class AddInTest
+    Implements IDisposable
+    Public Sub Dispose() Implements IDisposable.Dispose
+        RemoveFolders()
+    End Sub
+End Class

@@ -1,8 +1,7 @@
-Imports System.Diagnostics
-
 ' User Documents (ClientRep), Project Documents (ProjectRep) and Customer documents collection
 ' (DocCol) reports, on the demo company's documents with scanned files of our own.
 Public Class ClientRepTests
+    Inherits AddInTest
     Private ReadOnly sDir As String = NewFolder()
 
     ' Scanned files on invoices 3002 (C30000) and 3003 (C40000), delivery 2001 (C20000), order 1002
@@ -14,18 +13,12 @@ Public Class ClientRepTests
                         ({"2001", "ODLN", "dln2001.pdf", ""}), ({"1002", "ORDR", "rdr1002.pdf", ""}), ({"1", "OJDT", "jdt1.pdf", ""})}
             Dim sFile As String = Path.Combine(sDir, r(2))
             File.WriteAllText(sFile, "%PDF-1.4" & vbLf)
-            Query("INSERT INTO " & sTable & " (DocNumber, DocTable, Remarks, Description, Path, Signs) VALUES ('" & r(0) & "', '" & r(1) & "', 'r', '" & r(3) & "', '" & sFile & "', 0)")
+            Query("INSERT INTO " & sTable & " (DocNumber, DocTable, Remarks, Description, Path, Signs) VALUES (?, ?, 'r', ?, ?, 0)", r(0), r(1), r(3), sFile)
         Next
     End Sub
 
     Private Const Invoices As String = "menu ClientRep" & vbLf & "combo ClientRep cmbType 133" & vbLf & "click ClientRep cmbType" & vbLf &
         "cfl ClientRep grClients[CardCode,0] C30000 C40000" & vbLf & "click ClientRep Perform" & vbLf
-
-    Private Function Rows(ByVal sOut As String, ByVal sForm As String) As List(Of String)
-        Dim sShown As String = sOut.Substring(sOut.LastIndexOf("[form " & sForm & "]"))
-        sShown = sShown.Substring(sShown.IndexOf("doc_grid:"))
-        Return sShown.Split({vbLf}, StringSplitOptions.None).Skip(2).TakeWhile(Function(l) l.StartsWith("   ")).ToList()
-    End Function
 
     <Fact>
     Public Sub ChosenClientsInvoicesAreListedAndSortedByAColumnTitle()
@@ -91,13 +84,7 @@ Public Class ClientRepTests
     <Fact>
     Public Sub ExportWritesTheListAsCsv()
         Dim sCsv As String = Path.Combine(sDir, "rep.csv")
-        Dim answer = Threading.Tasks.Task.Run(Sub()
-                                                 Dim p = Process.Start(New ProcessStartInfo("bash", "-c ""W=$(timeout 60 xdotool search --sync --onlyvisible --name 'Save' | head -1); sleep 1; xdotool type --window $W '" & sCsv & "'; xdotool key --window $W Return""") With {.UseShellExecute = False, .RedirectStandardError = True})
-                                                 p.StandardError.ReadToEnd()
-                                                 p.WaitForExit()
-                                             End Sub)
-        Run(sDir, Invoices & "click ClientRep Export" & vbLf)
-        answer.Wait()
+        RunAnswering(sDir, Invoices & "click ClientRep Export" & vbLf, "Save", sCsv)
         Dim lines = File.ReadAllLines(sCsv)
         Assert.Equal(3, lines.Length)
         Assert.StartsWith("#,Path,Date,Description,Remarks,Document Number,", lines(0).TrimStart(ChrW(&HFEFF)))

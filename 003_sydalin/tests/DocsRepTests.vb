@@ -1,8 +1,7 @@
-Imports System.Diagnostics
-
 ' Documents Report (DocsRep: the documents that have no scanned file) and Signs Report (SignsRep),
 ' on the demo company's documents with scanned files of our own.
 Public Class DocsRepTests
+    Inherits AddInTest
     Private ReadOnly sDir As String = NewFolder()
 
     ' Scanned: invoice 3002, and the vendor invoices 8001 (2 signs) and 8002 (unsigned). The report
@@ -11,16 +10,10 @@ Public Class DocsRepTests
         Dim sTable As String = Syletor & ".SCANDOCS_" & Company
         Query("DELETE FROM " & sTable)
         For Each r In {({"3002", "OINV", "0"}), ({"8001", "OPCH", "2"}), ({"8002", "OPCH", "0"})}
-            Query("INSERT INTO " & sTable & " (DocNumber, DocTable, Remarks, Description, Path, Signs) VALUES ('" & r(0) & "', '" & r(1) & "', 'r', 'd', 'f" & r(0) & ".pdf', " & r(2) & ")")
+            Query("INSERT INTO " & sTable & " (DocNumber, DocTable, Remarks, Description, Path, Signs) VALUES (?, ?, 'r', 'd', ?, ?)", r(0), r(1), "f" & r(0) & ".pdf", CInt(r(2)))
         Next
         Query("UPDATE " & Syletor & ".SMADSET_" & Company & " SET RepDocType = 'תעודות משלוח', ByDate = '0', ByNum = '0', RepDocStatus = '0'")
     End Sub
-
-    Private Function Rows(ByVal sOut As String, ByVal sForm As String) As List(Of String)
-        Dim sShown As String = sOut.Substring(sOut.LastIndexOf("[form " & sForm & "]"))
-        sShown = sShown.Substring(sShown.IndexOf("doc_grid:"))
-        Return sShown.Split({vbLf}, StringSplitOptions.None).Skip(2).TakeWhile(Function(l) l.StartsWith("   ")).ToList()
-    End Function
 
     ' Invoices alone (grid row 2), then deliveries alone, sorted by the Comments title (2002 has none).
     <Fact>
@@ -76,13 +69,7 @@ Public Class DocsRepTests
     <Fact>
     Public Sub ExportWritesTheListAsCsv()
         Dim sCsv As String = Path.Combine(sDir, "rep.csv")
-        Dim answer = Threading.Tasks.Task.Run(Sub()
-                                                 Dim p = Process.Start(New ProcessStartInfo("bash", "-c ""W=$(timeout 60 xdotool search --sync --onlyvisible --name 'Save' | head -1); sleep 1; xdotool type --window $W '" & sCsv & "'; xdotool key --window $W Return""") With {.UseShellExecute = False, .RedirectStandardError = True})
-                                                 p.StandardError.ReadToEnd()
-                                                 p.WaitForExit()
-                                             End Sub)
-        Run(sDir, "menu DocsRep" & vbLf & "click DocsRep Perform" & vbLf & "click DocsRep Export" & vbLf)
-        answer.Wait()
+        RunAnswering(sDir, "menu DocsRep" & vbLf & "click DocsRep Perform" & vbLf & "click DocsRep Export" & vbLf, "Save", sCsv)
         Dim lines = File.ReadAllLines(sCsv)
         Assert.Equal(3, lines.Length)
         Assert.Equal("Row,DocNum,DocDate,CardName,CardCode,SlpName,TrnspName,Address,Comments,", lines(0).TrimStart(ChrW(&HFEFF)))

@@ -1,10 +1,9 @@
-Imports System.Diagnostics
-
 ' Scanned Documents and the add-on's buttons on a business document (an A/R invoice, form type 133),
 ' run from the SAP client console. They share the settings row of the user "manager" in the
 ' Syletor schema. The add-on creates that row when the user first opens a document: done once here,
 ' so that the tests' settings have a row to change on a fresh schema too.
 Public Class ScanDocsTests
+    Inherits AddInTest
     Private Const Invoice As String = "open 133 """" 8=3001 10=20/03/2024 @DocEntry=1" & vbLf
     Private ReadOnly sDir As String = NewFolder()
 
@@ -12,8 +11,8 @@ Public Class ScanDocsTests
         Run(NewFolder(), Invoice)
     End Sub
 
-    Private Shared Sub Settings(ByVal sSet As String)
-        Query("UPDATE """ & Syletor & """.""SMADSET_SBODEMO"" SET " & sSet & " WHERE UserName = 'manager'")
+    Private Shared Sub Settings(ByVal sSet As String, ByVal ParamArray values() As Object)
+        Query("UPDATE """ & Syletor & """.""SMADSET_SBODEMO"" SET " & sSet & " WHERE UserName = 'manager'", values)
     End Sub
 
     ' Two scans: the invoice's own file and one of its delivery (2001), the document it was based on.
@@ -23,8 +22,8 @@ Public Class ScanDocsTests
         File.WriteAllBytes(Path.Combine(sDir, "dln2001.pdf"), SmallPdf())
         Query("DELETE FROM """ & Syletor & """.""SCANDOCS_SBODEMO"" WHERE DocNumber IN ('3001', '2001')")
         Query("INSERT INTO """ & Syletor & """.""SCANDOCS_SBODEMO"" (DocNumber, DocTable, Remarks, Description, Path, Date, Time, UserName, Type, Manual, Signs) VALUES " &
-              "('3001', 'OINV', 'r1', 'd1', '" & sPdf & "', '2024-03-20', 1000, 'manager', 'PDF', 'Y', 0), " &
-              "('2001', 'ODLN', 'r2', 'd2', '" & Path.Combine(sDir, "dln2001.pdf") & "', '2024-03-10', 900, 'manager', 'PDF', 'Y', 0)")
+              "('3001', 'OINV', 'r1', 'd1', ?, '2024-03-20', 1000, 'manager', 'PDF', 'Y', 0), " &
+              "('2001', 'ODLN', 'r2', 'd2', ?, '2024-03-10', 900, 'manager', 'PDF', 'Y', 0)", sPdf, Path.Combine(sDir, "dln2001.pdf"))
         Return sPdf
     End Function
 
@@ -48,8 +47,8 @@ Public Class ScanDocsTests
     <Fact>
     Public Sub ScanAndSendWriteTheHandOffFilesAndStopDeletesTheLocalOne()
         Dim sShared As String = Path.Combine(sDir, "xml"), sLocal As String = Path.Combine(sDir, "xmlloc")
-        Query("UPDATE """ & Syletor & """.""SMADSET_SBODEMO"" SET PathToXML = '" & sShared & "', PathToSendXML = '" & sShared & "' WHERE UserName = 'default'")
-        Settings("PathToXML = '" & sLocal & "', PathToSendXML = '" & sLocal & "', ShowScanMsg = '0'")
+        Query("UPDATE """ & Syletor & """.""SMADSET_SBODEMO"" SET PathToXML = ?, PathToSendXML = ? WHERE UserName = 'default'", sShared, sShared)
+        Settings("PathToXML = ?, PathToSendXML = ?, ShowScanMsg = '0'", sLocal, sLocal)
         Dim sOut As String = Run(sDir, Invoice & "show" & vbLf & "click F_1 scan_btn" & vbLf & "menu mnuSend_F_1" & vbLf)
         Assert.Contains("scan_btn: button ""Scan...""", sOut)
         Assert.Contains("mnuDocs_F_1 ""Docs...""", sOut)
@@ -66,7 +65,7 @@ Public Class ScanDocsTests
     <Fact>
     Public Sub ScanWithDescriptionGoesThroughAddInfoForm()
         Dim sLocal As String = Path.Combine(sDir, "xmlloc")
-        Settings("PathToXML = '" & sLocal & "', ShowScanMsg = 'Y', AllowAddDesc = 'Y'")
+        Settings("PathToXML = ?, ShowScanMsg = 'Y', AllowAddDesc = 'Y'", sLocal)
         Dim sOut As String = Run(sDir, Invoice & "click F_1 scan_btn" & vbLf & "type addinfo desc ""Signed contract""" & vbLf & "click addinfo adddesc" & vbLf)
         Settings("ShowScanMsg = '0', AllowAddDesc = '0'")
         Assert.Contains("You can now scan the document", sOut)
@@ -121,14 +120,8 @@ Public Class ScanDocsTests
         Directory.CreateDirectory(sShare)
         Settings("AllowFolderLink = '0', ToShare = 'Y'")
         Query("UPDATE " & Syletor & ".SMADSET_" & Company & " SET ShrFldr = ? WHERE UserName = 'default'", sShare)
-        Dim answer = Threading.Tasks.Task.Run(Sub()
-                                                  Dim p = Process.Start(New ProcessStartInfo("bash", "-c ""W=$(timeout 60 xdotool search --sync --onlyvisible --name 'Add Document' | head -1); sleep 1; xdotool type --window $W '" & sNew & "'; xdotool key --window $W Return""") With {.UseShellExecute = False, .RedirectStandardError = True})
-                                                  p.StandardError.ReadToEnd()
-                                                  p.WaitForExit()
-                                              End Sub)
-        Dim sOut As String = Run(sDir, Invoice & "menu mnuDocs_F_1" & vbLf & "click ScanDocs add" & vbLf & "type inputbox desc Contract" & vbLf &
-                                 "type inputbox rems ""first page""" & vbLf & "click inputbox adddesc" & vbLf & "show ScanDocs" & vbLf)
-        answer.Wait()
+        Dim sOut As String = RunAnswering(sDir, Invoice & "menu mnuDocs_F_1" & vbLf & "click ScanDocs add" & vbLf & "type inputbox desc Contract" & vbLf &
+                                 "type inputbox rems ""first page""" & vbLf & "click inputbox adddesc" & vbLf & "show ScanDocs" & vbLf, "Add Document", sNew)
         Settings("ToShare = '0'")
         ' copied to the share folder, under the path the add-on writes (with its "\")
         Assert.Contains(sShare & "\contract.pdf | חשבוניות מס | first page | Contract", sOut)
@@ -154,7 +147,7 @@ Public Class ScanDocsTests
         Using service As Process = Process.Start(New ProcessStartInfo("python3", """" & Path.Combine(sDir, "signservice.py") & """ 0") With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Try
                 Dim sPort As String = service.StandardOutput.ReadLine().Split(":"c).Last()
-                Settings("IP = '127.0.0.1', Port = " & sPort & ", Channel = 'chan-1', SignerPath = '" & Path.Combine(sDir, "SignPDF.exe") & "'")
+                Settings("IP = '127.0.0.1', Port = ?, Channel = 'chan-1', SignerPath = ?", CInt(sPort), Path.Combine(sDir, "SignPDF.exe"))
                 ' no row selected: the invoice's file and the delivery's (linked) are both signed
                 Dim sOut As String = Run(sDir, Invoice & "menu mnuDocs_F_1" & vbLf & "click ScanDocs Show" & vbLf & "click ScanDocs sign" & vbLf & "show ScanDocs" & vbLf)
                 Assert.Contains(sPdf & " successfully signed.", sOut)

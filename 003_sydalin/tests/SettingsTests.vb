@@ -1,9 +1,9 @@
-Imports System.Diagnostics
 Imports System.Text.RegularExpressions
 
 ' The settings form (menu ConfTab, form SmadSet) and Test Queries (menu TestQuery), as a user runs
 ' them in the SAP client's console.
 Public Class SettingsTests
+    Inherits AddInTest
     Private ReadOnly sTable As String = Syletor & ".SMADSET_" & Company
 
     ' A settings folder, with the shared password cleared (the form opens unlocked), no hidden buttons and AddDesc off.
@@ -15,26 +15,6 @@ Public Class SettingsTests
 
     Private Function DefaultRow(ByVal sColumn As String) As String
         Return Query("SELECT " & sColumn & " FROM " & sTable & " WHERE UserName = 'default'").Single()
-    End Function
-
-    ' Answers each Windows Forms window titled sTitle (a file dialog, or a message box's OK button)
-    ' that opens while the add-on runs, from the same X display: types sTyped, then presses Enter.
-    ' Stop it with Kill once the run is over.
-    Private Function Answer(ByVal sTitle As String, ByVal sTyped As String) As Process
-        Dim sType As String = If(sTyped = "", "", "xdotool type --window $w '" & sTyped & "'; ")
-        Dim sScript As String = "while true; do for w in $(xdotool search --onlyvisible --name '" & sTitle & "' 2>/dev/null); do sleep 0.5; " &
-            sType & "xdotool key --window $w Return; done; sleep 0.5; done"
-        Return Process.Start(New ProcessStartInfo("bash", "-c """ & sScript & """") With {.UseShellExecute = False, .RedirectStandardError = True})
-    End Function
-
-    Private Function RunAnswering(ByVal sDir As String, ByVal sScript As String, ByVal sTitle As String, ByVal sTyped As String) As String
-        Using p As Process = Answer(sTitle, sTyped)
-            Try
-                Return Run(sDir, sScript)
-            Finally
-                p.Kill()
-            End Try
-        End Using
     End Function
 
     <Fact>

@@ -2,6 +2,7 @@ Imports sydalin
 
 ' The add-on's start: first start with the DB dialog, and a start with its settings file.
 Public Class StartTests
+    Inherits AddInTest
     <Fact>
     Public Sub FirstStartOpensTheDBDialogAndItsOKWritesTheSettingsFile()
         Dim sDir As String = NewFolder(False)
@@ -22,7 +23,7 @@ Public Class StartTests
         Assert.Contains("menu created successfully or exists", sOut)
         Assert.DoesNotContain("dbinp", sOut)
         Assert.Contains("ScanDocs type=ScanDocs", sOut)
-        Dim tables = Query("SELECT TABLE_NAME FROM SYS.M_TABLES WHERE SCHEMA_NAME = '" & Syletor & "'")
+        Dim tables = Query("SELECT TABLE_NAME FROM SYS.M_TABLES WHERE SCHEMA_NAME = ?", Syletor)
         Assert.Contains("SCANDOCS_" & Company, tables)
         Assert.Contains("SMADSET_" & Company, tables)
     End Sub

@@ -9,8 +9,6 @@
 ' e.g.  db=SBODEMO;user=manager;lang=ln_English;odbc=DRIVER=HDBODBC;SERVERNODE=127.0.0.1:30015;UID=u;PWD=p
 ' The user's side of the client is a console on standard input: see Console.vb.
 
-Imports System.Collections.Generic
-
 Public Class SboGuiApi
     Private conn As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
@@ -155,68 +153,45 @@ Public Class Application
     Friend Function RaiseItem(f As Form, t As BoEventTypes, before As Boolean, Optional itemUID As String = "", Optional colUID As String = "", Optional row As Integer = -1, Optional ch As Integer = 0, Optional cfl As String = "", Optional selected As DataTable = Nothing) As Boolean
         If Not Wants(t, f.TypeEx) Then Return True
         Dim e As New Global.SAPbouiCOM.ItemEvent(t, before, f, itemUID, colUID, row, ch, cfl, selected)
-        Dim bubble As Boolean = True
         If Trace Then Console.WriteLine("[SAP event] {0} {1} form={2} item={3} col={4} row={5}", t, If(before, "before", "after"), f.UniqueID, itemUID, colUID, row)
-        For Each d As ItemEventEventHandler In Sinks(ItemEventEvent)
-            Dim b As Boolean = True
-            Try
-                d.Invoke(f.UniqueID, e, b)
-            Catch ex As Exception
-                Console.WriteLine("[SAP] the add-on's ItemEvent handler failed: " & ex.ToString())
-            End Try
-            bubble = bubble And b
-        Next
-        Return bubble OrElse Not before
+        Return Deliver(ItemEventEvent, "ItemEvent", f.UniqueID, e, True) OrElse Not before
     End Function
 
     Friend Function RaiseMenu(uid As String, before As Boolean) As Boolean
         Dim af = mForms.ActiveForm
         If Not Wants(BoEventTypes.et_MENU_CLICK, If(af Is Nothing, "", af.TypeEx)) Then Return True
         Dim e As New Global.SAPbouiCOM.MenuEvent(uid, before)
-        Dim bubble As Boolean = True
         If Trace Then Console.WriteLine("[SAP event] menu {0} {1}", uid, If(before, "before", "after"))
-        For Each d As MenuEventEventHandler In Sinks(MenuEventEvent)
-            Dim b As Boolean = True
-            Try
-                d.Invoke(e, b)
-            Catch ex As Exception
-                Console.WriteLine("[SAP] the add-on's MenuEvent handler failed: " & ex.ToString())
-            End Try
-            bubble = bubble And b
-        Next
-        Return bubble OrElse Not before
+        Return Deliver(MenuEventEvent, "MenuEvent", e, True) OrElse Not before
     End Function
 
     Friend Function RaiseFormData(f As Form, t As BoEventTypes, before As Boolean) As Boolean
         If Not Wants(t, f.TypeEx) Then Return True
         Dim e As New BusinessObjectInfo(t, before, f.UniqueID)
-        Dim bubble As Boolean = True
-        For Each d As FormDataEventEventHandler In Sinks(FormDataEventEvent)
-            Dim b As Boolean = True
-            Try
-                d.Invoke(e, b)
-            Catch ex As Exception
-                Console.WriteLine("[SAP] the add-on's FormDataEvent handler failed: " & ex.ToString())
-            End Try
-            bubble = bubble And b
-        Next
-        Return bubble OrElse Not before
+        Return Deliver(FormDataEventEvent, "FormDataEvent", e, True) OrElse Not before
     End Function
 
     Friend Sub RaiseApp(t As BoAppEventTypes)
-        For Each d As AppEventEventHandler In Sinks(AppEventEvent)
-            Try
-                d.Invoke(t)
-            Catch ex As Exception
-                Console.WriteLine("[SAP] the add-on's AppEvent handler failed: " & ex.ToString())
-            End Try
-        Next
+        Deliver(AppEventEvent, "AppEvent", t)
     End Sub
 
-    ' Each handler the add-on attaches is a sink of its own: it is called with BubbleEvent True,
-    ' and any sink that sets it False cancels the before pass (the others cannot set it back).
-    Private Shared Function Sinks(d As [Delegate]) As [Delegate]()
-        Return If(d Is Nothing, New [Delegate]() {}, d.GetInvocationList())
+    ' Each handler the add-on attaches to an event is a sink of its own: it is called with args,
+    ' whose last one, where it is BubbleEvent (ByRef), starts True for each sink; any sink that
+    ' sets it False cancels the before pass (the others cannot set it back). A handler that throws
+    ' is reported and counts as not cancelling.
+    Private Shared Function Deliver(d As [Delegate], name As String, ParamArray args() As Object) As Boolean
+        Dim bubble As Boolean = True
+        If d Is Nothing Then Return True
+        For Each sink In d.GetInvocationList()
+            Dim a = CType(args.Clone(), Object())
+            Try
+                sink.DynamicInvoke(a)
+            Catch ex As Reflection.TargetInvocationException
+                Console.WriteLine("[SAP] the add-on's " & name & " handler failed: " & ex.InnerException.ToString())
+            End Try
+            If TypeOf a(a.Length - 1) Is Boolean Then bubble = bubble And CBool(a(a.Length - 1))
+        Next
+        Return bubble
     End Function
 End Class
 

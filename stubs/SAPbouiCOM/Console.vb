@@ -33,7 +33,6 @@
 '   # ...                         comment
 ' At the end of the input the add-on gets aet_ShutDown and the client closes it.
 
-Imports System.Collections.Generic
 Imports System.Text
 Imports System.Text.RegularExpressions
 

@@ -2,7 +2,6 @@
 ' the client's DB data sources, DataTables). DataTable.ExecuteQuery runs the SQL on the company
 ' database through ODBC (the "odbc=" part of the connection string, see Application.vb).
 
-Imports System.Collections.Generic
 Imports System.Data.Odbc
 
 Public Class DataSource

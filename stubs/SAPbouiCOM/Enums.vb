@@ -1,6 +1,5 @@
 ' Stand-in for the SAP Business One UI API (SAPbouiCOM): the enumerations the add-on names.
-' Members and values as listed in /work/shared/sap-ui-surface.md; values marked there as unknown are
-' just distinct numbers.
+' The members the add-on names; where the real value is not known, a distinct number.
 
 Public Enum BoEventTypes
     et_ITEM_PRESSED = 1

@@ -4,9 +4,6 @@
 ' their item lists belong to the client, so an item of the client (its UID a number, as the client's
 ' own items are) asked for the first time is made as an edit; other UIDs are the add-on's own items.
 
-Imports System.Collections
-Imports System.Collections.Generic
-
 Public Class Forms
     Friend ReadOnly List As New List(Of Form)   ' in activation order, the active form last
 

@@ -64,6 +64,14 @@ def read(sock, n):
     return buf
 
 
+def shutdown(*socks):
+    for s in socks:
+        try:
+            s.shutdown(socket.SHUT_RDWR)
+        except OSError:
+            pass
+
+
 def client_to_server(cli, srv):
     try:
         while True:
@@ -82,11 +90,7 @@ def client_to_server(cli, srv):
     except (EOFError, OSError):
         pass
     finally:
-        for s in (cli, srv):
-            try:
-                s.shutdown(socket.SHUT_RDWR)
-            except OSError:
-                pass
+        shutdown(cli, srv)
 
 
 def server_to_client(srv, cli):
@@ -99,11 +103,7 @@ def server_to_client(srv, cli):
     except OSError:
         pass
     finally:
-        for s in (cli, srv):
-            try:
-                s.shutdown(socket.SHUT_RDWR)
-            except OSError:
-                pass
+        shutdown(cli, srv)
 
 
 def serve(listener, upstream):

@@ -7,7 +7,7 @@ CREATE OR REPLACE VIEW sys.m_tables AS
 CREATE OR REPLACE VIEW sys.procedures AS
   SELECT UPPER(db) AS SCHEMA_NAME, name AS PROCEDURE_NAME,
     CONCAT('CREATE PROCEDURE "', UPPER(db), '"."', name, '"(',
-      CONVERT(param_list USING utf8mb4), ')\n', CONVERT(body USING utf8mb4)) AS DEFINITION
+      CONVERT(param_list USING utf8mb4), ')', CHAR(10 USING utf8mb4), CONVERT(body USING utf8mb4)) AS DEFINITION
   FROM mysql.proc WHERE type = 'PROCEDURE';
 DROP USER IF EXISTS ''@'localhost';
 CREATE USER IF NOT EXISTS 'SYSTEM'@'localhost' IDENTIFIED BY 'hana';

@@ -15,7 +15,7 @@ namespace Outlook
     [ProgId("Outlook.Application")]
     public class Application
     {
-        public NameSpace GetNamespace(string type) { return new NameSpace(type); }
+        public NameSpace GetNamespace(string type) { return new NameSpace(); }
 
         // 0 is a mail item; there is no other kind of item here.
         public MailItem CreateItem(int itemType)
@@ -27,15 +27,11 @@ namespace Outlook
 
     public class NameSpace
     {
-        public string Type { get; }
-        public NameSpace(string type) { Type = type; }
-        public Folder GetDefaultFolder(int folderType) { return new Folder(folderType); }
+        public Folder GetDefaultFolder(int folderType) { return new Folder(); }
     }
 
     public class Folder
     {
-        public int FolderType { get; }
-        public Folder(int folderType) { FolderType = folderType; }
     }
 
     public class Recipient
@@ -55,7 +51,6 @@ namespace Outlook
     public class Recipients
     {
         internal readonly List<Recipient> Items = new List<Recipient>();
-        public int Count { get { return Items.Count; } }
         public Recipient Add(string address)
         {
             var r = new Recipient { Address = address ?? "" };
@@ -73,7 +68,6 @@ namespace Outlook
     public class Attachments
     {
         internal readonly List<string> Paths = new List<string>();
-        public int Count { get { return Paths.Count; } }
         // As in a mail program, a file that is not there cannot be attached.
         public string Add(string path)
         {
@@ -87,8 +81,6 @@ namespace Outlook
     public class MailItem
     {
         public string To { get; set; } = "";
-        public string CC { get; set; } = "";
-        public string BCC { get; set; } = "";
         public string Subject { get; set; } = "";
         public string Body { get; set; } = "";
         public Recipients Recipients { get; } = new Recipients();
@@ -107,8 +99,8 @@ namespace Outlook
 
             var text = new StringBuilder();
             text.AppendLine("To: " + Join(To, 1));
-            text.AppendLine("CC: " + Join(CC, 2));
-            text.AppendLine("BCC: " + Join(BCC, 3));
+            text.AppendLine("CC: " + Join("", 2));
+            text.AppendLine("BCC: " + Join("", 3));
             text.AppendLine("Subject: " + Subject);
             foreach (string a in Attachments.Paths) text.AppendLine("Attachment: " + a);
             text.AppendLine();
@@ -117,7 +109,7 @@ namespace Outlook
             Console.WriteLine("Outlook stand-in: mail written to " + file);
         }
 
-        // The address line itself, then the recipients added with that type.
+        // The address line itself (To), then the recipients added with that type.
         private string Join(string line, int type)
         {
             var all = new List<string>();
