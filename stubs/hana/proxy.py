@@ -28,9 +28,12 @@ TOP = re.compile(r'^(\s*SELECT\s+)TOP\s+(\d+)\s+(.*?)\s*;?\s*$', re.I | re.S)
 # list unless it is in it). Matched on a copy with strings and parentheses blanked out.
 UPDATE_FROM = re.compile(r'^(\s*UPDATE\s+)(\S+)\s+(SET\s.*?)\s+FROM\s+(.*?)(\s+WHERE\s.*)?$', re.I | re.S)
 NESTED = re.compile(r"'[^']*'|\([^()]*\)")
+UPDATE = re.compile(r'\s*UPDATE\s', re.I)
 
 
 def update_from(sql):
+    if not UPDATE.match(sql):
+        return sql
     blank, n = sql, 1
     while n:
         blank, n = NESTED.subn(lambda w: '_' * len(w.group(0)), blank)
