@@ -204,9 +204,9 @@ namespace SignPDF
             }
             catch (Exception ex)
             {
-                // A logging failure is shown in a dialog, which blocks the console process until
-                // someone dismisses it.
-                System.Windows.Forms.MessageBox.Show(sPath + " : " + ex.Message);
+                // A logging failure is written to the application log so that unattended runs
+                // are not blocked.
+                My.MyProject.Application.Log.WriteEntry(sPath + " : " + ex.Message, TraceEventType.Error);
             }
         }
     }
