@@ -210,9 +210,10 @@ namespace SPEditor
             {
                 using (System.Data.SqlClient.SqlConnection con = new System.Data.SqlClient.SqlConnection(m_sConnString))
                 {
-                    con.Open();
                     try
                     {
+                        con.Open();
+                        con.ChangeDatabase(m_sDBName);
                         // The name is passed as a parameter and joined to "dbo." on the server, so
                         // only procedures in the dbo schema are found. For anything else OBJECT_ID
                         // returns null and the text box is cleared.
@@ -286,9 +287,10 @@ namespace SPEditor
             {
                 using (System.Data.SqlClient.SqlConnection con = new System.Data.SqlClient.SqlConnection(m_sConnString))
                 {
-                    con.Open();
                     try
                     {
+                        con.Open();
+                        con.ChangeDatabase(m_sDBName);
                         System.Data.SqlClient.SqlCommand cmd = con.CreateCommand();
                         // The whole edited text is sent as one batch, so it must be a complete
                         // ALTER or CREATE statement. Text that holds GO separators fails, because
@@ -311,9 +313,9 @@ namespace SPEditor
             {
                 using (OdbcConnection con = new OdbcConnection(m_sConnString))
                 {
-                    con.Open();
                     try
                     {
+                        con.Open();
                         OdbcCommand cmd = con.CreateCommand();
                         cmd.CommandText = txtSP.Text;
                         cmd.ExecuteNonQuery();

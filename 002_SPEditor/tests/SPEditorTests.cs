@@ -180,6 +180,13 @@ namespace SPEditor.Tests
                 f => Field<Button>(f, "btnUpdate").PerformClick());
             Assert.Single(s.Messages);
             Assert.StartsWith("Failed to Update StoredProcedure with error ", s.Messages[0]);
+
+            // The database stops answering after the list was loaded: the failure is reported too.
+            s = Run(Conn, f => typeof(frmMain).GetField("m_sConnString", BindingFlags.NonPublic | BindingFlags.Instance)
+                    .SetValue(f, Conn.Replace("PWD=hana", "PWD=wrong")),
+                f => Field<Button>(f, "btnUpdate").PerformClick());
+            Assert.Single(s.Messages);
+            Assert.StartsWith("Failed to Update StoredProcedure with error ", s.Messages[0]);
         }
 
         [Fact]
