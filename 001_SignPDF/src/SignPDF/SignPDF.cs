@@ -50,7 +50,7 @@ namespace SignPDF
         private static string m_sPort = "";
         private static string m_sChannel = "";
         private static string m_sPath = "";
-        private static object m_bSigned = false;
+        private static bool m_bSigned = false;
 
         #endregion
 
@@ -84,7 +84,7 @@ namespace SignPDF
         /// </summary>
         public static bool IsDocSigned()
         {
-            return Conversions.ToBoolean(m_bSigned);
+            return m_bSigned;
         }
 
         public static bool SignDocs(string sDoc, string sIP, string sPort, string sChannel)
@@ -110,9 +110,7 @@ namespace SignPDF
         
         private static bool SignBySmartSign(string szHost, uint uPort, string szChannel, string szDocIn, string szDocOut)
         {
-            Assembly assembly = Assembly.GetExecutingAssembly();
-            string sCurrentFolder = Path.GetDirectoryName(assembly.Location),
-                sPath = Path.Combine(sCurrentFolder, "SmartSignClientDLL.dll");
+            string sPath = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "SmartSignClientDLL.dll");
             
             Write2Log("SignBySmartSign SmartSignClientDLL.dll Path: " + sPath);
             IntPtr handle = (IntPtr)LoadLibrary(ref sPath);
@@ -128,26 +126,25 @@ namespace SignPDF
             int hModule = (int)handle;
             string functionName = "CheckConnection";
             IntPtr checkPtr = (IntPtr)GetProcAddress(hModule, ref functionName);
-            hModule = (int)handle;
             functionName = "Sign";
             IntPtr signPtr = (IntPtr)GetProcAddress(hModule, ref functionName);
 
             if (checkPtr == IntPtr.Zero || signPtr == IntPtr.Zero)
             {
-                FreeLibrary((int)handle);
+                FreeLibrary(hModule);
                 Write2Log("SignBySmartSign: Failed to use SmartSignClientDLL.dll");
                 return false;
             }
 
-            var check = (dCheckConnection)Marshal.GetDelegateForFunctionPointer(checkPtr, typeof(dCheckConnection));
-            var sign = (dSign)Marshal.GetDelegateForFunctionPointer(signPtr, typeof(dSign));
+            var check = Marshal.GetDelegateForFunctionPointer<dCheckConnection>(checkPtr);
+            var sign = Marshal.GetDelegateForFunctionPointer<dSign>(signPtr);
 
             // The library is freed on every early return once it has been loaded, so each call
             // loads it afresh.
             if (!check(szHost, uPort))
             {
                 Write2Log("SignBySmartSign: Failed to connect to host");
-                FreeLibrary((int)handle);
+                FreeLibrary(hModule);
                 return false;
             }
 
@@ -167,7 +164,7 @@ namespace SignPDF
                 System.Threading.Thread.Sleep(1000);
                 bSign = sign(szHost + ":" + szChannel, uPort, szDocIn, szDocIn);
             }
-            FreeLibrary((int)handle);
+            FreeLibrary(hModule);
 
             return bSign;
         }
@@ -176,10 +173,7 @@ namespace SignPDF
         {
             // Log into a file named after the executing assembly with a ".log" suffix
             string path, sPath;
-            DateTime dt;
-            string userName = Environment.UserName;
-            dt = DateTime.Now;
-            msg = Conversions.ToString(dt) + " " + userName + ":" + msg;
+            msg = Conversions.ToString(DateTime.Now) + " " + Environment.UserName + ":" + msg;
             sPath = Assembly.GetExecutingAssembly().Location;
             path = sPath + ".log";
             try
