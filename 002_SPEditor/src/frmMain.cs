@@ -141,17 +141,17 @@ namespace SPEditor
                             string sDBName = "[" + (m_sDBName ?? "").Replace("]", "]]") + "]";
                             sQuery = "select * from " + sDBName + ".information_schema.routines where routine_type = 'Procedure'";
                             System.Data.SqlClient.SqlCommand cmd = new System.Data.SqlClient.SqlCommand(sQuery, con);
-                            // CloseConnection makes dt.Close also close con, so the pool is
+                            // CloseConnection makes reader.Close also close con, so the pool is
                             // cleared after the reader has released the connection.
-                            System.Data.SqlClient.SqlDataReader dt = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
-                            while (dt.Read())
+                            System.Data.SqlClient.SqlDataReader reader = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
+                            while (reader.Read())
                             {
                                 // SPECIFIC_NAME carries no schema, so procedures with the same
                                 // name in different schemas show up as separate, identical
                                 // entries.
-                                cmbSP.Items.Add(dt["SPECIFIC_NAME"]);
+                                cmbSP.Items.Add(reader["SPECIFIC_NAME"]);
                             }
-                            dt.Close();
+                            reader.Close();
                             System.Data.SqlClient.SqlConnection.ClearPool(con);
                         }
                         catch (Exception ex)
@@ -175,16 +175,15 @@ namespace SPEditor
                             // and the order of AddWithValue calls must match the order of the
                             // markers.
                             cmd.Parameters.AddWithValue("schema", m_sDBName ?? "");
-                            OdbcDataReader dt = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
+                            OdbcDataReader reader = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
                             // The list is emptied before filling on this branch only; the SQL
                             // Server branch appends to whatever the combo box already holds.
                             cmbSP.Items.Clear();
-                            while (dt.Read())
+                            while (reader.Read())
                             {
-                                string sName = dt.GetString(0);
-                                cmbSP.Items.Add(sName);
+                                cmbSP.Items.Add(reader.GetString(0));
                             }
-                            dt.Close();
+                            reader.Close();
                             con.Close();
                         }
                         catch (Exception ex)
@@ -220,14 +219,14 @@ namespace SPEditor
                         sQuery = "SELECT OBJECT_DEFINITION (OBJECT_ID(N'dbo.' + @name)) text";
                         System.Data.SqlClient.SqlCommand cmd = new System.Data.SqlClient.SqlCommand(sQuery, con);
                         cmd.Parameters.AddWithValue("@name", cmbSP.Text ?? "");
-                        System.Data.SqlClient.SqlDataReader dt = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
+                        System.Data.SqlClient.SqlDataReader reader = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
                         // At most one row comes back, so the loop only lifts the single definition
                         // into sText, which stays empty when the procedure is not found.
-                        while (dt.Read())
+                        while (reader.Read())
                         {
-                            sText = dt["text"].ToString();
+                            sText = reader["text"].ToString();
                         }
-                        dt.Close();
+                        reader.Close();
                         System.Data.SqlClient.SqlConnection.ClearPool(con);
                     }
                     catch (Exception ex)
@@ -253,12 +252,12 @@ namespace SPEditor
                         // order.
                         cmd.Parameters.AddWithValue("schema", m_sDBName ?? "");
                         cmd.Parameters.AddWithValue("name", cmbSP.Text ?? "");
-                        OdbcDataReader dt = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
-                        while (dt.Read())
+                        OdbcDataReader reader = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
+                        while (reader.Read())
                         {
-                            sText = dt["DEFINITION"].ToString();
+                            sText = reader["DEFINITION"].ToString();
                         }
-                        dt.Close();
+                        reader.Close();
                     }
                     catch (Exception ex)
                     {
