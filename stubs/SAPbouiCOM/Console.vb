@@ -245,9 +245,9 @@ Friend Module Host
 
     Private Function KeyCode(k As String) As Integer
         Select Case k.ToLowerInvariant()
-            Case "tab" : Return 9
-            Case "enter" : Return 13
-            Case "backspace" : Return 8
+            Case "tab" : Return System.Windows.Forms.Keys.Tab
+            Case "enter" : Return System.Windows.Forms.Keys.Enter
+            Case "backspace" : Return System.Windows.Forms.Keys.Back
         End Select
         If k.Length > 1 AndAlso IsNumeric(k) Then Return CInt(k)
         Return AscW(k(0))
@@ -283,7 +283,7 @@ Friend Module Host
         If Not App.RaiseItem(f, BoEventTypes.et_KEY_DOWN, True, uid, a.Col, a.Row, code) Then Return
         Pair(f, BoEventTypes.et_CHARACTER_PRESSED, uid, a.Col, a.Row,
              Sub()
-                 If code = 8 Then
+                 If code = System.Windows.Forms.Keys.Back Then
                      Dim s = GetText(a)
                      If s <> "" Then SetText(a, s.Substring(0, s.Length - 1))
                  ElseIf code >= 32 Then
