@@ -37,7 +37,7 @@ Partial Friend Class ClientRepForm
 
             ' With company database X this gives "[X].dbo.", which is put before every document
             ' table name.
-            Dim PrefixDB As String = "[" & (oAppSBO.Company.DatabaseName.ToString & "].dbo.")
+            Dim PrefixDB As String = "[" & (oAppSBO.Company.DatabaseName & "].dbo.")
 
             Dim sCardName = "sap.CardName"
             Dim sCardCode = "sap.CardCode"

@@ -33,7 +33,7 @@ Partial Friend Class ClientRepForm
         SAPConnectionString = sSAPConStr
         oHandler = oSBO
         ' The table name is made per company database, so each company gets its own table.
-        m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName.ToString
+        m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName
         m_sSyletorDB = "[" & sSyletorDB & "]." & "dbo."
         bSQL = SQL
         If bSQL = False Then

@@ -12,7 +12,7 @@ Partial Friend Class ClientRepForm
 
         Try
 
-            Dim oSAPDbName As String = oAppSBO.Company.DatabaseName.ToString().ToUpper()
+            Dim oSAPDbName As String = oAppSBO.Company.DatabaseName.ToUpper()
 
             Dim sCardName As String = "CardName"
             Dim sCardCode As String = "CardCode"

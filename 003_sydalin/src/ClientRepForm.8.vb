@@ -38,7 +38,7 @@ Partial Friend Class ClientRepForm
             Dim sExt2 As String
             Dim aExt2() As String
             Try
-                sDBPrefix = "[" & oAppSBO.Company.DatabaseName.ToString() & "].dbo."
+                sDBPrefix = "[" & oAppSBO.Company.DatabaseName & "].dbo."
                 sCardNameCol = "sap.CardName"
                 sCardCodeCol = "sap.CardCode"
                 sDateCol = "sap.DocDate"

@@ -26,7 +26,7 @@ Namespace sydalin
                 Dim sJournalTable As String
                 Dim sFullJournalTable As String
 
-                TargetCompanyDB = oAppSBO.Company.DatabaseName.ToString
+                TargetCompanyDB = oAppSBO.Company.DatabaseName
                 TargetCompanyDB = TargetCompanyDB.ToUpper
 
                 sJournalTable = ""

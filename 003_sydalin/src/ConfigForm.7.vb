@@ -365,8 +365,8 @@ Partial Public Class ConfigForm
 
                 oCn.Open()
 
-                sScanDocDBName = "[ScanDocs_" & oAppSBO.Company.DatabaseName.ToString & "]"
-                sSboDBName = "[" & oAppSBO.Company.DatabaseName.ToString & "].[dbo]"
+                sScanDocDBName = "[ScanDocs_" & oAppSBO.Company.DatabaseName & "]"
+                sSboDBName = "[" & oAppSBO.Company.DatabaseName & "].[dbo]"
 
                 sQuery = "Update " & sScanDocDBName & " SET " & _
                     "DocNumber = sap.DocEntry FROM " & sSboDBName & ".[OITM] as sap " & _
@@ -403,8 +403,8 @@ Partial Public Class ConfigForm
 
                 oCn.Open()
 
-                sScanDocDBName = ("ScanDocs_" & oAppSBO.Company.DatabaseName.ToString).ToUpper
-                sSboDBName = oAppSBO.Company.DatabaseName.ToString.ToUpper
+                sScanDocDBName = ("ScanDocs_" & oAppSBO.Company.DatabaseName).ToUpper
+                sSboDBName = oAppSBO.Company.DatabaseName.ToUpper
 
                 oCommand = oCn.CreateCommand
                 sQuery = "Update """ & sDBName.ToUpper & """.""" & sScanDocDBName & """ SET " & _

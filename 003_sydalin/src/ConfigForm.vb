@@ -35,7 +35,7 @@ Partial Public Class ConfigForm
         bSQL = SQL
         sDBName = DBName
         ' The company database name is appended so each company gets its own name.
-        sTableName = "SmadSet_" & oAppSBO.Company.DatabaseName.ToString
+        sTableName = "SmadSet_" & oAppSBO.Company.DatabaseName
 
         ' Runs last, so every field it may use is assigned above; its failures go to the status
         ' bar and log and are not raised to the caller.

@@ -1497,7 +1497,7 @@ Public Class ConfigTable
     SAPConnectionString = sSAPConStr
     ' One table per company database; for example, database "DB1" gives "SmadSet_DB1". The HANA
     ' paths use this name in uppercase.
-    sTableName = "SmadSet_" & oApp.Company.DatabaseName.ToString
+    sTableName = "SmadSet_" & oApp.Company.DatabaseName
     m_bSQL = bSQL
     m_sDBName = sDBName
     CreateTable(bSQL, sDBName)

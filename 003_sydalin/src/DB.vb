@@ -1077,7 +1077,7 @@ L0:
                 Return False
             End If
 
-            bAllowCheckTrans = CheckTrans("SmadSet_" + oAppSBO.Company.DatabaseName.ToString, "AllowCheckTrans")
+            bAllowCheckTrans = CheckTrans("SmadSet_" + oAppSBO.Company.DatabaseName, "AllowCheckTrans")
 
             oAppSBO.SetStatusBarMessage("Syletor Interface: check Translate table...", SAPbouiCOM.BoMessageTime.bmt_Long, False)
             oLng = New TransTable(oAppSBO, GetSyletorDBName(), sConStr, bAllowCheckTrans, bSQL)
@@ -1106,7 +1106,7 @@ L0:
             Dim SQLComm As SqlCommand = Nothing
             Dim SQLDTR As SqlDataReader = Nothing
             Try
-                If Not CheckTableExists("SmadSet_" + oAppSBO.Company.DatabaseName.ToString) Then
+                If Not CheckTableExists("SmadSet_" + oAppSBO.Company.DatabaseName) Then
                     Return True
                 End If
 
@@ -1455,9 +1455,9 @@ L0:
 
             Try
                 strSQL = strSQL.Replace("sap_syletor", SyletorDB.ToUpper())
-                strSQL = strSQL.Replace("spSyletor_InsertData", "spSyletor_InsertData_" + oAppSBO.Company.DatabaseName.ToString)
-                strSQL = strSQL.Replace("spSyletor_RollbackData", "spSyletor_RollbackData_" + oAppSBO.Company.DatabaseName.ToString)
-                strSQL = strSQL.Replace("SBODemoIL", oAppSBO.Company.DatabaseName.ToString)
+                strSQL = strSQL.Replace("spSyletor_InsertData", "spSyletor_InsertData_" + oAppSBO.Company.DatabaseName)
+                strSQL = strSQL.Replace("spSyletor_RollbackData", "spSyletor_RollbackData_" + oAppSBO.Company.DatabaseName)
+                strSQL = strSQL.Replace("SBODemoIL", oAppSBO.Company.DatabaseName)
                 SQLCon = New SqlConnection(sConStr_)
                 SQLComm = SQLCon.CreateCommand
                 SQLComm.CommandText = strSQL

@@ -430,7 +430,7 @@ Class DocColForm
         SAPConnectionString = sSAPConStr
         oHandler = oSBO
         ' The scan table is named per company database, for example ScanDocs_<database name>.
-        m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName.ToString
+        m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName
         ' For SQL Server this is a "[db].dbo." prefix that ends in a dot. For HANA the line below
         ' replaces it with the upper-cased schema name with no dot, and FillDocsForTableHana adds
         ' the "." itself. The two query builders depend on this difference.
@@ -1336,7 +1336,7 @@ Error_Handler:
                 cn.Open()
                 ' If several partners match the LIKE, the address from the last row read wins. A
                 ' partner with no match leaves the To line empty.
-                sQry = "SELECT [E_Mail] FROM [" & oAppSBO.Company.DatabaseName.ToString & "].dbo.OCRD WHERE [CardCode] Like @CardCode"
+                sQry = "SELECT [E_Mail] FROM [" & oAppSBO.Company.DatabaseName & "].dbo.OCRD WHERE [CardCode] Like @CardCode"
                 cmd = New SqlCommand(sQry, cn)
                 cmd.Parameters.AddWithValue("@CardCode", sClient)
                 oRecordSet = cmd.ExecuteReader(CommandBehavior.CloseConnection)
@@ -1548,7 +1548,7 @@ Error_Handler:
         Dim sFltrToAdd As String
         Try
 
-            sSAPDBName = oAppSBO.Company.DatabaseName.ToString().ToUpper()
+            sSAPDBName = oAppSBO.Company.DatabaseName.ToUpper()
             sCardName = "CardName"
             sCardCode = "CardCode"
             sDocDateName = "DocDate"
@@ -1670,7 +1670,7 @@ Error_Handler:
         Dim sFltrToAdd As String
         Try
 
-            sSAPDBName = "[" & oAppSBO.Company.DatabaseName.ToString() & "].dbo."
+            sSAPDBName = "[" & oAppSBO.Company.DatabaseName & "].dbo."
             sCardName = "sap.CardName"
             sCardCode = "sap.CardCode"
             sDocDateName = "sap.DocDate"

@@ -29,7 +29,7 @@ Partial Class DocsForm
         oHandler = oSBO
         ' The scan table name is per company database, e.g. database SBODemo gives
         ' ScanDocs_SBODemo.
-        sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName.ToString
+        sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName
         sSyletorDB = sSDB
         bSQL = SQL
         ConnectionString = sConStr
@@ -75,7 +75,7 @@ L0:
             Try
                 Con = New SqlConnection(SAPConnectionString)
                 Con.Open()
-                Dim sDB As String = "[" & oAppSBO.Company.DatabaseName.ToString & "].[dbo]"
+                Dim sDB As String = "[" & oAppSBO.Company.DatabaseName & "].[dbo]"
                 If sTabType = "150" Then
                     ' COLLATE DATABASE_DEFAULT makes the comparison use the company database's
                     ' collation.
@@ -110,7 +110,7 @@ L0:
                 Con.Open()
                 ' On HANA the schema name is quoted, so it must match in case; the upper-cased
                 ' database name is used.
-                Dim sDB As String = oAppSBO.Company.DatabaseName.ToString.ToUpper
+                Dim sDB As String = oAppSBO.Company.DatabaseName.ToUpper
                 If sTabType = "150" Then
                     sSQL = "SELECT ""DocEntry"" FROM """ & sDB & """.""OITM"" WHERE ""ItemCode"" LIKE N'" & sOldID & "'"
                 Else
@@ -257,7 +257,7 @@ L0:
             Dim Cmd As SqlCommand = Nothing
             Dim Con As SqlConnection = Nothing
             Try
-                Dim sDB As String = oAppSBO.Company.DatabaseName.ToString.ToUpper
+                Dim sDB As String = oAppSBO.Company.DatabaseName.ToUpper
                 sSQL = "SELECT [DateFormat],[DateSep] FROM [" & sDB & "].[dbo].[OADM]"
                 Con = New SqlConnection(SAPConnectionString)
                 Con.Open()
@@ -345,7 +345,7 @@ L0:
     ''' </summary>
     Private Function GetDocEntry(sDocNum As String, sTabName As String, sDocDate As String) As String
         Dim sDocEntry As String = ""
-        Dim sDB As String = oAppSBO.Company.DatabaseName.ToString.ToUpper
+        Dim sDB As String = oAppSBO.Company.DatabaseName.ToUpper
         Dim sSQL As String = ""
         ' GetDateFormat must run before the parse, both for the pattern and for the culture it
         ' sets.

@@ -88,7 +88,7 @@ Partial Friend Class DocsForm
                                 ' further.
                                 Continue While
                         End Select
-                        sSBODB = oAppSBO.Company.DatabaseName.ToString() & ".dbo." & sTargetType
+                        sSBODB = oAppSBO.Company.DatabaseName & ".dbo." & sTargetType
 
                         ' Each fragment starts with " UNION ", so the caller has to put a first
                         ' SELECT in front of the result. UNION, not UNION ALL, drops the duplicate
@@ -125,7 +125,7 @@ Partial Friend Class DocsForm
                 With Me
                     oConnection = New OdbcConnection(SAPConnectionString)
                     oConnection.Open()
-                    Dim sSBOCompanyName As String = oAppSBO.Company.DatabaseName.ToString.ToUpper
+                    Dim sSBOCompanyName As String = oAppSBO.Company.DatabaseName.ToUpper
                     ' HANA treats quoted identifiers as case-sensitive, so the schema is the
                     ' upper-cased company database name and every table and column is quoted.
                     sQuery = "SELECT DISTINCT """ & sALias & """.""TrgetEntry"",""" & sALias & """.""TargetType"" FROM """ & sSBOCompanyName & """.""" & sALias & """,""" & sSBOCompanyName & """.""" & sTabName & """ WHERE """ & sALias & """.""DocEntry"" = """ & sTabName & """.""DocEntry"" AND """ & sTabName & """.""DocEntry"" = ? AND ""TargetType"" >0"
@@ -168,7 +168,7 @@ Partial Friend Class DocsForm
                             Case Else
                                 Continue While
                         End Select
-                        sSBODB = """" & oAppSBO.Company.DatabaseName.ToString().ToUpper() & """.""" & sTargetType & """"
+                        sSBODB = """" & oAppSBO.Company.DatabaseName.ToUpper() & """.""" & sTargetType & """"
                         ' The custom table is qualified with sSyletorDB only on HANA. In the SQL
                         ' Server branch it resolves in the connection's current database.
                         sSyletorQuery = sSyletorQuery & " UNION SELECT " & sSyletorTable & ".* FROM """ & sSyletorDB.ToUpper & """.""" & sSyletorTable & """," & sSBODB & " WHERE ""DOCNUMBER"" = ""DocNum"" And ""DocEntry"" = " & sRDOCEntry & " AND ""DOCTABLE"" = N'" & sTargetType & "' "
@@ -254,7 +254,7 @@ Partial Friend Class DocsForm
                             Case Else
                                 Continue While
                         End Select
-                        sSBODB = oAppSBO.Company.DatabaseName.ToString() & ".dbo." & sBaseType
+                        sSBODB = oAppSBO.Company.DatabaseName & ".dbo." & sBaseType
                         ' DocNum is cast to text so it compares with DocNumber. DocTable takes the
                         ' header table code, for example "ORDR", not the numeric type.
                         sSyletorQuery = sSyletorQuery & " UNION SELECT " & sSyletorTable & ".* FROM " & sSyletorTable & "," & sSBODB & " WHERE DocNumber = cast(DocNum as varchar(10)) And DocEntry = " & sRDOCEntry & " AND DocTable = N'" & sBaseType & "' "
@@ -284,7 +284,7 @@ Partial Friend Class DocsForm
                 With Me
                     oConnection = New OdbcConnection(SAPConnectionString)
                     oConnection.Open()
-                    Dim sSBOCompanyName As String = oAppSBO.Company.DatabaseName.ToString.ToUpper
+                    Dim sSBOCompanyName As String = oAppSBO.Company.DatabaseName.ToUpper
                     sQuery = "SELECT DISTINCT """ & sALias & """.""BaseType"",""" & sALias & """.""BaseEntry"" FROM """ & sSBOCompanyName & """.""" & sALias & """,""" & sSBOCompanyName & """.""" & sTabName & """ WHERE """ & sALias & """.""DocEntry"" = """ & sTabName & """.""DocEntry"" AND """ & sTabName & """.""DocEntry"" = ? AND """ & sALias & """.""BaseType"" >0"
                     LogInfo("DocsForm::GetBase: SQL Query : " & sQuery)
                     oCommand = New OdbcCommand(sQuery, oConnection)
@@ -322,7 +322,7 @@ Partial Friend Class DocsForm
                             Case Else
                                 Continue While
                         End Select
-                        sSBODB = """" & oAppSBO.Company.DatabaseName.ToString().ToUpper() & """.""" & sBaseType & """"
+                        sSBODB = """" & oAppSBO.Company.DatabaseName.ToUpper() & """.""" & sBaseType & """"
 
                         sSyletorQuery = sSyletorQuery & " UNION SELECT " & sSyletorTable & ".* FROM """ & sSyletorDB.ToUpper & """.""" & sSyletorTable & """," & sSBODB & " WHERE ""DOCNUMBER"" = ""DocNum"" And ""DocEntry"" = " & sRDOCEntry & " AND ""DOCTABLE"" = N'" & sBaseType & "' "
 

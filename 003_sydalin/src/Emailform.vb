@@ -339,7 +339,7 @@ Catcher:
                 oConnection = New System.Data.Odbc.OdbcConnection(SAPConnectionString)
                 Dim _dbname As String
                 oConnection.Open()
-                _dbname = oAppSBO.Company.DatabaseName.ToString.ToUpper
+                _dbname = oAppSBO.Company.DatabaseName.ToUpper
                 ' The table names carry HANA-style double quotes, and the schema is the company
                 ' database name in upper case. ODBC binds "?" by position, so the parameter name
                 ' below is ignored and only the order counts.

@@ -364,7 +364,7 @@ Friend Class PrintDocForm
         oHandler = oSBO
 
         ' Set the report table name
-        m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName.ToString
+        m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName
         ' This builds a prefix for table names in queries. For example, "Db1" becomes
         ' "[Db1].dbo.".
         m_sSyletorDB = "[" & sSyletorDB & "]." & "dbo."
@@ -803,7 +803,7 @@ L0:
 
             Dim sDBName As String
             Dim sFieldName As String
-            sDBName = "[" & oAppSBO.Company.DatabaseName.ToString & "]." & "dbo."
+            sDBName = "[" & oAppSBO.Company.DatabaseName & "]." & "dbo."
             sFieldName = "DocNum"
             ' In OCTR the document number column is ContractID, and the same name is used to read
             ' each row back.

@@ -533,7 +533,7 @@ Friend Class ProjectRepForm
         oHandler = oSBO
         ' Each company's scan records live in their own table: "ScanDocs_" plus the company
         ' database name.
-        m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName.ToString
+        m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName
         ' On SQL Server the scan database becomes a "[name].dbo." prefix placed right before a
         ' bracketed table. On HANA it is the upper-cased schema name, so "Scans" becomes "SCANS".
         m_sSyletorDB = "[" & sSyletorDB & "].dbo."
@@ -1825,7 +1825,7 @@ SubExit:
         Dim oReader As Odbc.OdbcDataReader = Nothing
 
         Try
-            Dim sCompCode As String = oAppSBO.Company.DatabaseName.ToString.ToUpper
+            Dim sCompCode As String = oAppSBO.Company.DatabaseName.ToUpper
             sCardName = "CardName"
             sCardCode = "CardCode"
             sDocDate = "DocDate"
@@ -1941,7 +1941,7 @@ SubExit:
 
         Try
 
-            Dim sCompCode As String = "[" & oAppSBO.Company.DatabaseName.ToString & "].dbo."
+            Dim sCompCode As String = "[" & oAppSBO.Company.DatabaseName & "].dbo."
             Dim sDocNum, sSortBy As String
             sDocNum = "Src." & oLng("docnum", "Document Number")
             sSortBy = ""

@@ -23,7 +23,7 @@ Partial Friend Class RepForm
         oConfigTable = oSBO.ConfigTab
         ConnectionString = sConStr
         SAPConnectionString = sSAPConStr
-        m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName.ToString
+        m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName
         m_sSyletorDB = "[" & sSyletorDB & "].dbo."
         bSQL = SQL
         ' Over ODBC the names are upper-cased, and the Syletor prefix becomes the bare upper-case

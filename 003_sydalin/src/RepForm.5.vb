@@ -106,7 +106,7 @@ Partial Friend Class RepForm
                                     oMenuItem.Activate()
 
                                     Dim oForm As SAPbouiCOM.Form
-                                    oForm = CType(oAppSBO.Forms.ActiveForm(), SAPbouiCOM.Form)
+                                    oForm = oAppSBO.Forms.ActiveForm
 
                                     ' If the report is still the active form, no document form was
                                     ' opened, so there is nothing to search.
@@ -127,7 +127,7 @@ Partial Friend Class RepForm
                                         oAppSBO.SendKeys("{TAB}")
 
                                         Dim oJEForm As SAPbouiCOM.Form
-                                        oJEForm = CType(oAppSBO.Forms.ActiveForm(), SAPbouiCOM.Form)
+                                        oJEForm = oAppSBO.Forms.ActiveForm
                                         oItem = oJEForm.Items.Item("6")
                                         Dim oEdit As SAPbouiCOM.EditText = oItem.Specific
                                         oEdit.Value = sDocNum
@@ -142,7 +142,7 @@ Partial Friend Class RepForm
                                         Dim oItem As SAPbouiCOM.Item
 
                                         Dim oTSForm As SAPbouiCOM.Form
-                                        oTSForm = CType(oAppSBO.Forms.ActiveForm(), SAPbouiCOM.Form)
+                                        oTSForm = oAppSBO.Forms.ActiveForm
                                         oItem = oTSForm.Items.Item("11")
                                         Dim oEdit As SAPbouiCOM.EditText = oItem.Specific
                                         oEdit.Value = sDocNum

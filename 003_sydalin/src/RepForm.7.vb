@@ -166,7 +166,7 @@ Partial Friend Class RepForm
                 sAddStr = " AND " & sAddStr
             End If
 
-            Dim sDbPrefix As String = "[" & oAppSBO.Company.DatabaseName.ToString() & "].dbo."
+            Dim sDbPrefix As String = "[" & oAppSBO.Company.DatabaseName & "].dbo."
 
             If m_sSortBy = "" Then
                 m_sSortBy = asFieldsName(0)

@@ -53,7 +53,7 @@ Partial Friend Class RepForm
 
             cp_InvoiceAnd = oForm.Items.Item("check3").Specific
             cp_ReceiptOr = oForm.Items.Item("check4").Specific
-            sDBName = oAppSBO.Company.DatabaseName.ToString().ToUpper()
+            sDBName = oAppSBO.Company.DatabaseName.ToUpper()
             If sTableName = "OCRD" Or sTableName = "OITM" Or sTableName = "OBNK" Or sTableName = "OACT" Then
                 sTmp = sTmp & " FROM " & sDBName & "." & sTableName
                 sTmp = sTmp & " WHERE (NOT EXISTS(SELECT * FROM " & m_sSyletorDB & "." & m_sTableName _
@@ -157,7 +157,7 @@ Partial Friend Class RepForm
 
             cp_InvoiceAnd = oForm.Items.Item("check3").Specific
             cp_ReceiptOr = oForm.Items.Item("check4").Specific
-            sDBName = "[" & oAppSBO.Company.DatabaseName.ToString() & "]" & "." & "dbo" & "."
+            sDBName = "[" & oAppSBO.Company.DatabaseName & "]" & "." & "dbo" & "."
             If sTableName = "OCRD" Or sTableName = "OITM" Or sTableName = "OBNK" Or sTableName = "OACT" Then
                 sTmp = sTmp & " FROM " & sDBName & sTableName & " AS " & sTableName & " "
                 sTmp = sTmp & " WHERE (NOT EXISTS(SELECT * FROM " & m_sSyletorDB & "[" & m_sTableName _
@@ -225,7 +225,7 @@ Partial Friend Class RepForm
                 sQuery = sQuery & sTableName & "." & sFieldName & " As [" & oLng(sFieldName, sFieldName) & "]" & ","
             Next
             sQuery = sQuery.TrimEnd(",")
-            sDBName = "[" & oAppSBO.Company.DatabaseName.ToString() & "]" & "." & "dbo" & "."
+            sDBName = "[" & oAppSBO.Company.DatabaseName & "]" & "." & "dbo" & "."
             sQuery = sQuery & " FROM " & sDBName & sTableName & " AS " & sTableName & " "
             cp_ReceiptOr = oForm.Items.Item("check4").Specific
             If sTableName = "OCRD" Or sTableName = "OITM" Or sTableName = "OBNK" Or sTableName = "OACT" Then

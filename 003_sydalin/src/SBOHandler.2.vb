@@ -316,7 +316,7 @@ Partial Public Class SBOHandler
 
             sSection = App.Company.DatabaseName
             sType = INIRead(sFileSyletorDB, "Common", "DBType", "SQL")
-            bSQL = IIf(sType = "SQL", True, False)
+            bSQL = (sType = "SQL")
             sSource = INIRead(sFileSyletorDB, sSection, "DataSource")
             sDBName = INIRead(sFileSyletorDB, sSection, "InitialCatalog")
             sUser = INIRead(sFileSyletorDB, sSection, "UserID")
@@ -506,7 +506,7 @@ Partial Public Class SBOHandler
 
         sSection = App.Company.DatabaseName
         sType = INIRead(sFileSyletorDB, "Common", "DBType", "SQL")
-        bSQL = IIf(sType = "SQL", True, False)
+        bSQL = (sType = "SQL")
         sSAPSource = INIRead(sFileSyletorDB, sSection, "DataSource")
         sDBName = INIRead(sFileSyletorDB, sSection, "InitialCatalog")
         sSAPuser = INIRead(sFileSyletorDB, sSection, "UserID")
@@ -548,7 +548,7 @@ Partial Public Class SBOHandler
         Dim sDBSection As String = "Connection"
 
         sType = INIRead(sFileSyletorDB, "Common", "DBType", "SQL")
-        bSQL = IIf(sType = "SQL", True, False)
+        bSQL = (sType = "SQL")
         sSource = INIRead(sFileSyletorDB, sDBSection, "DataSource")
         If sSource = "" Then
             sDBSection = "Connection_" & App.Company.DatabaseName

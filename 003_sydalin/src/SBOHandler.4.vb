@@ -53,7 +53,7 @@ Partial Public Class SBOHandler
 
         sCodeTract = "oForm.Title"
         ' The table is named per company database, e.g. database "SBODEMO" gives ScanDocs_SBODEMO.
-        Dim sDBNotes As String = "ScanDocs_" & App.Company.DatabaseName.ToString()
+        Dim sDBNotes As String = "ScanDocs_" & App.Company.DatabaseName
         Dim sSQLCmd As String = ""
         If bSQL Then
             Dim SqlCon As SqlConnection = Nothing
@@ -137,7 +137,7 @@ Partial Public Class SBOHandler
         ' Returning here, before Freeze, means no early exit can leave the form frozen.
         If oGrid Is Nothing Then Exit Sub
 
-        Dim sDBNotes As String = "ScanDocs_" & App.Company.DatabaseName.ToString()
+        Dim sDBNotes As String = "ScanDocs_" & App.Company.DatabaseName
         sCodeTract = "Fill DataTable"
         Dim oODBCCon As OdbcConnection = Nothing
         Dim oODBCCmd As OdbcCommand = Nothing

@@ -213,7 +213,7 @@ Partial Public Class SBOHandler
 
                 oSQLConnection = New SqlConnection(sSAPConStr)
                 oSQLConnection.Open()
-                sSystemDB = "[" + App.Company.DatabaseName.ToString + "].[dbo]"
+                sSystemDB = "[" + App.Company.DatabaseName + "].[dbo]"
                 If sTabType = "150" Then
                     ' LIKE treats % and _ in sOldID as wildcards, so such a code can match several
                     ' rows, and only the first is read.

@@ -130,7 +130,7 @@ Partial Public Class SBOHandler
             ' A configured path without an extension is treated as a folder: it is created if
             ' missing and given a per-user file name. Example: "C:\Scan" and user id "7" gives
             ' "C:\Scan\b7.xml". A path with an extension is used as the file itself.
-            bIsResponseBlank = IIf(System.IO.Path.GetExtension(oXmlresponsePath) = "", True, False)
+            bIsResponseBlank = (System.IO.Path.GetExtension(oXmlresponsePath) = "")
             If bIsResponseBlank Then
                 If Directory.Exists(oXmlresponsePath) = False Then
                     Directory.CreateDirectory(oXmlresponsePath)
@@ -139,7 +139,7 @@ Partial Public Class SBOHandler
             End If
 
             oXmlresponsePathLoc = oConfigTable.GetSendXMLPath(True)
-            bIsResponseBlankLoc = IIf(System.IO.Path.GetExtension(oXmlresponsePathLoc) = "", True, False)
+            bIsResponseBlankLoc = (System.IO.Path.GetExtension(oXmlresponsePathLoc) = "")
             If bIsResponseBlankLoc Then
                 If Directory.Exists(oXmlresponsePathLoc) = False Then
                     Directory.CreateDirectory(oXmlresponsePathLoc)
@@ -149,7 +149,7 @@ Partial Public Class SBOHandler
             End If
 
             oXmlTracerPath = oConfigTable.GetXMLPath(False)
-            bIsTracerBlank = IIf(System.IO.Path.GetExtension(oXmlTracerPath) = "", True, False)
+            bIsTracerBlank = (System.IO.Path.GetExtension(oXmlTracerPath) = "")
             If bIsTracerBlank Then
                 If Directory.Exists(oXmlTracerPath) = False Then
                     Directory.CreateDirectory(oXmlTracerPath)
@@ -160,7 +160,7 @@ Partial Public Class SBOHandler
             End If
 
             oXmlTracerPathLoc = oConfigTable.GetXMLPath(True)
-            bIsTracerBlankLoc = IIf(System.IO.Path.GetExtension(oXmlTracerPathLoc) = "", True, False)
+            bIsTracerBlankLoc = (System.IO.Path.GetExtension(oXmlTracerPathLoc) = "")
             If bIsTracerBlankLoc Then
                 If Directory.Exists(oXmlTracerPathLoc) = False Then
                     Directory.CreateDirectory(oXmlTracerPathLoc)
@@ -378,7 +378,7 @@ Partial Public Class SBOHandler
         Dim sSQL As String = ""
         Dim sSQL1 As String = ""
         Dim sDBName As String
-        sDBName = "ScanDocs_" & App.Company.DatabaseName.ToString
+        sDBName = "ScanDocs_" & App.Company.DatabaseName
 
         If bSQL Then
             '**********************Get Doc Items************************
@@ -444,7 +444,7 @@ Partial Public Class SBOHandler
                         App.SetStatusBarMessage("Error : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         LogInfo("Error in sub SBOHandler::InsertBaseDocs : " & ex.Message & vbCrLf & "SQL Query : " & sSQL1)
                     Finally
-                        Call Cleanup(CType(drd, IDisposable), CType(dcmd, IDisposable), CType(dcn, IDisposable))
+                        Call Cleanup(drd, dcmd, dcn)
                     End Try
                 End While
                 rd.Close()
@@ -453,7 +453,7 @@ Partial Public Class SBOHandler
                 App.SetStatusBarMessage("Error : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                 LogInfo("Error in sub SBOHandler::InsertBaseDocs : " & ex.Message & vbCrLf & "SQL Query : " & sSQL)
             Finally
-                Call Cleanup(CType(rd, IDisposable), CType(cmd, IDisposable), CType(cn, IDisposable))
+                Call Cleanup(rd, cmd, cn)
             End Try
         Else
             Dim cn As OdbcConnection = Nothing

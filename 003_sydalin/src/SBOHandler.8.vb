@@ -25,7 +25,7 @@ Partial Public Class SBOHandler
             Dim sSQL As String = ""
             ' Scan rows live in a per-company table, ScanDocs_ plus the company database name,
             ' inside the database named by GetSyletorDBName.
-            Dim SScanDocTable As String = "[" & GetSyletorDBName() & "].dbo.ScanDocs_" + App.Company.DatabaseName.ToString
+            Dim SScanDocTable As String = "[" & GetSyletorDBName() & "].dbo.ScanDocs_" + App.Company.DatabaseName
 
             ' The SAP connection is used because the statement also reads the document header
             ' table.
@@ -90,7 +90,7 @@ Partial Public Class SBOHandler
 
             ' Has no database prefix, so the table is resolved in the database sConStr opens.
             ' CopyDraftScans names the database explicitly instead.
-            s2 = "ScanDocs_" & App.Company.DatabaseName.ToString
+            s2 = "ScanDocs_" & App.Company.DatabaseName
 
             ' MultipleActiveResultSets=True lets the lookups below open a new reader on oCon while
             ' oRead1 or oRead4 is still reading on it. Without it, each nested ExecuteReader

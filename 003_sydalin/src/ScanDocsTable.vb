@@ -242,7 +242,7 @@ Public Class ScanDocsTable
 
         ' One table per company database. For a company database named ABC the table is
         ' ScanDocs_ABC.
-        sTableName = "ScanDocs_" & oApp.Company.DatabaseName.ToString()
+        sTableName = "ScanDocs_" & oApp.Company.DatabaseName
 
         ' The result of CreateTable is ignored, so construction goes on even if the table could
         ' not be made.

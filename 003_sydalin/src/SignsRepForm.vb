@@ -52,7 +52,7 @@ Class SignsRepForm
             oConfig = oCfg
             SAPConnectionString = sSAPConStr
             bSQL = SQL
-            m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName.ToString
+            m_sTableName = "ScanDocs_" & oAppSBO.Company.DatabaseName
             m_sSyletorDB = sSyletorDB
             ' HANA keeps the names the tables were created with unquoted in upper case.
             If Not bSQL Then

@@ -281,7 +281,7 @@ errHandler:
         Dim Syletor As String = oAppSBO.Company.DatabaseName
 
         sDBType = INIRead(INIPath, "Common", "DBType", "SQL")
-        m_bSQL = IIf(sDBType = "SQL", True, False)
+        m_bSQL = (sDBType = "SQL")
         Server = INIRead(INIPath, Syletor, "DataSource", "")
         DatabaseName = INIRead(INIPath, Syletor, "InitialCatalog", "")
         UserID = INIRead(INIPath, Syletor, "UserID", "")
@@ -315,7 +315,7 @@ errHandler:
         Dim Connection As String = "Connection"
 
         sDBType = INIRead(INIPath, "Common", "DBType", "SQL")
-        m_bSQL = IIf(sDBType = "SQL", True, False)
+        m_bSQL = (sDBType = "SQL")
         Server = INIRead(INIPath, Connection, "DataSource", "")
 
         If Server = "" Then
@@ -485,7 +485,7 @@ errHandler:
         oEdit = oForm.Items.Item("Query").Specific
         Dim sQuery As String = ""
         Dim oOption As SAPbouiCOM.OptionBtn = oForm.Items.Item("SAP").Specific
-        bIsSAP = IIf(oOption.Selected = True, True, False)
+        bIsSAP = oOption.Selected
 
 
         If bIsSAP Then

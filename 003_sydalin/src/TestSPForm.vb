@@ -212,7 +212,7 @@ L0:
 
         Dim CompanyDB As String = oAppSBO.Company.DatabaseName
         Dim sDBType As String = INIRead(sFileName, "Common", "DBType", "SQL")
-        m_bSQL = IIf(sDBType = "SQL", True, False)
+        m_bSQL = (sDBType = "SQL")
 
         server = INIRead(sFileName, CompanyDB, "DataSource", "")
 
@@ -244,7 +244,7 @@ L0:
         Dim sSection As String = "Connection"
 
         Dim sDBType As String = INIRead(sFileName, "Common", "DBType", "SQL")
-        m_bSQL = IIf(sDBType = "SQL", True, False)
+        m_bSQL = (sDBType = "SQL")
 
         server = INIRead(sFileName, sSection, "DataSource", "")
 
@@ -398,7 +398,7 @@ L0:
     Private Sub FillSPList()
         Dim oCombo As SAPbouiCOM.ComboBox = oForm.Items.Item("cmbSP").Specific
         Dim oSAP As SAPbouiCOM.OptionBtn = oForm.Items.Item("SAP").Specific
-        Dim bSap As Boolean = IIf(oSAP.Selected = True, True, False)
+        Dim bSap As Boolean = oSAP.Selected
 
         If bSap Then
             ConnectionString = BuildSAPConnectionString()
@@ -469,7 +469,7 @@ L0:
         Dim oEditText As SAPbouiCOM.EditText = oForm.Items.Item("Query").Specific
         Dim oSAP As SAPbouiCOM.OptionBtn = oForm.Items.Item("SAP").Specific
 
-        Dim bSap As Boolean = IIf(oSAP.Selected = True, True, False)
+        Dim bSap As Boolean = oSAP.Selected
 
         If bSap Then
             ConnectionString = BuildSAPConnectionString()
