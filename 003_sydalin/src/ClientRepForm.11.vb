@@ -26,7 +26,7 @@ Partial Friend Class ClientRepForm
         Public ControlKey As String
         Public DocumentNumber As String
 
-        Public ReadOnly Property IsEmpty() As Boolean
+        Public ReadOnly Property IsFilled() As Boolean
             Get
                 Return (TableName.Length > 0 And ControlKey.Length > 0)
             End Get

@@ -353,7 +353,7 @@ Partial Friend Class ClientRepForm
                             ' A description of "0" picks no single table. sSelect becomes "0",
                             ' which also routes Perform to the multi-type fill.
                             If oValidVal.Description <> "0" Then
-                                sSelect = oConfig.DocTypeToName(oValidVal.Value)
+                                sSelect = oConfig.DocTypeToTableName(oValidVal.Value)
                             Else
                                 sSelect = "0"
                             End If
@@ -475,7 +475,7 @@ Partial Friend Class ClientRepForm
                                 sDrEx = "N"
 
                                 If oValidVal.Description <> "0" Then
-                                    doctype = oConfig.DocTypeToName(oValidVal.Value)
+                                    doctype = oConfig.DocTypeToTableName(oValidVal.Value)
                                     If (doctype = "OPCH" AndAlso oValidVal.Value = "חשבוניות שריון רכש") Then
                                         sRcEx = "Y"
                                     End If

@@ -329,7 +329,7 @@ Partial Friend Class ClientRepForm
                 ' oLng("doctype").
                 sDocNum = CStr(oDataTable.GetValue(5, i))
                 sPath = oDataTable.GetValue(1, i).Trim(" ")
-                sDocType = oConfig.DocTypeToName(oDataTable.GetValue(oLng("doctype", "Document Type"), i))
+                sDocType = oConfig.DocTypeToTableName(oDataTable.GetValue(oLng("doctype", "Document Type"), i))
                 If bSQL Then
                     ' bSQL picks the cast length used to compare Path. The same length must appear
                     ' in the DELETE clause built further down so both queries match the same rows.

@@ -11,7 +11,7 @@ Namespace sydalin
 ''' through ODBC.
 ''' </summary>
 Public Class ConfigTable
-  Inherits DBHanler
+  Inherits DBHandler
   Private sTableName As String = ""
   Private ConnectionString As String = ""
   Private SAPConnectionString As String = ""

@@ -45,7 +45,7 @@ Class DocColForm
         Public DocumentNumber As String
 
 
-        Public ReadOnly Property IsEmpty As Boolean
+        Public ReadOnly Property IsFilled As Boolean
             Get
                 ' True only when both fields have text. And evaluates both sides, so if either
                 ' field is Nothing it throws.

@@ -18,7 +18,7 @@ Partial Friend Class DocsForm
         Public DocumentEntry As String       'DocEntry
         Public DocumentDate As String        'DocDate
 
-        Public ReadOnly Property IsEmpty() As Boolean
+        Public ReadOnly Property IsFilled() As Boolean
             Get
                 Return TableName.Length > 0 And ControlKey.Length > 0
             End Get

@@ -78,13 +78,12 @@ Class EmailForm
             Dim item As SAPbouiCOM.Item
             Dim but As SAPbouiCOM.Button
 
-            ' Although named nextY, this holds the left position. The second button sits 70 to the
-            ' right: a width of 65 plus a gap of 5.
-            Dim nextY As Long = 20
+            ' The second button sits 70 to the right: a width of 65 plus a gap of 5.
+            Dim nextLeft As Long = 20
 
             sCurrentProc = "Adding an send email button"
             item = oForm.Items.Add("send", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
-            item.Left = nextY
+            item.Left = nextLeft
             item.Width = 65
             ' The buttons sit 30 above the bottom edge. The grid ends at ClientHeight - 35, which
             ' leaves a 5-pixel gap.
@@ -96,8 +95,8 @@ Class EmailForm
 
             sCurrentProc = "Adding an Cancel button"
             item = oForm.Items.Add("cancel", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
-            nextY = nextY + 70
-            item.Left = nextY
+            nextLeft = nextLeft + 70
+            item.Left = nextLeft
             item.Width = 65
             item.Top = oForm.ClientHeight - 30
             item.Height = 19

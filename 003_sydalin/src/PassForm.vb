@@ -47,66 +47,66 @@ Public Class PassForm
         End Try
         Globals.KillObject(oCreationPackage)
         Dim oItem As SAPbouiCOM.Item
-        Dim szLineHeight, szTop As Long
-        Const szLeft As Integer = 15
-        szLineHeight = 29
-        szTop = 15
+        Dim iLineHeight, iTop As Long
+        Const iLeft As Integer = 15
+        iLineHeight = 29
+        iTop = 15
         Dim oStaticText As SAPbouiCOM.StaticText
         Dim oButton As SAPbouiCOM.Button
 
         With oPassInput
             .Title = oLng("ch_pass", "Change Password")
             ' Height is 15 + 5 * 29 = 160.
-            .Height = szTop + 5 * szLineHeight
+            .Height = iTop + 5 * iLineHeight
             .Width = 300
 
             oItem = .Items.Add("old_lbl", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             ' Labels sit on the right at 300 - 15 - 130 = 155, and edit fields sit on the left at
             ' 15.
-            oItem.Left = .Width - szLeft - 130
+            oItem.Left = .Width - iLeft - 130
             oItem.Width = 130
-            oItem.Top = szTop
+            oItem.Top = iTop
             oItem.Height = 20
             oStaticText = oItem.Specific
             oStaticText.Caption = oLng(oItem.UniqueID, "Old Password ")
 
             oItem = .Items.Add("old", SAPbouiCOM.BoFormItemTypes.it_EDIT)
-            oItem.Left = szLeft
+            oItem.Left = iLeft
             oItem.Width = 130
-            oItem.Top = szTop
+            oItem.Top = iTop
             oItem.Height = 20
             oOldPass = oItem.Specific
             oOldPass.String = ""
 
             oItem = .Items.Add("new1_lbl", SAPbouiCOM.BoFormItemTypes.it_STATIC)
-            oItem.Left = .Width - szLeft - 130
+            oItem.Left = .Width - iLeft - 130
             oItem.Width = 130
-            oItem.Top = szTop + szLineHeight
+            oItem.Top = iTop + iLineHeight
             oItem.Height = 20
             oStaticText = oItem.Specific
             oStaticText.Caption = oLng(oItem.UniqueID, "New Password")
 
             oItem = .Items.Add("new1", SAPbouiCOM.BoFormItemTypes.it_EDIT)
-            oItem.Left = szLeft
+            oItem.Left = iLeft
             oItem.Width = 130
-            oItem.Top = szTop + szLineHeight
+            oItem.Top = iTop + iLineHeight
             oItem.Height = 20
             oNew1Pass = oItem.Specific
             oNew1Pass.String = ""
 
 
             oItem = .Items.Add("new2_lbl", SAPbouiCOM.BoFormItemTypes.it_STATIC)
-            oItem.Left = .Width - szLeft - 130
+            oItem.Left = .Width - iLeft - 130
             oItem.Width = 130
-            oItem.Top = szTop + 2 * szLineHeight
+            oItem.Top = iTop + 2 * iLineHeight
             oItem.Height = 20
             oStaticText = oItem.Specific
             oStaticText.Caption = oLng(oItem.UniqueID, "Confirm New Password")
 
             oItem = .Items.Add("new2", SAPbouiCOM.BoFormItemTypes.it_EDIT)
-            oItem.Left = szLeft
+            oItem.Left = iLeft
             oItem.Width = 130
-            oItem.Top = szTop + 2 * szLineHeight
+            oItem.Top = iTop + 2 * iLineHeight
             oItem.Height = 20
             oNew2Pass = oItem.Specific
             oNew2Pass.String = ""
@@ -114,18 +114,18 @@ Public Class PassForm
             oItem = .Items.Add("pass", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             ' OK lands at 300 - 15 - 65 - 10 - 65 = 145, leaving a 10 pixel gap before Cancel at
             ' 220.
-            oItem.Left = .Width - szLeft - 65 - 10 - 65
+            oItem.Left = .Width - iLeft - 65 - 10 - 65
             oItem.Width = 65
-            oItem.Top = szTop + 3 * szLineHeight
+            oItem.Top = iTop + 3 * iLineHeight
             oItem.Height = 20
             oButton = oItem.Specific
             oButton.Caption = oLng(oItem.UniqueID, "OK")
             ' ID "2" gets the platform's own Cancel close, so no handler is needed, bCancel stays
             ' True, and the delegate is skipped.
             oItem = .Items.Add("2", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
-            oItem.Left = .Width - szLeft - 65
+            oItem.Left = .Width - iLeft - 65
             oItem.Width = 65
-            oItem.Top = szTop + 3 * szLineHeight
+            oItem.Top = iTop + 3 * iLineHeight
             oItem.Height = 20
             oItem.LinkTo = "1"
             oButton = oItem.Specific

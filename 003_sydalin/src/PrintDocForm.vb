@@ -30,7 +30,7 @@ Friend Class PrintDocForm
         Public TableName As String
         Public ControlKey As String
         Public DocumentNumber As String
-        Public ReadOnly Property IsEmpty() As Boolean
+        Public ReadOnly Property IsFilled() As Boolean
             Get
                 Return ((TableName.Length > 0) And (ControlKey.Length > 0))
             End Get
@@ -154,7 +154,7 @@ Friend Class PrintDocForm
             oItem.Height = 19
             oCombo = oItem.Specific
             oCombo.DataBind.SetBound(True, "", "DocType")
-            ' The first argument is the Value that Print hands to oConfig.DocTypeToName, and the
+            ' The first argument is the Value that Print hands to oConfig.DocTypeToTableName, and the
             ' second is the description.
             oCombo.ValidValues.Add("חשבוניות מס", "133")
 
@@ -708,9 +708,9 @@ L0:
                             End If
                             sTableName = oValidValue.Value
                             ' The combo's Value, the first argument given to ValidValues.Add, is
-                            ' the key passed to DocTypeToName. That mapping must accept exactly
+                            ' the key passed to DocTypeToTableName. That mapping must accept exactly
                             ' the strings added to the DocType combo.
-                            sTableName = oConfig.DocTypeToName(sTableName)
+                            sTableName = oConfig.DocTypeToTableName(sTableName)
                             sDateField = "DocDate"
                             sDocNumField = "DocNum"
                             If sTableName = "OSCL" Then
@@ -811,7 +811,7 @@ L0:
                 ' Contract Document number is called contractID.
                 sFieldName = "ContractID"
             End If
-            ' The table name comes from the DocTypeToName mapping and is inserted into the query
+            ' The table name comes from the DocTypeToTableName mapping and is inserted into the query
             ' text unquoted, prefixed by the company database, for example [Db1].dbo.OINV.
             sSQL = "SELECT " & sFieldName & " FROM " & sDBName & sTableName
             If sTableName = "OINV" Then

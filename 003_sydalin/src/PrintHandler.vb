@@ -43,7 +43,7 @@ Public Class PrintHandler
     ''' </summary>
     Public Property WidthsOfcolumns() As ArrayList = Nothing
 
-    Public Property DataSetToPrint() As SAPbouiCOM.DataTable = Nothing
+    Public Property DataTableToPrint() As SAPbouiCOM.DataTable = Nothing
 
     Public Property ReportTitle() As String = ""
 
@@ -69,13 +69,13 @@ Public Class PrintHandler
     End Function
 
     Private Function ColumnCount() As Integer
-        Dim iCount As Integer = DataSetToPrint.Columns.Count
+        Dim iCount As Integer = DataTableToPrint.Columns.Count
         If NumberOfColumns > 0 AndAlso NumberOfColumns < iCount Then iCount = NumberOfColumns
         Return iCount
     End Function
 
     Private Function RowCount() As Integer
-        Dim iCount As Integer = DataSetToPrint.Rows.Count
+        Dim iCount As Integer = DataTableToPrint.Rows.Count
         If LineThreshold > 0 AndAlso LineThreshold < iCount Then iCount = LineThreshold
         Return iCount
     End Function
@@ -102,7 +102,7 @@ Public Class PrintHandler
     End Function
 
     Private Function CellText(ByVal iCol As Integer, ByVal iRow As Integer) As String
-        Dim oValue As Object = DataSetToPrint.GetValue(iCol, iRow)
+        Dim oValue As Object = DataTableToPrint.GetValue(iCol, iRow)
         If oValue Is Nothing OrElse IsDBNull(oValue) Then Return ""
         If TypeOf oValue Is Date Then Return Format(oValue, "dd/MM/yyyy")
         Return oValue.ToString.Trim
@@ -146,7 +146,7 @@ Public Class PrintHandler
             fY += oTitleFont.GetHeight(g) + 10
             Dim aTexts(iCols - 1) As String
             For i As Integer = 0 To iCols - 1
-                Dim sName As String = DataSetToPrint.Columns.Item(i).Name
+                Dim sName As String = DataTableToPrint.Columns.Item(i).Name
                 aTexts(i) = Translate(sName, sName)
             Next
             DrawLine(g, aTexts, aWidths, oHeadFont, oFormat, oBounds, fY)
@@ -165,9 +165,9 @@ Public Class PrintHandler
             Loop
 
             Dim sFooter As String = Translate("page", "Page") & " " & m_iPage
-            If m_iRow >= iRows AndAlso iRows < DataSetToPrint.Rows.Count Then
+            If m_iRow >= iRows AndAlso iRows < DataTableToPrint.Rows.Count Then
                 ' The last page of a cut report says how much of it was printed.
-                sFooter = iRows & " / " & DataSetToPrint.Rows.Count & "    " & sFooter
+                sFooter = iRows & " / " & DataTableToPrint.Rows.Count & "    " & sFooter
             End If
             g.DrawString(sFooter, oFont, Brushes.Black, New RectangleF(oBounds.Left, oBounds.Bottom - fLine + 4, oBounds.Width, fLine), oCentre)
             e.HasMorePages = m_iRow < iRows

@@ -69,7 +69,7 @@ Friend Class ProjectRepForm
         Public ControlKey As String
         Public DocumentNumber As String
 
-        Public ReadOnly Property IsEmpty() As Boolean
+        Public ReadOnly Property IsFilled() As Boolean
             Get
                 Return (TableName.Length > 0 And ControlKey.Length > 0)
             End Get
@@ -123,22 +123,22 @@ Friend Class ProjectRepForm
     ''' </summary>
     Private Sub LoadRegular()
 
-        Dim iInex As Integer
-        Dim sCurrForm As String = ""
+        Dim iIndex As Integer
+        Dim sStep As String = ""
 
         Try
 
             'Check if the form is already open, otherwise open a new one
-            sCurrForm = "Search for oForm"
-            For iInex = 0 To oAppSBO.Forms.Count - 1
-                If oAppSBO.Forms.Item(iInex).UniqueID = "ProjectRep" Then
-                    oForm = oAppSBO.Forms.Item(iInex)
+            sStep = "Search for oForm"
+            For iIndex = 0 To oAppSBO.Forms.Count - 1
+                If oAppSBO.Forms.Item(iIndex).UniqueID = "ProjectRep" Then
+                    oForm = oAppSBO.Forms.Item(iIndex)
                     Exit Sub
                 End If
-            Next iInex
+            Next iIndex
 
 
-            sCurrForm = "Add a new form oForm"
+            sStep = "Add a new form oForm"
             Dim oCreationParams As SAPbouiCOM.FormCreationParams = oAppSBO.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_FormCreationParams)
             oCreationParams.BorderStyle = SAPbouiCOM.BoFormBorderStyle.fbs_Fixed
             oCreationParams.UniqueID = "ProjectRep"
@@ -166,7 +166,7 @@ Friend Class ProjectRepForm
             oForm.DataSources.UserDataSources.Add("ChRPC", SAPbouiCOM.BoDataType.dt_ALPHANUMERIC, 1)
             oForm.DataSources.UserDataSources.Add("ChPCH", SAPbouiCOM.BoDataType.dt_ALPHANUMERIC, 1)
 
-            sCurrForm = "Set the oForm properties"
+            sStep = "Set the oForm properties"
             oForm.Title = oLng(oForm.UniqueID, "Project Documents Report")
             oForm.Width = 830
             oForm.Height = 550
@@ -181,7 +181,7 @@ Friend Class ProjectRepForm
             Dim dLineHeight As Long
 
             '+ OK bTN
-            sCurrForm = "Adding an OK button"
+            sStep = "Adding an OK button"
             oItem = oForm.Items.Add("OK", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             ' Buttons are laid out leftward from the right edge. With width 65, Cancel sits at
@@ -193,7 +193,7 @@ Friend Class ProjectRepForm
             oButton.Caption = oLng(oItem.UniqueID, "OK")
 
             '+ Cancel bTN
-            sCurrForm = "Adding an Cancel button"
+            sStep = "Adding an Cancel button"
             oItem = oForm.Items.Add("2", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 30 - oItem.Width
@@ -205,7 +205,7 @@ Friend Class ProjectRepForm
 
 
             '+ Print bTN
-            sCurrForm = "Adding an Print button"
+            sStep = "Adding an Print button"
             oItem = oForm.Items.Add("Print", BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 30 - (oItem.Width * 3) - 20
@@ -215,7 +215,7 @@ Friend Class ProjectRepForm
             oButton = oItem.Specific
             oButton.Caption = oLng(oItem.UniqueID, "Print")
 
-            sCurrForm = "Adding an eMail button"
+            sStep = "Adding an eMail button"
             oItem = oForm.Items.Add("Email", BoFormItemTypes.it_BUTTON)
             oItem.Width = 105
             oItem.Left = oForm.ClientWidth - 30 - 195 - 30 - oItem.Width
@@ -225,7 +225,7 @@ Friend Class ProjectRepForm
             oButton = oItem.Specific
             oButton.Caption = oLng(oItem.UniqueID, "Email")
 
-            sCurrForm = "Adding an 'View Special PDF' button"
+            sStep = "Adding an 'View Special PDF' button"
             oItem = oForm.Items.Add("Specpdf", BoFormItemTypes.it_BUTTON)
             oItem.Width = 105
             oItem.Left = oForm.ClientWidth - 30 - 195 - 105 - 40 - oItem.Width
@@ -235,7 +235,7 @@ Friend Class ProjectRepForm
             oButton = oItem.Specific
             oButton.Caption = oLng(oItem.UniqueID, "View merged PDF file")
 
-            sCurrForm = "Adding an 'Export' button"
+            sStep = "Adding an 'Export' button"
             oItem = oForm.Items.Add("Export", BoFormItemTypes.it_BUTTON)
             oItem.Width = 105
             oItem.Left = oForm.ClientWidth - 30 - 195 - 210 - 50 - oItem.Width
@@ -250,7 +250,7 @@ Friend Class ProjectRepForm
             ' Delete is offered only when the configuration answers "Y". Otherwise no Delete item
             ' exists on the form.
             If oConfigTable.AllowDeleteFiles("") = "Y" Then
-                sCurrForm = "Adding an 'Delete' button"
+                sStep = "Adding an 'Delete' button"
                 oItem = oForm.Items.Add("Delete", BoFormItemTypes.it_BUTTON)
                 oItem.Width = 65
                 oItem.Left = oForm.ClientWidth - 30 - 195 - 315 - 60 - oItem.Width
@@ -478,7 +478,7 @@ Friend Class ProjectRepForm
             oStatic = oItem.Specific
             oStatic.Caption = oLng("dateTo", "To date")
 
-            sCurrForm = "Adding an Perform button"
+            sStep = "Adding an Perform button"
             oItem = oForm.Items.Add("Perform", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 30 - oItem.Width
@@ -513,7 +513,7 @@ Friend Class ProjectRepForm
 
 		Catch ex As Exception
 			oAppSBO.SetStatusBarMessage("Error : " & ex.Message, BoMessageTime.bmt_Short, True)
-			LogInfo("Error in sub RepForm::LoadRegular: " & sCurrForm & " : " & ex.Message)
+			LogInfo("Error in sub RepForm::LoadRegular: " & sStep & " : " & ex.Message)
 		End Try
 	End Sub
 
@@ -555,16 +555,16 @@ ERROR_HANDLER:
 
     Public Sub Show()
 
-        Dim sCurrForm As String
+        Dim sStep As String
 
         On Error GoTo ERROR_HANDLER
 
         sDateFormat = GetDateFormat()
 
-        sCurrForm = "LoadRegular"
+        sStep = "LoadRegular"
         LoadRegular()
 
-        sCurrForm = "oForm.Visible = True"
+        sStep = "oForm.Visible = True"
         oForm.Visible = True
 
         Exit Sub
@@ -572,7 +572,7 @@ ERROR_HANDLER:
 ERROR_HANDLER:
 
         oAppSBO.SetStatusBarMessage("Error : " & Err.Description, BoMessageTime.bmt_Short, True)
-        LogInfo("Error in sub ProjectRepForm::Show: " & sCurrForm & " : " & Err.Description)
+        LogInfo("Error in sub ProjectRepForm::Show: " & sStep & " : " & Err.Description)
 
     End Sub
 
@@ -695,7 +695,7 @@ ERROR_HANDLER:
         Dim sFilePath As String
         Dim oItem As SAPbouiCOM.Item
         Dim oST As SAPbouiCOM.StaticText
-        Dim oStatusBar As SAPbouiCOM.ProgressBar
+        Dim oProgressBar As SAPbouiCOM.ProgressBar
         Dim total As Long
 
         Try
@@ -879,12 +879,12 @@ ERROR_HANDLER:
 
                             sCse = ""
 
-                            Dim OnE As Boolean
-                            Dim OneTo As Boolean
+                            Dim bByDate As Boolean
+                            Dim bByCaseNum As Boolean
 
                             chk = oForm.Items.Item("ChDate").Specific
-                            OnE = chk.Checked
-                            If OnE Then
+                            bByDate = chk.Checked
+                            If bByDate Then
                                 oItem = oForm.Items.Item("Text1")
                                 Dim oFromText As SAPbouiCOM.EditText = oItem.Specific
                                 If oItem.Enabled AndAlso oFromText.String.Length > 0 Then DateTime.TryParseExact(oFromText.String, sDateFormat, CultureInfo.CurrentCulture, DateTimeStyles.None, dDate)
@@ -903,7 +903,7 @@ ERROR_HANDLER:
 
                             End If
 
-                            If OnE Then
+                            If bByDate Then
                                 oItem = oForm.Items.Item("Text1")
                                 Dim oFromText As SAPbouiCOM.EditText = oItem.Specific
                                 If oFromText.String.Length > 0 Then oFromText.Active = True
@@ -922,8 +922,8 @@ ERROR_HANDLER:
 
 
                             chk = oForm.Items.Item("ChNum").Specific
-                            OneTo = chk.Checked
-                            If OneTo Then
+                            bByCaseNum = chk.Checked
+                            If bByCaseNum Then
                                 oItem = oForm.Items.Item("FromCseTxt")
                                 Dim oFromText As SAPbouiCOM.EditText = oItem.Specific
                                 If oFromText.String.Length > 0 Then oFromText.Active = True
@@ -944,8 +944,8 @@ ERROR_HANDLER:
 
                             ' The progress bar is stopped below once the grid is filled. The
                             ' Finally block also stops it when the search throws.
-                            oStatusBar = oAppSBO.StatusBar.CreateProgressBar("Loading Data", 50, True)
-                            oStatusBar.Value = 0
+                            oProgressBar = oAppSBO.StatusBar.CreateProgressBar("Loading Data", 50, True)
+                            oProgressBar.Value = 0
 
                             Dim sAddStr As String = BuildAddQueryString()
                             ' FillTable serves SQL Server and FillHanaTable serves HANA.
@@ -970,11 +970,11 @@ ERROR_HANDLER:
                             oGrid.SelectionMode = BoMatrixSelect.ms_Single
 
                             Try
-                                If Not IsNothing(oStatusBar) Then
-                                    oStatusBar.Stop()
+                                If Not IsNothing(oProgressBar) Then
+                                    oProgressBar.Stop()
                                     ' Setting the bar to Nothing keeps the Finally block from
                                     ' stopping it a second time.
-                                    oStatusBar = Nothing
+                                    oProgressBar = Nothing
                                 End If
                             Catch
                             End Try
@@ -1069,9 +1069,9 @@ ERROR_HANDLER:
 			LogInfo("Error in sub RepForm::App_ItemEvent: " & sLog & " : " & ex.Message)
 		Finally
 			Try
-				If Not (IsNothing(oStatusBar)) Then
-					oStatusBar.Stop()
-					oStatusBar = Nothing
+				If Not (IsNothing(oProgressBar)) Then
+					oProgressBar.Stop()
+					oProgressBar = Nothing
 				End If
 			Catch
 			End Try
@@ -1394,7 +1394,7 @@ ERROR_HANDLER:
             If oGrid.Rows.IsSelected(iRow) Then
                 sDocNum = oDataTable.GetValue(4, iRow)
                 sPath = oDataTable.GetValue(0, iRow).Trim(" ")
-                sDocType = oConfig.DocTypeToName(oDataTable.GetValue("DocType", iRow))
+                sDocType = oConfig.DocTypeToTableName(oDataTable.GetValue("DocType", iRow))
                 If bSQL Then
                     ' The CAST here matches the one in the DELETE clause below for the same
                     ' branch, so the row whose Signs are checked is the row that gets deleted.
@@ -1649,11 +1649,11 @@ SubExit:
             sSrc = "Create Oulook.Application"
 
             'Define objects.
-            Dim cdoConfig As Object
-            Dim cdoMessage As Object
+            Dim oOutlook As Object
+            Dim oMail As Object
 
             'Create Outlook objects.
-            cdoConfig = CreateObject("Outlook.Application")
+            oOutlook = CreateObject("Outlook.Application")
 
 
             sSrc = "Get Outlook default folder"
@@ -1661,13 +1661,13 @@ SubExit:
             Const MAPIFolderInbox = 4
             Dim objMAPIFolder
 
-            objMAPIFolder = cdoConfig.GetNamespace("MAPI").GetDefaultFolder(MAPIFolderInbox)
+            objMAPIFolder = oOutlook.GetNamespace("MAPI").GetDefaultFolder(MAPIFolderInbox)
 
             sSrc = "Create Email Item"
-            cdoMessage = cdoConfig.CreateItem(0)
+            oMail = oOutlook.CreateItem(0)
 
             'Create the new e-mail
-            With cdoMessage
+            With oMail
                 'fill out the TO: address
                 .To = ""
                 'put whatever text in your subject here
@@ -1675,7 +1675,7 @@ SubExit:
                 .Body = ""
             End With
 
-            cdoMessage.Recipients.ResolveAll()
+            oMail.Recipients.ResolveAll()
 
             Dim arr() As String
             Dim i As Integer
@@ -1683,17 +1683,17 @@ SubExit:
             arr = Split(sAttachments, "|")
             For i = 0 To arr.Length - 1
                 ' Empty entries from the split are not attached.
-                If arr(i) <> "" Then cdoMessage.Attachments.Add(arr(i))
+                If arr(i) <> "" Then oMail.Attachments.Add(arr(i))
             Next
             sSrc = "Display Email Item"
 
-            cdoMessage.Display(False)
+            oMail.Display(False)
 
             'set memory free
 
-            cdoMessage = Nothing
+            oMail = Nothing
             objMAPIFolder = Nothing
-            cdoConfig = Nothing
+            oOutlook = Nothing
 
         Catch ex As Exception
             oAppSBO.SetStatusBarMessage("Error : " & ex.Message & " : " & sSrc, BoMessageTime.bmt_Short, True)
@@ -1714,17 +1714,17 @@ SubExit:
         Dim sCse, sCseTo As String
 		Dim dDate, dDateTo As Date
         Dim oTxt, oTxt2 As SAPbouiCOM.EditText
-        Dim bTemp As Boolean
-        Dim prjBind As String
+        Dim bByDate As Boolean
+        Dim sDateColumn As String
 
         If bSQL Then
 
-            prjBind = "sap.RefDate"
+            sDateColumn = "sap.RefDate"
             oCheck = oForm.Items.Item("ChDate").Specific
-            bTemp = oCheck.Checked
+            bByDate = oCheck.Checked
 
 
-            If bTemp Then
+            If bByDate Then
 
                 oItem = oForm.Items.Item("Text1")
                 oTxt = oItem.Specific
@@ -1785,7 +1785,7 @@ SubExit:
         Else 'hana
             ' On HANA only the date condition is built, on the quoted "RefDate" column. The
             ' project and case fields are not read here.
-            prjBind = "RefDate"
+            sDateColumn = "RefDate"
             oItem = oForm.Items.Item("Text1")
             oTxt = oItem.Specific
             If oItem.Enabled Then DateTime.TryParseExact(oTxt.String, sDateFormat, CultureInfo.CurrentCulture, DateTimeStyles.None, dDate)
@@ -1794,15 +1794,15 @@ SubExit:
             oTxt2 = oItem.Specific
             If oItem.Enabled Then DateTime.TryParseExact(oTxt2.String, sDateFormat, CultureInfo.CurrentCulture, DateTimeStyles.None, dDateTo)
             oCheck = oForm.Items.Item("ChDate").Specific
-            bTemp = oCheck.Checked
+            bByDate = oCheck.Checked
 
-            If bTemp Then
+            If bByDate Then
                 If oTxt.String.Length > 0 And oTxt2.String.Length > 0 Then
-                    sAddStr = sAddStr & " " & Chr(34) & prjBind & Chr(34) & " BETWEEN N'" & dDate.ToString("yyyy-MM-dd") & "' AND N'" & dDateTo.ToString("yyyy-MM-dd") & "'"
+                    sAddStr = sAddStr & " " & Chr(34) & sDateColumn & Chr(34) & " BETWEEN N'" & dDate.ToString("yyyy-MM-dd") & "' AND N'" & dDateTo.ToString("yyyy-MM-dd") & "'"
                 ElseIf oTxt.String.Length > 0 Then
-                    sAddStr = sAddStr & " " & Chr(34) & prjBind & Chr(34) & " >= N'" & dDate.ToString("yyyy-MM-dd") & "'"
+                    sAddStr = sAddStr & " " & Chr(34) & sDateColumn & Chr(34) & " >= N'" & dDate.ToString("yyyy-MM-dd") & "'"
                 ElseIf oTxt2.String.Length > 0 Then
-                    sAddStr = sAddStr & " " & Chr(34) & prjBind & Chr(34) & " <= N'" & dDateTo.ToString("yyyy-MM-dd") & "'"
+                    sAddStr = sAddStr & " " & Chr(34) & sDateColumn & Chr(34) & " <= N'" & dDateTo.ToString("yyyy-MM-dd") & "'"
                 End If
             End If
 

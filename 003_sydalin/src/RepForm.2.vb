@@ -11,11 +11,11 @@ Partial Friend Class RepForm
     Private Sub BuildDocTypesGrid()
         ' Any failure jumps to the handler and abandons the rest of the build, so the grid can be
         ' left with only some of its rows or ticks.
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrHandler
         Dim row As Integer
         Dim DataColumn As SAPbouiCOM.DataColumn
         Dim GridColumn As SAPbouiCOM.GridColumn
-        Dim step_Renamed As String = ""
+        Dim sStep As String = ""
 
         oDTDocTypes = oForm.DataSources.DataTables.Add("DocTypes")
 
@@ -313,11 +313,11 @@ Partial Friend Class RepForm
 
         ' This keeps the normal path from falling into the error handler.
         Exit Sub
-Err_Renamed:
+ErrHandler:
         ' The error is shown briefly in the status bar and also logged, so it can be traced after
         ' the message is gone.
         oAppSBO.SetStatusBarMessage("Error : " & Err.Description, SAPbouiCOM.BoMessageTime.bmt_Short, True)
-        LogInfo("Error in sub RepForm::BuildDocTypesGrid: " & step_Renamed & " : " & Err.Description)
+        LogInfo("Error in sub RepForm::BuildDocTypesGrid: " & sStep & " : " & Err.Description)
     End Sub
 #End Region
 

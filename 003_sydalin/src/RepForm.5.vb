@@ -244,7 +244,7 @@ Partial Friend Class RepForm
 
                             ' The comparisons below match only when the result is a single table
                             ' name.
-                            sDocType = oConfig.DocTypeToName(sDocType)
+                            sDocType = oConfig.DocTypeToTableName(sDocType)
 
                             Dim oItem As SAPbouiCOM.Item
                             Dim oCombo1 As SAPbouiCOM.ComboBox
@@ -304,21 +304,21 @@ Partial Friend Class RepForm
                             Exit Sub
 
                         Case "Delete"
-                            Dim selecterrows(0) As Integer
+                            Dim aSelectedRows(0) As Integer
                             Dim selrows As Integer
                             For selrows = 0 To oGrid.Rows.Count - 1
                                 If oGrid.Rows.IsSelected(selrows) Then
-                                    If UBound(selecterrows) = 0 Then
-                                        selecterrows(UBound(selecterrows)) = selrows
+                                    If UBound(aSelectedRows) = 0 Then
+                                        aSelectedRows(UBound(aSelectedRows)) = selrows
                                     Else
-                                        ReDim Preserve selecterrows(UBound(selecterrows) + 1)
-                                        selecterrows(UBound(selecterrows)) = selrows
+                                        ReDim Preserve aSelectedRows(UBound(aSelectedRows) + 1)
+                                        aSelectedRows(UBound(aSelectedRows)) = selrows
                                     End If
                                 End If
                             Next selrows
 
-                            For selrows = 0 To UBound(selecterrows)
-                                oDataTable.Rows.Remove(selecterrows(selrows))
+                            For selrows = 0 To UBound(aSelectedRows)
+                                oDataTable.Rows.Remove(aSelectedRows(selrows))
                             Next
 
                             Exit Sub
@@ -347,7 +347,7 @@ Partial Friend Class RepForm
                             Dim sSpecificTableName As String = ""
 
                             ' Two lists are built in step. sSpecificTableName holds the DocType
-                            ' texts and sSpecificTable holds the table names from DocTypeToName.
+                            ' texts and sSpecificTable holds the table names from DocTypeToTableName.
                             ' For example, two checked rows give "A|B" and "OINV|OPCH". The union
                             ' loop indexes both arrays with one counter, so they must keep the
                             ' same order and count.
@@ -358,7 +358,7 @@ Partial Friend Class RepForm
                                         sSpecificTable &= "|"
                                     End If
                                     sSpecificTableName = sSpecificTableName + oDTDocTypes.GetValue("DocType", iRow)
-                                    sSpecificTable = sSpecificTable + oConfig.DocTypeToName(oDTDocTypes.GetValue("DocType", iRow))
+                                    sSpecificTable = sSpecificTable + oConfig.DocTypeToTableName(oDTDocTypes.GetValue("DocType", iRow))
                                     iSelectedRows += 1
                                 End If
                             Next
@@ -463,7 +463,7 @@ Partial Friend Class RepForm
 
                                     ' UNION ALL needs every part to return the same number of
                                     ' columns in the same order. The grid is built from the four
-                                    ' names in aColumns, so each AddToTable part must line up with
+                                    ' names in aColumns, so each BuildUnionSelect part must line up with
                                     ' DocNum, Comments, DocDate and DocType.
                                     If iTable > 0 Then
                                         UnionQuery &= " UNION ALL "
@@ -489,101 +489,101 @@ Partial Friend Class RepForm
                                         oQueryString = BuildAddQueryString(Table & ".DocEntry", Table & ".CreateDate")
 
                                         Dim aCrdCols() As String = {"DocEntry", "CardName", "CreateDate"}
-                                        UnionQuery &= AddToTable("OCRD", aCrdCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OCRD", aCrdCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OCTR" Then
                                         oQueryString = BuildAddQueryString("ContractID", "StartDate")
 
                                         Dim aCtrCols() As String = {"ContractID", "CstmrName", "StartDate"}
-                                        UnionQuery &= AddToTable("OCTR", aCtrCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OCTR", aCtrCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OACT" Then
                                         oQueryString = BuildAddQueryString("FormatCode", "CreateDate")
 
                                         Dim aActCols() As String = {"FormatCode", "AcctName", "CreateDate"}
-                                        UnionQuery &= AddToTable("OACT", aActCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OACT", aActCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OBNK" Then
                                         oQueryString = BuildAddQueryString("AcctCode", "DueDate")
 
                                         Dim aBnkCols() As String = {"AcctCode", "Memo", "DueDate"}
-                                        UnionQuery &= AddToTable("OBNK", aBnkCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OBNK", aBnkCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OITM" Then
                                         oQueryString = BuildAddQueryString("DocEntry", "UpdateDate")
 
                                         Dim aItmCols() As String = {"DocEntry", "ItemName", "UpdateDate"}
-                                        UnionQuery &= AddToTable("OITM", aItmCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OITM", aItmCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OSCL" Then
                                         oQueryString = BuildAddQueryString("callID", "createDate")
 
                                         Dim aSclCols() As String = {"callID", "descrption", "createDate"}
-                                        UnionQuery &= AddToTable("OSCL", aSclCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OSCL", aSclCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OCLG" Then
                                         oQueryString = BuildAddQueryString("ClgCode", "CntctDate")
 
                                         Dim aActCols() As String = {"ClgCode", "Notes", "CntctDate"}
-                                        UnionQuery &= AddToTable("OCLG", aActCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OCLG", aActCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "ODPS" Then
                                         oQueryString = BuildAddQueryString("DeposNum", "DeposDate")
 
                                         Dim aDpsCols() As String = {"DeposNum", "Memo", "DeposDate"}
-                                        UnionQuery &= AddToTable("ODPS", aDpsCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("ODPS", aDpsCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OWTR" Then
                                         oQueryString = BuildAddQueryString("DocNum", "DocDate")
 
                                         Dim aWTRCols() As String = {"DocNum", "Comments", "DocDate"}
-                                        UnionQuery &= AddToTable("OWTR", aWTRCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OWTR", aWTRCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OIGN" Then
                                         oQueryString = BuildAddQueryString("DocNum", "DocDate")
 
                                         Dim aIGNCols() As String = {"DocNum", "Comments", "DocDate"}
-                                        UnionQuery &= AddToTable("OIGN", aIGNCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OIGN", aIGNCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OIGE" Then
                                         oQueryString = BuildAddQueryString("DocNum", "DocDate")
 
                                         Dim aIGECols() As String = {"DocNum", "Comments", "DocDate"}
-                                        UnionQuery &= AddToTable("OIGE", aIGECols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OIGE", aIGECols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OJDT" Then
                                         ' OJDT's key column name comes from oConfig and is used
                                         ' for both the number filter and the displayed column.
                                         oQueryString = BuildAddQueryString(oConfig.TableNameToItemName(Table), "createDate")
 
                                         Dim aJDTCols() As String = {oConfig.TableNameToItemName(Table), "Memo", "createDate"}
-                                        UnionQuery &= AddToTable("OJDT", aJDTCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OJDT", aJDTCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OIPF" Then
                                         oQueryString = BuildAddQueryString("DocNum", "DocDate")
 
                                         Dim aIPFCols() As String = {"DocNum", "Descr", "DocDate"}
-                                        UnionQuery &= AddToTable("OIPF", aIPFCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OIPF", aIPFCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "ORCT" Then
                                         oQueryString = BuildAddQueryString("DocNum", "DocDate")
 
                                         Dim aRCTCols() As String = {"DocNum", "CardName", "DocDate"}
-                                        UnionQuery &= AddToTable("ORCT", aRCTCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("ORCT", aRCTCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OHEM" Then
                                         oQueryString = BuildAddQueryString("empID", "startDate")
 
                                         Dim aHemCols() As String = {"empID", "lastName", "startDate"}
-                                        UnionQuery &= AddToTable("OHEM", aHemCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OHEM", aHemCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OWOR" Then
                                         ' For OWOR, the number and date filter uses DueDate while
                                         ' the displayed date column is CreateDate.
                                         oQueryString = BuildAddQueryString("DocNum", "DueDate")
 
                                         Dim aWorCols() As String = {"DocNum", "JrnlMemo", "CreateDate"}
-                                        UnionQuery &= AddToTable("OWOR", aWorCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OWOR", aWorCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OORP" Then
                                         oQueryString = BuildAddQueryString("OpprId", "OpenDate")
 
                                         Dim aOrpCols() As String = {"OpprId", "Memo", "OpenDate"}
-                                        UnionQuery &= AddToTable("OORP", aOrpCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OORP", aOrpCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OBTD" Then
                                         oQueryString = BuildAddQueryString("BatchNum", "DateID")
 
                                         Dim aBtdCols() As String = {"BatchNum", "MemoID", "DateID"}
-                                        UnionQuery &= AddToTable("OBTD", aBtdCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OBTD", aBtdCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OPKL" Then
                                         oQueryString = BuildAddQueryString("AbsEntry", "PickDate")
 
                                         Dim aBtdCols() As String = {"AbsEntry", "Remarks", "PickDate"}
-                                        UnionQuery &= AddToTable("OPKL", aBtdCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OPKL", aBtdCols, oQueryString, "", sSelUsr, "0")
 
                                         ' Sales Tables
                                     ElseIf Table = "OINV" Or Table = "ODLN" Or Table = "ORDR" Or Table = "ORIN" _
@@ -620,7 +620,7 @@ Partial Friend Class RepForm
                                         End If
 
                                         Dim aActCols() As String = {"DocNum", "Comments", "DocDate"}
-                                        UnionQuery &= AddToTable(Table, aActCols, oQueryString, sTblIsIn, sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect(Table, aActCols, oQueryString, sTblIsIn, sSelUsr, "0")
                                         sProc = "After Build Add Query String : " & UnionQuery
                                     Else
                                         ' Columns are qualified with the table name, e.g.
@@ -639,7 +639,7 @@ Partial Friend Class RepForm
                                         End If
 
                                         Dim aDocCols() As String = {"DocNum", "Comments", "DocDate"}
-                                        UnionQuery &= AddToTable(Table, aDocCols, oQueryString, sTblIsIn, sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect(Table, aDocCols, oQueryString, sTblIsIn, sSelUsr, "0")
 
                                     End If
 

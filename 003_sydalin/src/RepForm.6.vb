@@ -105,7 +105,7 @@ Partial Class RepForm
     ''' comma-separated, e.g. types A and B give prefix + "A,B". It loops over oGridTypes rows but
     ''' reads oDTDocTypes, so both must have the same row count.
     ''' </summary>
-    Private Function getCurRepType() As String
+    Private Function GetReportTitle() As String
         Dim i As Long
         Dim sRetVal As String = ""
         Dim j As Long = 0
@@ -256,8 +256,8 @@ Partial Class RepForm
                 .NumberOfColumns = oDataTable.Columns.Count
                 ' This can be Nothing when no document type is checked.
                 .WidthsOfcolumns = getWidthsOfcolumns()
-                .DataSetToPrint = oDataTable
-                .ReportTitle = getCurRepType()
+                .DataTableToPrint = oDataTable
+                .ReportTitle = GetReportTitle()
                 .PrintPreview()
             End With
             oPrintHandler = Nothing

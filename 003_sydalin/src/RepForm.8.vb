@@ -11,7 +11,7 @@ Partial Friend Class RepForm
 
 #Region "Methods"
 
-    Private Function AddToHanaTable(ByVal sTableName As String, ByVal asFieldsName() As String, ByVal sAddStr As String, ByVal sInvoiceType As String, ByVal sUserID As String, Optional ByVal sDocStatus As String = "0") As String
+    Private Function BuildHanaUnionSelect(ByVal sTableName As String, ByVal asFieldsName() As String, ByVal sAddStr As String, ByVal sInvoiceType As String, ByVal sUserID As String, Optional ByVal sDocStatus As String = "0") As String
         Dim sRet As String
         Dim sBase, sFieldName, sTmp, sDBName As String
         Dim cp_InvoiceAnd, cp_ReceiptOr As SAPbouiCOM.CheckBox
@@ -108,7 +108,7 @@ Partial Friend Class RepForm
         Return sRet
     End Function
 
-    Private Function AddToTable(ByVal sTableName As String, ByVal asFieldsName() As String, ByVal sAddStr As String, ByVal sInvoiceType As String, ByVal sUserID As String, Optional ByVal sDocStatus As String = "0") As String
+    Private Function BuildUnionSelect(ByVal sTableName As String, ByVal asFieldsName() As String, ByVal sAddStr As String, ByVal sInvoiceType As String, ByVal sUserID As String, Optional ByVal sDocStatus As String = "0") As String
         Dim sRet As String
         Dim sBase, sFieldName, sTmp, sDBName As String
         Dim cp_InvoiceAnd, cp_ReceiptOr As SAPbouiCOM.CheckBox
@@ -116,7 +116,7 @@ Partial Friend Class RepForm
         Try
 
             If Not bSQL Then
-                sRet = AddToHanaTable(sTableName, asFieldsName, sAddStr, sInvoiceType, sUserID, sDocStatus)
+                sRet = BuildHanaUnionSelect(sTableName, asFieldsName, sAddStr, sInvoiceType, sUserID, sDocStatus)
                 Exit Try
             End If
 
@@ -273,13 +273,13 @@ Partial Friend Class RepForm
                 Dim dDate As DateTime
                 BuildColumns(sTableName, asFieldsName, False)
                 Dim myConnection As SqlConnection = Nothing
-                Dim mcmCommand As SqlCommand = Nothing
+                Dim oCommand As SqlCommand = Nothing
                 Dim sqlReader As SqlDataReader = Nothing
                 myConnection = New SqlConnection(SAPConnectionString)
 
                 myConnection.Open()
-                mcmCommand = New SqlCommand(sQuery, myConnection)
-                sqlReader = mcmCommand.ExecuteReader(CommandBehavior.CloseConnection)
+                oCommand = New SqlCommand(sQuery, myConnection)
+                sqlReader = oCommand.ExecuteReader(CommandBehavior.CloseConnection)
 
                 Dim counter As Long = 0
                 oForm.Freeze(True)

@@ -92,7 +92,7 @@ Exception_Handler:
 
 	Class FormData
 		Public TableName, ControlKey, DocumentNumber As String
-		ReadOnly Property IsEmpty() As Boolean
+		ReadOnly Property IsFilled() As Boolean
 			Get
 				Return ((TableName.Length > 0) And (ControlKey.Length > 0))
 			End Get

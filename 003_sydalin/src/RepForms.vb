@@ -11,10 +11,10 @@ Partial Friend Class RepForm
     ''' </summary>
     Private Sub LoadRegular()
         ' Holds the last step reached, so the log line in the Catch shows where the build stopped.
-        Dim strX As String = ""
+        Dim sStep As String = ""
         Try
 
-            strX = "Search for oForm"
+            sStep = "Search for oForm"
             Dim IFormCounter As Int32
             For IFormCounter = 0 To oAppSBO.Forms.Count - 1
                 If oAppSBO.Forms.Item(IFormCounter).UniqueId = "DocsRep" Then
@@ -25,7 +25,7 @@ Partial Friend Class RepForm
                 End If
             Next
 
-            strX = "Add a new form oForm"
+            sStep = "Add a new form oForm"
             Dim oFormCreationParams As SAPbouiCOM.FormCreationParams
             oFormCreationParams = oAppSBO.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_FormCreationParams)
 
@@ -57,7 +57,7 @@ Partial Friend Class RepForm
             oForm.DataSources.UserDataSources.Add("ChUsr", SAPbouiCOM.BoDataType.dt_SHORT_NUMBER, 1)
             oForm.DataSources.UserDataSources.Add("CmbUsr", SAPbouiCOM.BoDataType.dt_SHORT_NUMBER, 30)
 
-            strX = "Set the oForm properties"
+            sStep = "Set the oForm properties"
             oForm.Title = oLng(oForm.UniqueId, "Documents Report")
             oForm.Width = 800
             oForm.Height = 550
@@ -68,7 +68,7 @@ Partial Friend Class RepForm
             Dim oCheckBox As SAPbouiCOM.CheckBox
             Dim oCombo As SAPbouiCOM.ComboBox
 
-            strX = "Adding an OK button"
+            sStep = "Adding an OK button"
             oItem = oForm.Items.Add("OK", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             ' Buttons are right-aligned, 65 wide with 10 px gaps. With a ClientWidth of 784,
@@ -79,7 +79,7 @@ Partial Friend Class RepForm
             oButton = oItem.Specific
             oButton.Caption = oLng(oItem.UniqueID, "OK")
 
-            strX = "Adding an Cancel button"
+            sStep = "Adding an Cancel button"
             ' Item ID "2" is the standard Business One Cancel button, which closes the form
             ' without any handler.
             oItem = oForm.Items.Add("2", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
@@ -91,7 +91,7 @@ Partial Friend Class RepForm
             oButton = oItem.Specific
             oButton.Caption = oLng(oItem.UniqueID, "Cancel")
 
-            strX = "Adding an Print button"
+            sStep = "Adding an Print button"
             oItem = oForm.Items.Add("Print", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 30 - 3 * oItem.Width - 20
@@ -101,7 +101,7 @@ Partial Friend Class RepForm
             oButton = oItem.Specific
             oButton.Caption = oLng(oItem.UniqueID, "Print")
 
-            strX = "Adding an Delete button"
+            sStep = "Adding an Delete button"
             oItem = oForm.Items.Add("Delete", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 30 - 4 * oItem.Width - 30
@@ -112,7 +112,7 @@ Partial Friend Class RepForm
             oButton.Caption = oLng(oItem.UniqueID, "Delete")
 
             ' export button
-            strX = "Adding an Export button"
+            sStep = "Adding an Export button"
             oItem = oForm.Items.Add("Export", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 30 - 5 * oItem.Width - 40
@@ -129,7 +129,7 @@ Partial Friend Class RepForm
             Dim stepCurr As Long = 15
             Dim stepSize As Long = 29
 
-            strX = "Adding grid control for Document Types"
+            sStep = "Adding grid control for Document Types"
             Dim sStat1 As SAPbouiCOM.StaticText
             oItem = oForm.Items.Add("Static1", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Width = 90
@@ -147,22 +147,22 @@ Partial Friend Class RepForm
             oGridTypes = oItem.Specific
             oGridTypes.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_None
 
-            strX = "Adding Column items to the FormHideButtons Grid"
+            sStep = "Adding Column items to the FormHideButtons Grid"
             BuildDocTypesGrid()
             Dim ReportOnDocumentType As String
             ReportOnDocumentType = oConfigTable.RepDocType
             ' RepDocType may hold several types separated by "|". Only a single type is turned
-            ' into a name by DocTypeToName. A joined value matches none of the names below, so the
+            ' into a name by DocTypeToTableName. A joined value matches none of the names below, so the
             ' status combo gets All/Open/Closed and is then forced to "0" and disabled.
             Dim docTypeParts() As String = ReportOnDocumentType.Split("|")
             Dim multipleDocTypes As Boolean = False
             If docTypeParts.Length > 1 Then
                 multipleDocTypes = True
             Else
-                ReportOnDocumentType = oConfig.DocTypeToName(ReportOnDocumentType)
+                ReportOnDocumentType = oConfig.DocTypeToTableName(ReportOnDocumentType)
             End If
             'CheckBox delivery
-            strX = "Adding checkDelivery"
+            sStep = "Adding checkDelivery"
             oItem = oForm.Items.Add("check3", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
             oItem.Width = 330
             oItem.Top = stepCurr
@@ -172,7 +172,7 @@ Partial Friend Class RepForm
             oItem.Left = 15
             oCheckBox.DataBind.SetBound(True, "", "Check3")
 
-            strX = "Adding checkVisaOnly"
+            sStep = "Adding checkVisaOnly"
             oItem = oForm.Items.Add("check4", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
             oItem.Width = 200
             oItem.Top = stepCurr
@@ -184,7 +184,7 @@ Partial Friend Class RepForm
 
             ' By Status
             '-----------
-            strX = "Adding Temp Field"
+            sStep = "Adding Temp Field"
             Dim oEditTemp As SAPbouiCOM.Item
             ' This off-screen edit takes focus before other controls are disabled, since the UI
             ' API will not disable the item that currently has focus.
@@ -193,7 +193,7 @@ Partial Friend Class RepForm
             oEditTemp.Top = -20
 
             Dim oEdit As SAPbouiCOM.EditText
-            strX = "Adding combo Users"
+            sStep = "Adding combo Users"
             oItem = oForm.Items.Add("cmbUsr", SAPbouiCOM.BoFormItemTypes.it_COMBO_BOX)
             oItem.Width = 150
             oItem.Left = oForm.ClientWidth - 120 - oItem.Width - 300
@@ -201,7 +201,7 @@ Partial Friend Class RepForm
             oItem.Height = 19
             oCombo = oItem.Specific
             oCombo.DataBind.SetBound(True, "", "CmbUsr")
-            strX = "Fill Users ComboBox"
+            sStep = "Fill Users ComboBox"
             FillUsersCombo(oCombo)
             ' This relies on FillUsersCombo having added a value "0". Otherwise Select throws and
             ' the rest of the form is not built.
@@ -439,7 +439,7 @@ Partial Friend Class RepForm
             sStat2.Caption = oLng("docStat", "Document status")
 
 
-            strX = "Adding an Perform button"
+            sStep = "Adding an Perform button"
             oItem = oForm.Items.Add("Perform", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 15 - oItem.Width
@@ -477,9 +477,9 @@ Partial Friend Class RepForm
 
         Catch ex As Exception
             ' On an error the form stays open and partly built, and oForm is already set. The
-            ' message includes strX to show the last step reached.
+            ' message includes sStep to show the last step reached.
             oAppSBO.SetStatusBarMessage("Error : " & ex.Message)
-            LogInfo("Error in sub RepForm::LoadRegular: " & strX & " : " & ex.Message)
+            LogInfo("Error in sub RepForm::LoadRegular: " & sStep & " : " & ex.Message)
         End Try
     End Sub
 

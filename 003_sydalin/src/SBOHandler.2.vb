@@ -301,7 +301,7 @@ Partial Public Class SBOHandler
     End Sub
 
     Private Shared Sub ReadDBInformation()
-        Dim bHana As Boolean
+        Dim bKill As Boolean
         Dim sMsg As String
 
         Try
@@ -312,7 +312,7 @@ Partial Public Class SBOHandler
             Dim sPass As String
             Dim sDBName As String
             Dim sSection As String
-            Dim sHana As String
+            Dim sKill As String
 
             sSection = App.Company.DatabaseName
             sType = INIRead(sFileSyletorDB, "Common", "DBType", "SQL")
@@ -346,12 +346,12 @@ Partial Public Class SBOHandler
                 sSAPPass = Decrypt(sSAPPass)
             End If
 
-            sHana = INIRead(sFileSyletorDB, "Common", "Kill", "")
-            bHana = IIf(sHana = "False", False, True)
+            sKill = INIRead(sFileSyletorDB, "Common", "Kill", "")
+            bKill = IIf(sKill = "False", False, True)
 
             Dim pDB As DB = New DB(App, oLng, m_b64)
 
-            pDB.SetInformation(sType, bHana, sSource, sDBName, sUser, sPass, sSAPSource, sSAPName, sSAPUser, sSAPPass, sCode)
+            pDB.SetInformation(sType, bKill, sSource, sDBName, sUser, sPass, sSAPSource, sSAPName, sSAPUser, sSAPPass, sCode)
             pDB.DoModal(AddressOf CompleteBuildConnString)
         Catch ex As Exception
             App.SetStatusBarMessage("Error: " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)

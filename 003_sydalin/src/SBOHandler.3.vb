@@ -15,10 +15,10 @@ Partial Public Class SBOHandler
 
         Try
             ' Convert the DES key to a byte array
-            Dim des3Key() As Byte = Text.Encoding.UTF8.GetBytes(Left(key, 8))
+            Dim desKey() As Byte = Text.Encoding.UTF8.GetBytes(Left(key, 8))
 
             ' Create a DES decrypter
-            Dim des3 As New Security.Cryptography.DESCryptoServiceProvider
+            Dim des As New Security.Cryptography.DESCryptoServiceProvider
             ' set the input to the base64 decoded string
             inputByteArray = Convert.FromBase64String(stringToDecrypt)
 
@@ -30,7 +30,7 @@ Partial Public Class SBOHandler
 
             ' Create a decrypt stream, passing in:  The Memory stream, the 
             ' DES to use for the input key and the initialation vector.
-            cs = New Security.Cryptography.CryptoStream(ms, des3.CreateDecryptor(des3Key, bIV), Security.Cryptography.CryptoStreamMode.Write)
+            cs = New Security.Cryptography.CryptoStream(ms, des.CreateDecryptor(desKey, bIV), Security.Cryptography.CryptoStreamMode.Write)
 
             ' write the byte array the encrypted object
             cs.Write(inputByteArray, 0, inputByteArray.Length)
@@ -54,10 +54,10 @@ Partial Public Class SBOHandler
 
         Try
             ' Convert the DES key to a byte array
-            Dim des3Key() As Byte = System.Text.Encoding.UTF8.GetBytes(Left(key, 8))
+            Dim desKey() As Byte = System.Text.Encoding.UTF8.GetBytes(Left(key, 8))
 
             ' Create a DES encrypter
-            Dim des3 As New System.Security.Cryptography.DESCryptoServiceProvider
+            Dim des As New System.Security.Cryptography.DESCryptoServiceProvider
 
             ' Convert the sensitive string to a byte array
             Dim inputByteArray() As Byte = System.Text.Encoding.UTF8.GetBytes(stringToEncrypt)
@@ -71,7 +71,7 @@ Partial Public Class SBOHandler
 
             ' Create an encrypt stream, passing in:  The Memory stream, the 
             ' DES to use for the input key, and the initialation vector.
-            cs = New System.Security.Cryptography.CryptoStream(ms, des3.CreateEncryptor(des3Key, bIV), System.Security.Cryptography.CryptoStreamMode.Write)
+            cs = New System.Security.Cryptography.CryptoStream(ms, des.CreateEncryptor(desKey, bIV), System.Security.Cryptography.CryptoStreamMode.Write)
 
             ' write the byte array the encrypted object
             cs.Write(inputByteArray, 0, inputByteArray.Length)

@@ -38,22 +38,22 @@ Partial Public Class SBOHandler
 
         ' Hidden A1 forms are skipped, so no database query is run for them.
         If oForm Is Nothing OrElse (IsFromA1(oForm.TypeEx) AndAlso oForm.Visible = False) Then Return False
-        ' sCodeTract names the current step and is written into the error log, so it must be
+        ' sStep names the current step and is written into the error log, so it must be
         ' updated before each risky step.
-        Dim sCodeTract As String = "oConfig.Form2Data(oRelatedForm.TypeEx)"
+        Dim sStep As String = "oConfig.Form2Data(oRelatedForm.TypeEx)"
         aRow = Form2Data(oForm)
         If aRow Is Nothing Then Return False
 
-        sCodeTract = "oRelatedForm.Items.Item(formData!IdItem).Specific"
+        sStep = "oRelatedForm.Items.Item(formData!IdItem).Specific"
         oETDocEntry = oForm.Items.Item(aRow("IdItem")).Specific
 
-        sCodeTract = "FindDataByConfig(oRelatedForm)"
+        sStep = "FindDataByConfig(oRelatedForm)"
         oFormData = FindDataByConfig(oForm, bDraft)
         If oFormData Is Nothing Then Return False
 
-        sCodeTract = "oForm.Title"
+        sStep = "oForm.Title"
         ' The table is named per company database, e.g. database "SBODEMO" gives ScanDocs_SBODEMO.
-        Dim sDBNotes As String = "ScanDocs_" & App.Company.DatabaseName
+        Dim sScanDocsTable As String = "ScanDocs_" & App.Company.DatabaseName
         Dim sSQLCmd As String = ""
         If bSQL Then
             Dim SqlCon As SqlConnection = Nothing
@@ -66,7 +66,7 @@ Partial Public Class SBOHandler
                 SqlCon.Open()
                 ' TOP 1 is enough because only the existence of a row matters. The LIKE parameters
                 ' match any wildcard characters in the stored values.
-                sSQLCmd = "SELECT TOP 1 DocNumber FROM [" & sDBNotes & "] WHERE DocNumber LIKE @DocNumber AND DocTable LIKE @DocTable"
+                sSQLCmd = "SELECT TOP 1 DocNumber FROM [" & sScanDocsTable & "] WHERE DocNumber LIKE @DocNumber AND DocTable LIKE @DocTable"
                 SqlCmd = New SqlCommand(sSQLCmd, SqlCon)
                 SqlCmd.Parameters.AddWithValue("@DocNumber", If(oFormData.DocumentNumber, ""))
                 SqlCmd.Parameters.AddWithValue("@DocTable", If(oFormData.TableName, ""))
@@ -80,7 +80,7 @@ Partial Public Class SBOHandler
                 End If
             Catch ex As Exception
                 App.SetStatusBarMessage("Error : " & ex.Message, BoMessageTime.bmt_Short, True)
-                Globals.LogInfo("Error in sub HaveScans: " & sCodeTract & " : " & Err.Description & vbNewLine & "SQL Query : " & sSQLCmd)
+                Globals.LogInfo("Error in sub HaveScans: " & sStep & " : " & Err.Description & vbNewLine & "SQL Query : " & sSQLCmd)
                 Return False
             Finally
                 Globals.Cleanup(sqlRS, SqlCmd, SqlCon)
@@ -94,7 +94,7 @@ Partial Public Class SBOHandler
                 oODBCCon.Open()
                 ' ODBC binds the ? markers by position and ignores the parameter names, so the
                 ' parameters must be added in the same order as the markers.
-                sSQLCmd = "SELECT TOP 1 DocNumber FROM """ & GetSyletorDBName().ToUpper() & """.""" & sDBNotes.ToUpper() & """ WHERE DocNumber LIKE ? AND DocTable LIKE ?"
+                sSQLCmd = "SELECT TOP 1 DocNumber FROM """ & GetSyletorDBName().ToUpper() & """.""" & sScanDocsTable.ToUpper() & """ WHERE DocNumber LIKE ? AND DocTable LIKE ?"
                 oODBCCmd = New OdbcCommand(sSQLCmd, oODBCCon)
                 oODBCCmd.Parameters.AddWithValue("@DocNumber", If(oFormData.DocumentNumber, ""))
                 oODBCCmd.Parameters.AddWithValue("@DocTable", If(oFormData.TableName, ""))
@@ -106,7 +106,7 @@ Partial Public Class SBOHandler
                 End If
             Catch ex As Exception
                 App.SetStatusBarMessage("Error : " & ex.Message, BoMessageTime.bmt_Short, True)
-                Globals.LogInfo("Error in sub HaveScans: " & sCodeTract & " : " & Err.Description & vbNewLine & "SQL Query : " & sSQLCmd)
+                Globals.LogInfo("Error in sub HaveScans: " & sStep & " : " & Err.Description & vbNewLine & "SQL Query : " & sSQLCmd)
                 Return False
             Finally
                 Globals.Cleanup(oODBCRS, oODBCCmd, oODBCCon)
@@ -123,22 +123,22 @@ Partial Public Class SBOHandler
         Dim oFormData As FormData
 
         If oForm Is Nothing Then Exit Sub
-        Dim sCodeTract As String = "oConfig.Form2Data(oRelatedForm.TypeEx)"
+        Dim sStep As String = "oConfig.Form2Data(oRelatedForm.TypeEx)"
         aRow = Form2Data(oForm)
         If aRow Is Nothing Then Exit Sub
 
-        sCodeTract = "oRelatedForm.Items.Item(formData!IdItem).Specific"
+        sStep = "oRelatedForm.Items.Item(formData!IdItem).Specific"
         oETDocEntry = oForm.Items.Item(aRow("IdItem")).Specific
 
-        sCodeTract = "FindDataByConfig(oRelatedForm)"
+        sStep = "FindDataByConfig(oRelatedForm)"
         oFormData = FindDataByConfig(oForm, False)
         If oFormData Is Nothing Then Exit Sub
 
         ' Returning here, before Freeze, means no early exit can leave the form frozen.
         If oGrid Is Nothing Then Exit Sub
 
-        Dim sDBNotes As String = "ScanDocs_" & App.Company.DatabaseName
-        sCodeTract = "Fill DataTable"
+        Dim sScanDocsTable As String = "ScanDocs_" & App.Company.DatabaseName
+        sStep = "Fill DataTable"
         Dim oODBCCon As OdbcConnection = Nothing
         Dim oODBCCmd As OdbcCommand = Nothing
         Dim oODBCRS As OdbcDataReader = Nothing
@@ -154,7 +154,7 @@ Partial Public Class SBOHandler
                 SqlCon.Open()
                 ' The filter is the same as in HaveScans, so the grid lists exactly the rows whose
                 ' presence turned the indicator on.
-                sSQLCmd = "SELECT * FROM [" & sDBNotes & "] WHERE DocNumber LIKE @DocNumber AND DocTable LIKE @DocTable"
+                sSQLCmd = "SELECT * FROM [" & sScanDocsTable & "] WHERE DocNumber LIKE @DocNumber AND DocTable LIKE @DocTable"
                 SqlCmd = New SqlCommand(sSQLCmd, SqlCon)
                 SqlCmd.Parameters.AddWithValue("@DocNumber", If(oFormData.DocumentNumber, ""))
                 SqlCmd.Parameters.AddWithValue("@DocTable", If(oFormData.TableName, ""))
@@ -191,7 +191,7 @@ Partial Public Class SBOHandler
             Catch ex As Exception
                 oForm.Freeze(False)
                 App.SetStatusBarMessage("Error : " & Err.Description, BoMessageTime.bmt_Short, True)
-                Globals.LogInfo("Error in sub GetDataFromDataSource: " & sCodeTract & " : " & ex.Message & vbNewLine & "SQL Query : " & sSQLCmd)
+                Globals.LogInfo("Error in sub GetDataFromDataSource: " & sStep & " : " & ex.Message & vbNewLine & "SQL Query : " & sSQLCmd)
             Finally
                 Globals.Cleanup(sqlRS, SqlCmd, SqlCon)
             End Try
@@ -200,7 +200,7 @@ Partial Public Class SBOHandler
             Try
                 oODBCCon = New OdbcConnection(sConStr)
                 oODBCCon.Open()
-                sSQLCmd = "SELECT * FROM """ & GetSyletorDBName().ToUpper() & """.""" & sDBNotes.ToUpper() & """ WHERE DocNumber LIKE ? AND DocTable LIKE ?"
+                sSQLCmd = "SELECT * FROM """ & GetSyletorDBName().ToUpper() & """.""" & sScanDocsTable.ToUpper() & """ WHERE DocNumber LIKE ? AND DocTable LIKE ?"
                 oODBCCmd = New OdbcCommand(sSQLCmd, oODBCCon)
                 oODBCCmd.Parameters.AddWithValue("@DocNumber", If(oFormData.DocumentNumber, ""))
                 oODBCCmd.Parameters.AddWithValue("@DocTable", If(oFormData.TableName, ""))
@@ -229,7 +229,7 @@ Partial Public Class SBOHandler
             Catch ex As Exception
                 oForm.Freeze(False)
                 App.SetStatusBarMessage("Error : " & Err.Description, BoMessageTime.bmt_Short, True)
-                Globals.LogInfo("Error in sub GetDataFromDataSource: " & sCodeTract & " : " & ex.Message & vbNewLine & "SQL Query : " & sSQLCmd)
+                Globals.LogInfo("Error in sub GetDataFromDataSource: " & sStep & " : " & ex.Message & vbNewLine & "SQL Query : " & sSQLCmd)
             Finally
                 Globals.Cleanup(oODBCRS, oODBCCmd, oODBCCon)
             End Try

@@ -110,15 +110,14 @@ Partial Public Class SBOHandler
 
             Dim frompage As Integer = 1
             Dim lastpage As Short = oPDFLibrary.PageCount
-            Dim type As Integer = 1
+            Dim iPageScaling As Integer = 1
             Dim qualityorflags As Integer = 0
-            Dim secoundarypage As String = sFileName
             ' The value returned by PrintOptions is the options handle that PrintDocument expects
             ' as its last argument.
-            Dim thirdpage As Integer = oPDFLibrary.PrintOptions(type, qualityorflags, secoundarypage)
+            Dim iPrintOptions As Integer = oPDFLibrary.PrintOptions(iPageScaling, qualityorflags, sFileName)
 
 
-            retVal = oPDFLibrary.PrintDocument(PrinterName, frompage, lastpage, thirdpage)
+            retVal = oPDFLibrary.PrintDocument(PrinterName, frompage, lastpage, iPrintOptions)
             If Path.GetExtension(sFileName) = ".pdf" Then oPDFLibrary.RemoveDocument(pDocID)
             ' With bDelete set, the input file is deleted even when it is a TIFF.
             If bDelete Then File.Delete(sFileName)
@@ -132,7 +131,7 @@ Partial Public Class SBOHandler
         Try
             ' Draft forms are checked in any mode; other forms skip add and find modes.
             If Not bDraft Then If (Form.Mode = BoFormMode.fm_ADD_MODE) OrElse (Form.Mode = BoFormMode.fm_FIND_MODE) Then Exit Sub
-            Dim pngPath As String = ""
+            Dim sImagePath As String = ""
             Dim oButton As SAPbouiCOM.Button
             Dim oItem As Item = GetFormItem("ind_btn", Form)
             If oItem Is Nothing Then Exit Sub
@@ -142,21 +141,21 @@ Partial Public Class SBOHandler
             If HaveScans(Form, bDraft) Then
                 ' The bitmap is written out only when the file is missing, so a changed resource
                 ' takes effect only after the old file is deleted.
-                pngPath = System.Windows.Forms.Application.StartupPath() + "\exist.bmp"
-                If Not File.Exists(pngPath) Then
-                    My.Resources.Resources.exist.Save(pngPath)
+                sImagePath = System.Windows.Forms.Application.StartupPath() + "\exist.bmp"
+                If Not File.Exists(sImagePath) Then
+                    My.Resources.Resources.exist.Save(sImagePath)
                 End If
 
             Else
-                pngPath = System.Windows.Forms.Application.StartupPath() + "\notexist.bmp"
+                sImagePath = System.Windows.Forms.Application.StartupPath() + "\notexist.bmp"
 
-                If Not File.Exists(pngPath) Then
-                    My.Resources.Resources.notexist.Save(pngPath)
+                If Not File.Exists(sImagePath) Then
+                    My.Resources.Resources.notexist.Save(sImagePath)
                 End If
             End If
             ' The button image is set from a file path, which is why the resource is saved to disk
             ' first.
-            oButton.Image = pngPath
+            oButton.Image = sImagePath
         Catch ex As Exception
             App.SetStatusBarMessage("Error : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
             LogInfo("Error in sub SBOHandler::CheckIndicatorButtonStatus : " & ex.Message)

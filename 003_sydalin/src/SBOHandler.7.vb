@@ -377,8 +377,8 @@ Partial Public Class SBOHandler
     Private Shared Sub InsertBaseDocs(ByVal sDocNum As String, ByVal sBaseTable As String, ByVal sBaseNum As String)
         Dim sSQL As String = ""
         Dim sSQL1 As String = ""
-        Dim sDBName As String
-        sDBName = "ScanDocs_" & App.Company.DatabaseName
+        Dim sScanDocsTable As String
+        sScanDocsTable = "ScanDocs_" & App.Company.DatabaseName
 
         If bSQL Then
             '**********************Get Doc Items************************
@@ -392,7 +392,7 @@ Partial Public Class SBOHandler
                 ' The table name is concatenated because identifiers cannot be parameters. With
                 ' LIKE, a % or _ in the base number or table acts as a wildcard; otherwise the
                 ' match is exact.
-                sSQL = "SELECT * FROM [" & sDBName & "] WHERE DocNumber LIKE @BaseNum and DocTable LIKE @BaseTable"
+                sSQL = "SELECT * FROM [" & sScanDocsTable & "] WHERE DocNumber LIKE @BaseNum and DocTable LIKE @BaseTable"
                 cmd = New SqlCommand(sSQL, cn)
                 cmd.Parameters.AddWithValue("@BaseNum", sBaseNum.ToString)
                 cmd.Parameters.AddWithValue("@BaseTable", If(sBaseTable, ""))
@@ -402,8 +402,8 @@ Partial Public Class SBOHandler
                 ' CloseConnection closes cn once the reader is closed.
                 rd = cmd.ExecuteReader(CommandBehavior.CloseConnection)
                 While rd.Read
-                    Dim compareDate As DateTime
-                    Dim compareTime As Int16
+                    Dim dRowDate As DateTime
+                    Dim iRowTime As Int16
                     Dim UserName As String
                     Dim dcn As SqlConnection = Nothing
                     Dim dcmd As SqlCommand = Nothing
@@ -415,10 +415,10 @@ Partial Public Class SBOHandler
                         dcn.Open()
                         ' Time must parse as Int16, so a non-numeric value or one outside
                         ' -32768..32767 throws and that row is skipped. A DBNull Date also throws.
-                        compareTime = Int16.Parse(rd("Time").ToString)
-                        compareDate = rd("Date")
+                        iRowTime = Int16.Parse(rd("Time").ToString)
+                        dRowDate = rd("Date")
                         UserName = rd("UserName").ToString
-                        sSQL1 = "INSERT INTO [" & sDBName & "] (DocNumber,DocTable,Path,Remarks,Description,Date,Time,UserName,Type, Signs) " & _
+                        sSQL1 = "INSERT INTO [" & sScanDocsTable & "] (DocNumber,DocTable,Path,Remarks,Description,Date,Time,UserName,Type, Signs) " & _
                                 "VALUES ( @DocNumber, N'OINV', @Path, @Remarks,@Description, @Date, @Time, @UserName, @Type, @Signs)"
                         dcmd = New SqlCommand(sSQL1, dcn)
                         dcmd.Parameters.AddWithValue("@DocNumber", If(sDocNum, ""))
@@ -427,8 +427,8 @@ Partial Public Class SBOHandler
                         dcmd.Parameters.AddWithValue("@Description", rd("Description").ToString)
                         ' The date is sent as a "yyyy-MM-dd" string and the time as text; the
                         ' target columns must accept that form.
-                        dcmd.Parameters.AddWithValue("@Date", compareDate.ToString("yyyy-MM-dd"))
-                        dcmd.Parameters.AddWithValue("@Time", CStr(compareTime))
+                        dcmd.Parameters.AddWithValue("@Date", dRowDate.ToString("yyyy-MM-dd"))
+                        dcmd.Parameters.AddWithValue("@Time", CStr(iRowTime))
                         dcmd.Parameters.AddWithValue("@UserName", UserName)
                         dcmd.Parameters.AddWithValue("@Type", rd("Type").ToString)
                         dcmd.Parameters.AddWithValue("@Signs", rd("Signs").ToString)
@@ -465,7 +465,7 @@ Partial Public Class SBOHandler
                 ' The ODBC branch quotes the upper-cased schema and table names. Parameters are
                 ' positional "?" marks, so only the order of AddWithValue calls matters, not the
                 ' names.
-                sSQL = "SELECT * FROM " & """" & GetSyletorDBName.ToUpper & """.""" & sDBName.ToUpper & """ WHERE DocNumber LIKE ? and DocTable LIKE ?"
+                sSQL = "SELECT * FROM " & """" & GetSyletorDBName.ToUpper & """.""" & sScanDocsTable.ToUpper & """ WHERE DocNumber LIKE ? and DocTable LIKE ?"
                 cmd = New OdbcCommand(sSQL, cn)
                 cmd.Parameters.AddWithValue("@BaseNum", sBaseNum.ToString)
                 cmd.Parameters.AddWithValue("@BaseTable", If(sBaseTable, ""))
@@ -473,8 +473,8 @@ Partial Public Class SBOHandler
 
                 rd = cmd.ExecuteReader(CommandBehavior.CloseConnection)
                 While rd.Read
-                    Dim compareDate As DateTime
-                    Dim compareTime As Int16
+                    Dim dRowDate As DateTime
+                    Dim iRowTime As Int16
                     Dim UserName As String
                     Dim dcn As OdbcConnection = Nothing
                     Dim dcmd As OdbcCommand = Nothing
@@ -483,10 +483,10 @@ Partial Public Class SBOHandler
                     Try
                         dcn = New OdbcConnection(sConStr)
                         dcn.Open()
-                        compareTime = Int16.Parse(rd("Time").ToString)
-                        compareDate = rd("Date")
+                        iRowTime = Int16.Parse(rd("Time").ToString)
+                        dRowDate = rd("Date")
                         UserName = rd("UserName").ToString
-                        sSQL1 = "INSERT INTO " & """" & GetSyletorDBName.ToUpper & """.""" & sDBName.ToUpper & """ (DocNumber,DocTable,Path,Remarks,Description,Date,Time,UserName,Type, Signs) " & _
+                        sSQL1 = "INSERT INTO " & """" & GetSyletorDBName.ToUpper & """.""" & sScanDocsTable.ToUpper & """ (DocNumber,DocTable,Path,Remarks,Description,Date,Time,UserName,Type, Signs) " & _
                                 "VALUES ( ?, N'OINV', ?, ?,?, ?, ?, ?, ?, ?)"
                         dcmd = New OdbcCommand(sSQL1, dcn)
                         ' These calls must stay in the same order as the VALUES placeholders:
@@ -496,8 +496,8 @@ Partial Public Class SBOHandler
                         dcmd.Parameters.AddWithValue("@Path", rd("Path").ToString)
                         dcmd.Parameters.AddWithValue("@Remarks", rd("Remarks").ToString)
                         dcmd.Parameters.AddWithValue("@Description", rd("Description").ToString)
-                        dcmd.Parameters.AddWithValue("@Date", compareDate.ToString("yyyy-MM-dd"))
-                        dcmd.Parameters.AddWithValue("@Time", CStr(compareTime))
+                        dcmd.Parameters.AddWithValue("@Date", dRowDate.ToString("yyyy-MM-dd"))
+                        dcmd.Parameters.AddWithValue("@Time", CStr(iRowTime))
                         dcmd.Parameters.AddWithValue("@UserName", UserName)
                         dcmd.Parameters.AddWithValue("@Type", rd("Type").ToString)
                         dcmd.Parameters.AddWithValue("@Signs", rd("Signs").ToString)

@@ -70,7 +70,7 @@ Partial Public Class SBOHandler
 
     Private Shared Sub CopyDeliveryScans(ByVal sDocNum As String, ByVal sTypeEx As String)
 
-        Dim s1, s2, sSQL, sDocTable, sRefTable, sBaseTable As String
+        Dim sBaseColumn, sScanDocsTable, sSQL, sDocTable, sRefTable, sBaseTable As String
 
         Try
 
@@ -80,17 +80,17 @@ Partial Public Class SBOHandler
             sDocTable = ""
             sBaseTable = ""
 
-            s1 = ".BaseEntry"
-            ' s1 only chooses which base column the purchase query selects. The join in that query
+            sBaseColumn = ".BaseEntry"
+            ' sBaseColumn only chooses which base column the purchase query selects. The join in that query
             ' always uses BaseEntry.
             If (oConfigTable.BaseEntry = "Y") Then
             Else
-                s1 = ".BaseRef"
+                sBaseColumn = ".BaseRef"
             End If
 
             ' Has no database prefix, so the table is resolved in the database sConStr opens.
             ' CopyDraftScans names the database explicitly instead.
-            s2 = "ScanDocs_" & App.Company.DatabaseName
+            sScanDocsTable = "ScanDocs_" & App.Company.DatabaseName
 
             ' MultipleActiveResultSets=True lets the lookups below open a new reader on oCon while
             ' oRead1 or oRead4 is still reading on it. Without it, each nested ExecuteReader
@@ -214,7 +214,7 @@ Partial Public Class SBOHandler
             ' line's BaseEntry. Column 0, the base DocNum, is what scan rows are matched on.
             ' Example: OPCH DocNum 500 with lines from OPDN DocNums 300 and 301 gives two rows,
             ' and the scans of both are copied under DocNumber 500, DocTable OPCH.
-            sSQL = "SELECT DISTINCT " & sBaseTable & ".DocNum , " & sRefTable & s1 & ", " & sDocTable & _
+            sSQL = "SELECT DISTINCT " & sBaseTable & ".DocNum , " & sRefTable & sBaseColumn & ", " & sDocTable & _
                    ".DocEntry, " & sRefTable & ".DocEntry   " & _
                    "FROM " & sRefTable & "," & sDocTable & "," & sBaseTable & _
                    " WHERE " & sDocTable & ".DocNum= @DocNum AND " & _
@@ -240,8 +240,8 @@ Partial Public Class SBOHandler
             Dim sSQLInsert As String
             Dim oReadInsert As SqlDataReader
 
-            Dim snum As Short
-            Dim sdate As Date
+            Dim iTime As Short
+            Dim dDate As Date
             Dim susername As String
 
             While oRead10.Read()
@@ -253,7 +253,7 @@ Partial Public Class SBOHandler
                 oconDoc.Open()
 
                 ' The parameter holds a plain number with no wildcards, so LIKE matches exactly.
-                sSQLDoc = "SELECT * FROM [" + s2 + "] WHERE DocNumber LIKE @DocNumber and DocTable LIKE N'" & sBaseTable & "'"
+                sSQLDoc = "SELECT * FROM [" + sScanDocsTable + "] WHERE DocNumber LIKE @DocNumber and DocTable LIKE N'" & sBaseTable & "'"
                 oCmdDoc = New SqlCommand(sSQLDoc, oconDoc)
                 oCmdDoc.Parameters.AddWithValue("@DocNumber", oRead10(0).ToString)
 
@@ -269,12 +269,12 @@ Partial Public Class SBOHandler
 
                     ' Time must parse as Short. An empty value or one above 32767 throws and stops
                     ' the remaining copies.
-                    snum = Short.Parse(oReadDoc("Time").ToString)
-                    sdate = oReadDoc("Date")
+                    iTime = Short.Parse(oReadDoc("Time").ToString)
+                    dDate = oReadDoc("Date")
                     susername = oReadDoc("UserName").ToString
 
                     ' Manual is not copied on this path, unlike the draft copy.
-                    sSQLInsert = "INSERT INTO [" + s2 + "] (DocNumber,DocTable,Path,Remarks,Description,Date,Time,UserName,Type, Signs) VALUES ( " & _
+                    sSQLInsert = "INSERT INTO [" + sScanDocsTable + "] (DocNumber,DocTable,Path,Remarks,Description,Date,Time,UserName,Type, Signs) VALUES ( " & _
                                  "@DocNumber, @DocTable, @Path, @Remarks, @Description, @Date, @Time, @UserName, @Type, @Signs)"
 
                     oCmdInsert = New SqlCommand(sSQLInsert, oConInsert)
@@ -284,8 +284,8 @@ Partial Public Class SBOHandler
                     oCmdInsert.Parameters.AddWithValue("@Remarks", oReadDoc("Remarks").ToString)
                     oCmdInsert.Parameters.AddWithValue("@Description", oReadDoc("Description").ToString)
                     ' Only the day part of the stored Date is kept.
-                    oCmdInsert.Parameters.AddWithValue("@Date", sdate.ToString("yyyy-MM-dd"))
-                    oCmdInsert.Parameters.AddWithValue("@Time", CStr(snum))
+                    oCmdInsert.Parameters.AddWithValue("@Date", dDate.ToString("yyyy-MM-dd"))
+                    oCmdInsert.Parameters.AddWithValue("@Time", CStr(iTime))
                     oCmdInsert.Parameters.AddWithValue("@UserName", susername)
                     oCmdInsert.Parameters.AddWithValue("@Type", oReadDoc("Type").ToString)
                     oCmdInsert.Parameters.AddWithValue("@Signs", oReadDoc("Signs").ToString)
@@ -561,20 +561,20 @@ Partial Public Class SBOHandler
                 ' Without the form's button, the menu is left as it is.
                 If (oItem Is Nothing) Then Exit Sub
 
-                Dim nItemLeft As Integer 'the menu should not appear when the form is in various modes
+                Dim nShowMenu As Integer 'the menu should not appear when the form is in various modes
 
                 Select Case Form.Mode
                     Case SAPbouiCOM.BoFormMode.fm_ADD_MODE, SAPbouiCOM.BoFormMode.fm_FIND_MODE
-                        nItemLeft = 0
+                        nShowMenu = 0
 
                     Case Else
-                        nItemLeft = 1
+                        nShowMenu = 1
 
                 End Select
 
-                ' nItemLeft 0 converts to False and 1 to True. Add and find modes remove the menu
+                ' nShowMenu 0 converts to False and 1 to True. Add and find modes remove the menu
                 ' items, and all other modes add them.
-                bRefreshMenu = (nItemLeft)
+                bRefreshMenu = (nShowMenu)
             End If
 
             ' HideMenu = "Y" removes the items in every mode.

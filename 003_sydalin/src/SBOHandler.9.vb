@@ -132,12 +132,12 @@ Partial Public Class SBOHandler
             Dim oItem2 As SAPbouiCOM.Item
             Dim oItemStop As SAPbouiCOM.Item
             Dim oInd As SAPbouiCOM.Item
-            Dim oLink As SAPbouiCOM.Item
+            Dim oDocsItem As SAPbouiCOM.Item
 
             oItem = GetFormItem(oConfig.ScanButtonKey, Form)
             oItemStop = GetFormItem("stop_btn", Form)
             oItem2 = GetFormItem(oConfig.SendButtonKey, Form)
-            oLink = GetFormItem(oConfig.DocsButtonKey, Form)
+            oDocsItem = GetFormItem(oConfig.DocsButtonKey, Form)
             oInd = GetFormItem("ind_btn", Form)
 
             If oItem Is Nothing Then
@@ -152,7 +152,7 @@ Partial Public Class SBOHandler
                 Exit Sub
             End If
 
-            If oLink Is Nothing Then
+            If oDocsItem Is Nothing Then
                 Exit Sub
             End If
 
@@ -165,7 +165,7 @@ Partial Public Class SBOHandler
             If IsFromA1(Form.TypeEx) Then
                 oItem.Enabled = oItem.Visible
                 oItem2.Enabled = oItem2.Visible
-                oLink.Enabled = oLink.Visible
+                oDocsItem.Enabled = oDocsItem.Visible
                 oInd.Enabled = oInd.Visible
                 oItemStop.Enabled = oItemStop.Visible
             Else
@@ -173,14 +173,14 @@ Partial Public Class SBOHandler
                 ' sFormsHideButtons. IndexOf is a substring search on that string.
                 oItem.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
                 oItem2.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
-                oLink.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
+                oDocsItem.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
                 oInd.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
                 oItemStop.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
 
                 ' Enabled always follows Visible, so a hidden button is never left enabled.
                 oItem.Enabled = oItem.Visible
                 oItem2.Enabled = oItem2.Visible
-                oLink.Enabled = oLink.Visible
+                oDocsItem.Enabled = oDocsItem.Visible
                 oInd.Enabled = oInd.Visible
                 oItemStop.Enabled = oItemStop.Visible
             End If
@@ -216,7 +216,7 @@ Partial Public Class SBOHandler
         Public DocumentNumber As String
         Public DocumentEntry As String
 
-        Public ReadOnly Property IsEmpty() As Boolean
+        Public ReadOnly Property IsFilled() As Boolean
             Get
                 Return TableName.Length > 0 And ControlKey.Length > 0
             End Get

@@ -4,7 +4,7 @@ Imports System.Data.Odbc
 Imports System.Data.SqlClient
 
 Namespace sydalin
-Public Class DBHanler
+Public Class DBHandler
 
     ''' <summary>
     ''' Shared, so each new instance replaces the company for all instances.
@@ -28,7 +28,7 @@ End Class
 ''' otherwise.
 ''' </summary>
 Public Class ScanDocsTable
-    Inherits DBHanler
+    Inherits DBHandler
 
     'DataBase's variables
     Dim ConnectionString As String = ""

@@ -119,14 +119,14 @@ Class SignsRepForm
 
             ' Rows 29 apart from the top: vendor at 15, signs at 44, Perform and the total at 73,
             ' the grid from 102. Labels and options sit on the right, as on the other reports.
-            Dim sRow As Integer = 15
-            Dim sStep As Integer = 29
+            Dim iRowTop As Integer = 15
+            Dim iRowStep As Integer = 29
 
             sFunction = "Adding the options"
             oItem = oForm.Items.Add("optVend", SAPbouiCOM.BoFormItemTypes.it_OPTION_BUTTON)
             oItem.Width = 160
             oItem.Left = oForm.ClientWidth - 30 - oItem.Width
-            oItem.Top = sRow
+            oItem.Top = iRowTop
             oItem.Height = 19
             oOption = oItem.Specific
             oOption.DataBind.SetBound(True, "", "optVend")
@@ -135,7 +135,7 @@ Class SignsRepForm
             oItem = oForm.Items.Add("txtVend", SAPbouiCOM.BoFormItemTypes.it_EDIT)
             oItem.Width = 150
             oItem.Left = oForm.ClientWidth - 30 - 160 - 10 - oItem.Width
-            oItem.Top = sRow
+            oItem.Top = iRowTop
             oItem.Height = 19
             oItem.LinkTo = "optVend"
             AddChooseFromList()
@@ -147,7 +147,7 @@ Class SignsRepForm
             oItem = oForm.Items.Add("optSigns", SAPbouiCOM.BoFormItemTypes.it_OPTION_BUTTON)
             oItem.Width = 160
             oItem.Left = oForm.ClientWidth - 30 - oItem.Width
-            oItem.Top = sRow + sStep
+            oItem.Top = iRowTop + iRowStep
             oItem.Height = 19
             oOption = oItem.Specific
             oOption.DataBind.SetBound(True, "", "optSigns")
@@ -157,7 +157,7 @@ Class SignsRepForm
             oItem = oForm.Items.Add("txtSigns", SAPbouiCOM.BoFormItemTypes.it_EDIT)
             oItem.Width = 60
             oItem.Left = oForm.ClientWidth - 30 - 160 - 10 - oItem.Width
-            oItem.Top = sRow + sStep
+            oItem.Top = iRowTop + iRowStep
             oItem.Height = 19
             oItem.LinkTo = "optSigns"
             oEdit = oItem.Specific
@@ -170,7 +170,7 @@ Class SignsRepForm
             oItem = oForm.Items.Add("Perform", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 30 - oItem.Width
-            oItem.Top = sRow + 2 * sStep
+            oItem.Top = iRowTop + 2 * iRowStep
             oItem.Height = 19
             oButton = oItem.Specific
             oButton.Caption = oLng(oItem.UniqueID, "Perform")
@@ -178,7 +178,7 @@ Class SignsRepForm
             oItem = oForm.Items.Add("lblTotal", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Width = 400
             oItem.Left = oForm.ClientWidth - 30 - 65 - 15 - oItem.Width
-            oItem.Top = sRow + 2 * sStep
+            oItem.Top = iRowTop + 2 * iRowStep
             oItem.Height = 19
             aStaticText = oItem.Specific
             aStaticText.Caption = oLng("total", "Total") & ": 0"
@@ -186,9 +186,9 @@ Class SignsRepForm
             sFunction = "Adding the grid"
             oItem = oForm.Items.Add("doc_grid", SAPbouiCOM.BoFormItemTypes.it_GRID)
             oItem.Left = 30
-            oItem.Top = sRow + 3 * sStep
+            oItem.Top = iRowTop + 3 * iRowStep
             oItem.Width = oForm.ClientWidth - 60
-            oItem.Height = oForm.ClientHeight - (sRow + 3 * sStep) - 45
+            oItem.Height = oForm.ClientHeight - (iRowTop + 3 * iRowStep) - 45
             oItem.BackColor = 15924476
             oGrid = oItem.Specific
             oGrid.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_None

@@ -208,7 +208,7 @@ Public Class SyletorInterfaceConfig
         End Get
     End Property
 
-    Public ReadOnly Property DocTypeToName(ByVal DocType As String) As String
+    Public ReadOnly Property DocTypeToTableName(ByVal DocType As String) As String
         Get
             ' Matches on the Name column and returns the TableName column.
             Dim aRows() As DataRow = oSAPFormDataTable.Select("Name ='" & DocType & "'")

@@ -16,7 +16,7 @@ Namespace sydalin
 Class TestQueryForm
 
     Public Class FormData
-        Public Overloads ReadOnly Property IsEmpty() As Boolean
+        Public Overloads ReadOnly Property IsFilled() As Boolean
             Get
                 Return TableName.Length > 0 And ControlKey.Length > 0
             End Get

@@ -51,9 +51,9 @@ L0:
 
     Private Sub LoadRegular()
         Dim iIndex As Integer = 0
-        Dim strQuery As String = ""
+        Dim sStep As String = ""
         Try
-            strQuery = "Search for oForm"
+            sStep = "Search for oForm"
 
             'Check to see if the oForm exists
             For iIndex = 0 To oAppSBO.Forms.Count - 1
@@ -62,7 +62,7 @@ L0:
                 End If
             Next
 
-            strQuery = "Add a new form oForm"
+            sStep = "Add a new form oForm"
 
             'Create the oForm
             Dim aFormCreationParams As SAPbouiCOM.FormCreationParams = oAppSBO.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_FormCreationParams)
@@ -82,7 +82,7 @@ L0:
             oForm.DataSources.UserDataSources.Add("SYLETOR", BoDataType.dt_SHORT_TEXT, 1)
             oForm.DataSources.UserDataSources.Add("SP", BoDataType.dt_SHORT_TEXT, 30)
 
-            strQuery = "Set the oForm properties"
+            sStep = "Set the oForm properties"
 
             oForm.Title = "Test Stored Procedures"
             oForm.Width = 700
@@ -92,7 +92,7 @@ L0:
             Dim oButton As SAPbouiCOM.Button
             Dim oCombo As SAPbouiCOM.ComboBox
 
-            strQuery = "Adding an Cancel button"
+            sStep = "Adding an Cancel button"
             oItem = oForm.Items.Add("2", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 30 - oItem.Width
@@ -103,7 +103,7 @@ L0:
             oButton = oItem.Specific
             oButton.Caption = "Cancel"
 
-            strQuery = "Adding an Run button"
+            sStep = "Adding an Run button"
             oItem = oForm.Items.Add("Run", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 30 - (2 * oItem.Width) - 20
@@ -120,7 +120,7 @@ L0:
             Dim oOptionBtn As SAPbouiCOM.OptionBtn
             Dim oEditText As SAPbouiCOM.EditText
 
-            strQuery = "Adding SQL Option Button"
+            sStep = "Adding SQL Option Button"
             oItem = oForm.Items.Add("SAP", SAPbouiCOM.BoFormItemTypes.it_OPTION_BUTTON)
             oItem.Width = 100
             oItem.Left = oForm.ClientWidth - 120 - 30 - oItem.Width
@@ -130,7 +130,7 @@ L0:
             oOptionBtn.DataBind.SetBound(True, "", "SAP")
             oOptionBtn.Caption = "SAP"
 
-            strQuery = "Adding HANA Option Button"
+            sStep = "Adding HANA Option Button"
             oItem = oForm.Items.Add("SYLETOR", SAPbouiCOM.BoFormItemTypes.it_OPTION_BUTTON)
             oItem.Width = 100
             oItem.Left = oForm.ClientWidth - 15 - oItem.Width
@@ -142,7 +142,7 @@ L0:
             oOptionBtn.GroupWith("SAP")
             oOptionBtn.Selected = True
 
-            strQuery = "Adding SPComboBox"
+            sStep = "Adding SPComboBox"
             oItem = oForm.Items.Add("cmbSP", SAPbouiCOM.BoFormItemTypes.it_COMBO_BOX)
             oItem.Width = 150
             oItem.Left = 15
@@ -152,7 +152,7 @@ L0:
             oCombo = oItem.Specific
             oCombo.DataBind.SetBound(True, "", "SP")
 
-            strQuery = "Adding Query TextBox"
+            sStep = "Adding Query TextBox"
             oItem = oForm.Items.Add("Query", SAPbouiCOM.BoFormItemTypes.it_EXTEDIT)
             oItem.Width = 655
             oItem.Left = 15
@@ -165,7 +165,7 @@ L0:
 
         Catch ex As Exception
             oAppSBO.SetStatusBarMessage("Error : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
-            LogInfo("Error in sub RepForm::LoadRegular: " & strQuery & " : " & ex.Message)
+            LogInfo("Error in sub RepForm::LoadRegular: " & sStep & " : " & ex.Message)
         End Try
     End Sub
 #End Region
@@ -304,7 +304,7 @@ L0:
         Public ControlKey As String
         Public DocumentNumber As String
 
-        Public ReadOnly Property IsEmpty() As Boolean
+        Public ReadOnly Property IsFilled() As Boolean
             Get
                 Return TableName.Length > 0 And ControlKey.Length > 0
             End Get

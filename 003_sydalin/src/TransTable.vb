@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 
 Namespace sydalin
 Public Class TransTable
-    Inherits DBHanler
+    Inherits DBHandler
 
     Private m_sDBName As String = ""
     ''' <summary>
@@ -25,7 +25,7 @@ Public Class TransTable
 
     End Sub
 
-    Private ReadOnly Property LangField() As String
+    Private ReadOnly Property LanguageName() As String
         Get
             ' Enum member name of the current UI language. It serves both for the Hebrew check and
             ' as the U_Lang value matched in queries.
@@ -39,7 +39,7 @@ Public Class TransTable
     ''' </summary>
     Private Sub BuildLocalArray()
 
-        Dim B1Lang As String = LangField
+        Dim B1Lang As String = LanguageName
         Dim strSQL As String = ""
         Dim str As String = ""
         ' Open connection.
@@ -196,7 +196,7 @@ Public Class TransTable
     Public Sub LoadData(ByVal bAllowCheckTrans As Boolean)
         ' Language.ToString gives the enum member name, so this is a substring test on that name.
         ' For any other language the list stays empty and every Item call returns its default.
-        If InStr(LangField, "Hebrew") = 0 Then 'Otherwise nevermind the language
+        If InStr(LanguageName, "Hebrew") = 0 Then 'Otherwise nevermind the language
             Exit Sub
         End If
 
@@ -488,7 +488,7 @@ Public Class TransTable
     ''' list, where every label given so far is kept, then in the table.
     ''' </summary>
     Public Function GetWord(ByVal sWord As String) As String
-        Dim B1Lang As String = LangField
+        Dim B1Lang As String = LanguageName
         Dim strSQL As String = ""
         Dim str As String = ""
         For Each oPair As KeyValuePair(Of String, String) In dictionary
@@ -622,7 +622,7 @@ Public Class TransTable
                 If text = "" Then 'Cannot find the word in function SelectValue so need to be defined now
                     ' Stores the default so later lookups of this key return it without another
                     ' miss being logged.
-                    AddWord(DefVal, UniqueID, LangField)
+                    AddWord(DefVal, UniqueID, LanguageName)
                     dictionary.Add(LCase(UniqueID), DefVal) 'Add to local dictionary
                     Return DefVal
                 End If
