@@ -14,10 +14,10 @@ Partial Public Class ConfigForm
             ' The password box shows only asterisks; the typed characters are kept in sPassTmp.
             If pVal.EventType = SAPbouiCOM.BoEventTypes.et_KEY_DOWN And (pVal.ItemUID = "pass") And (pVal.Before_Action) Then
                 Select Case pVal.CharPressed
-                    Case 13
-                    Case 9
+                    Case Keys.Enter
+                    Case Keys.Tab
                         Exit Sub
-                    Case 8
+                    Case Keys.Back
                         oPass.String = ""
                         sPassTmp = ""
                     Case Else

@@ -684,10 +684,10 @@ L0:
 
         If pVal.EventType = SAPbouiCOM.BoEventTypes.et_KEY_DOWN And (pVal.ItemUID = "stxt4" Or pVal.ItemUID = "txt4") And pVal.Before_Action Then
             Select Case pVal.CharPressed
-                Case 9 'TAB
+                Case Keys.Tab
                     Exit Sub
-                Case 13 'ENTER
-                Case 8  'BACKSPACE
+                Case Keys.Enter
+                Case Keys.Back
                     If pVal.ItemUID = "txt4" Then
                         oSAPPass.String = ""
                         sSAPPassTmp = ""

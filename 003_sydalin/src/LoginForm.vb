@@ -120,10 +120,10 @@ Public Class LoginForm
         ' not just one character.
         If pVal.EventType = SAPbouiCOM.BoEventTypes.et_KEY_DOWN And (pVal.ItemUID = "pass_box") And (pVal.Before_Action) Then
             Select Case pVal.CharPressed
-                Case 13
-                Case 9
+                Case Keys.Enter
+                Case Keys.Tab
                     Exit Sub
-                Case 8
+                Case Keys.Back
                     oPass.String = ""
                     sTmp = ""
                 Case Else

@@ -152,12 +152,12 @@ Public Class PassForm
             If pVal.Before_Action Then
                 Select Case pVal.CharPressed
                     ' Tab passes through so focus can move between fields.
-                    Case 9 '/ tab
+                    Case Keys.Tab
                         Exit Sub
-                    Case 13 '/ enter
+                    Case Keys.Enter
                     ' Masked text cannot be edited per character, so backspace clears the field
                     ' and its buffer together.
-                    Case 8 '/ backspace delete
+                    Case Keys.Back '/ backspace delete
                         If pVal.ItemUID = "old" Then
                             oOldPass.String = ""
                             sOldTmp = ""
