@@ -43,7 +43,7 @@ Partial Friend Class ClientRepForm
             Dim sCardCode = "sap.CardCode"
             Dim sDocDate = "sap.DocDate"
             Dim sDocNum = "sap.DocNum"
-            Dim sjdtName = ""
+            Dim sJournalTable = ""
             ' Journal entries are read from their line table JDT1. The client code is ShortName
             ' and the name comes from OCRD joined as ref.
             If sTableName = "OJDT" Then
@@ -56,7 +56,7 @@ Partial Friend Class ClientRepForm
                 End If
                 sCardCode = "sap.ShortName"
                 sDocDate = "sap.RefDate"
-                sjdtName = "JDT1"
+                sJournalTable = "JDT1"
             End If
             If sTableName = "OSCL" Then 'Complaints
                 sCardName = "sap.custmrName"
@@ -157,15 +157,15 @@ Partial Friend Class ClientRepForm
             ' When Check3 is checked, a RIGHT JOIN lists documents without archived files too, and
             ' ISNULL shows their missing fields as empty strings. When unchecked, the comma join
             ' lists only documents that have files.
-            Dim orhovet As SAPbouiCOM.CheckBox = oForm.Items.Item("Check3").Specific
+            Dim oChkWithoutFiles As SAPbouiCOM.CheckBox = oForm.Items.Item("Check3").Specific
 
             Dim sJoinStr = ""
             If sTableName = "OJDT" Then
-                sJoinStr = PrefixDB & sjdtName & " as sap "
+                sJoinStr = PrefixDB & sJournalTable & " as sap "
                 ' The extra condition is applied inside the subquery, so it limits document rows
                 ' before the right join adds unmatched ones.
                 If sAddStr <> "" Then
-                    sJoinStr = "(SELECT * FROM " & PrefixDB & sjdtName & " as sap WHERE " & sAddStr & ") as sap "
+                    sJoinStr = "(SELECT * FROM " & PrefixDB & sJournalTable & " as sap WHERE " & sAddStr & ") as sap "
                 End If
             Else
                 sJoinStr = PrefixDB & sTableName & " as sap "
@@ -174,28 +174,28 @@ Partial Friend Class ClientRepForm
                 End If
             End If
             If sTableName = "OJDT" Then
-                If orhovet.Checked Then
+                If oChkWithoutFiles.Checked Then
                     ' Archive rows match a document when DocNumber is LIKE the column that
                     ' TableNameToItemName returns and DocTable equals the table code. The row
                     ' number is converted to text because the "#" column is alphanumeric.
                     sSQL = "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderByStr & ")) as [#], ISNULL(syletor.[Path] ,N'') as [" & oLng("Path", "Path") & "], " & sDocDate & " as [" & oLng("Date", "Date") & "], ISNULL(syletor.[Description],N'') as [" & oLng("Description", "Description") & "], ISNULL(syletor.[Remarks],N'') as [" & oLng("Remarks", "Remarks") & "] , " & sDocNum & " as [" & oLng("docnum", "Document Number") & "], N'" & oConfig(sTableName) & "' as [" & oLng("doctype", "Document Type") & "] , " & sCardCode & " as [" & oLng("client", "Client Number") & "], " & sCardName & " as [" & oLng("clname", "Client Name") & "] FROM " & PrefixDB & "OCRD as ref , " & m_sSyletorDB & "[" & m_sTableName & "] as syletor Right Join " & sJoinStr & "ON syletor.DocNumber LIKE " & oConfig.TableNameToItemName(sTableName) & " AND syletor.DocTable LIKE N'" & sTableName & "' "
                 Else
-                    sSQL = "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderByStr & ")) as [#], syletor.[Path] as [" & oLng("Path", "Path") & "], " & sDocDate & " as [" & oLng("Date", "Date") & "], syletor.[Description] as [" & oLng("Description", "Description") & "], syletor.[Remarks] as [" & oLng("Remarks", "Remarks") & "] ,sap." & oConfig.TableNameToItemName(sTableName) & " as [" & oLng("docnum", "Document Number") & "] , N'" & oConfig(sTableName) & "' as [" & oLng("doctype", "Document Type") & "] , " & sCardCode & " as [" & oLng("client", "Client Number") & "], " & sCardName & " as [" & oLng("clname", "Client Name") & "] FROM " & m_sSyletorDB & "[" & m_sTableName & "] as syletor, " & PrefixDB & sjdtName & " as sap , " & PrefixDB & "OCRD as ref  WHERE sap.ShortName = ref.CardCode And syletor.DocNumber LIKE " & oConfig.TableNameToItemName(sTableName) & " And syletor.DocTable LIKE N'" & sTableName & "'"
+                    sSQL = "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderByStr & ")) as [#], syletor.[Path] as [" & oLng("Path", "Path") & "], " & sDocDate & " as [" & oLng("Date", "Date") & "], syletor.[Description] as [" & oLng("Description", "Description") & "], syletor.[Remarks] as [" & oLng("Remarks", "Remarks") & "] ,sap." & oConfig.TableNameToItemName(sTableName) & " as [" & oLng("docnum", "Document Number") & "] , N'" & oConfig(sTableName) & "' as [" & oLng("doctype", "Document Type") & "] , " & sCardCode & " as [" & oLng("client", "Client Number") & "], " & sCardName & " as [" & oLng("clname", "Client Name") & "] FROM " & m_sSyletorDB & "[" & m_sTableName & "] as syletor, " & PrefixDB & sJournalTable & " as sap , " & PrefixDB & "OCRD as ref  WHERE sap.ShortName = ref.CardCode And syletor.DocNumber LIKE " & oConfig.TableNameToItemName(sTableName) & " And syletor.DocTable LIKE N'" & sTableName & "'"
                 End If
             Else
-                If orhovet.Checked Then
+                If oChkWithoutFiles.Checked Then
                     sSQL = "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderByStr & ")) as [#], ISNULL(syletor.[Path] ,N'') as [" & oLng("Path", "Path") & "], " & sDocDate & " as [" & oLng("Date", "Date") & "], ISNULL(syletor.[Description],N'') as [" & oLng("Description", "Description") & "], ISNULL(syletor.[Remarks],N'') as [" & oLng("Remarks", "Remarks") & "] , " & sDocNum & " as [" & oLng("docnum", "Document Number") & "], N'" & oConfig(sTableName) & "' as [" & oLng("doctype", "Document Type") & "] , " & sCardCode & " as [" & oLng("client", "Client Number") & "], " & sCardName & " as [" & oLng("clname", "Client Name") & "] FROM " & m_sSyletorDB & "[" & m_sTableName & "] as syletor Right Join " & sJoinStr & "ON syletor.DocNumber LIKE " & oConfig.TableNameToItemName(sTableName) & " AND syletor.DocTable LIKE N'" & sTableName & "' "
                 Else
                     sSQL = "SELECT convert(nvarchar(10), row_number() over (ORDER BY " & sOrderByStr & ")) as [#], syletor.[Path] as [" & oLng("Path", "Path") & "], " & sDocDate & " as [" & oLng("Date", "Date") & "], syletor.[Description] as [" & oLng("Description", "Description") & "], syletor.[Remarks] as [" & oLng("Remarks", "Remarks") & "] ,sap." & oConfig.TableNameToItemName(sTableName) & " as [" & oLng("docnum", "Document Number") & "] , N'" & oConfig(sTableName) & "' as [" & oLng("doctype", "Document Type") & "] , " & sCardCode & " as [" & oLng("client", "Client Number") & "], " & sCardName & " as [" & oLng("clname", "Client Name") & "] FROM " & m_sSyletorDB & "[" & m_sTableName & "] as syletor, " & PrefixDB & sTableName & " as sap WHERE syletor.DocNumber LIKE " & oConfig.TableNameToItemName(sTableName) & " And syletor.DocTable LIKE N'" & sTableName & "'"
                 End If
             End If
 
-            Dim sFilterClient As SAPbouiCOM.CheckBox = oForm.Items.Item("Check2").Specific
+            Dim oChkAllClients As SAPbouiCOM.CheckBox = oForm.Items.Item("Check2").Specific
             ' The client filter is used only when Check2 is unchecked and enabled.
-            If sFilterClient.Checked = False And oForm.Items.Item("Check2").Enabled = True Then
+            If oChkAllClients.Checked = False And oForm.Items.Item("Check2").Enabled = True Then
                 ' The right-join queries have no WHERE yet, so they start one. The inner-join ones
                 ' already have a WHERE, so they continue it with AND.
-                If orhovet.Checked Then
+                If oChkWithoutFiles.Checked Then
                     If sTableName = "OJDT" Then
                         sSQL = sSQL & " WHERE ref.CardCode =  sap.ShortName AND ("
                     Else

@@ -213,8 +213,8 @@ Partial Friend Class ClientRepForm
             oItem.Left = oForm.ClientWidth / 2 - oItem.Width
             oItem.Top = pos0
             oItem.Height = 150
-            oGridTypes = oItem.Specific
-            oGridTypes.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
+            oGridClients = oItem.Specific
+            oGridClients.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
             BuildClientsGrid()
 
             oItem = oForm.Items.Add("ChExt", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
@@ -223,11 +223,11 @@ Partial Friend Class ClientRepForm
             ' This places the check box one row below the 150-high client grid: 15 + 150 + 29 =
             ' 194.
             oItem.Top = pos0 + 150 + posincr
-            Dim ochkFlExt As SAPbouiCOM.CheckBox
-            ochkFlExt = oItem.Specific
-            ochkFlExt.DataBind.SetBound(True, "", "ChExt")
-            ochkFlExt.Checked = False
-            ochkFlExt.Caption = oLng("ChExt", "Show only files with extension")
+            Dim oCheck As SAPbouiCOM.CheckBox
+            oCheck = oItem.Specific
+            oCheck.DataBind.SetBound(True, "", "ChExt")
+            oCheck.Checked = False
+            oCheck.Caption = oLng("ChExt", "Show only files with extension")
 
             oItem = oForm.Items.Add("TxtExt", SAPbouiCOM.BoFormItemTypes.it_EDIT)
             oItem.Width = 150
@@ -250,29 +250,27 @@ Partial Friend Class ClientRepForm
 
             ' oItem is still the extension edit and ChExt was just unchecked, so the extension box
             ' starts disabled.
-            If ochkFlExt.Checked = True Then oItem.Enabled = True Else oItem.Enabled = False
+            If oCheck.Checked = True Then oItem.Enabled = True Else oItem.Enabled = False
 
             oItem = oForm.Items.Add("Check2", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
             oItem.Width = 150
             oItem.Left = 10
             oItem.Top = pos0
             oItem.Height = 19
-            ' ochkFlExt is reused for every check box from here on. It no longer refers to the
-            ' extension check box.
-            ochkFlExt = oItem.Specific
-            ochkFlExt.DataBind.SetBound(True, "", "Check2")
-            ochkFlExt.Checked = False
-            ochkFlExt.Caption = oLng("allCln", "All Clients")
+            oCheck = oItem.Specific
+            oCheck.DataBind.SetBound(True, "", "Check2")
+            oCheck.Checked = False
+            oCheck.Caption = oLng("allCln", "All Clients")
 
             oItem = oForm.Items.Add("Check3", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
             oItem.Width = 150
             oItem.Left = 10
             oItem.Top = pos0 + posincr
             oItem.Height = 19
-            ochkFlExt = oItem.Specific
-            ochkFlExt.DataBind.SetBound(True, "", "Check3")
-            ochkFlExt.Checked = False
-            ochkFlExt.Caption = oLng("misinc", "Include missing documents")
+            oCheck = oItem.Specific
+            oCheck.DataBind.SetBound(True, "", "Check3")
+            oCheck.Checked = False
+            oCheck.Caption = oLng("misinc", "Include missing documents")
 
 
             oItem = oForm.Items.Add("Check1", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
@@ -280,9 +278,9 @@ Partial Friend Class ClientRepForm
             oItem.Left = oForm.ClientWidth - 30 - oItem.Width
             oItem.Top = pos0 + posincr
             oItem.Height = 19
-            ochkFlExt = oItem.Specific
-            ochkFlExt.DataBind.SetBound(True, "", "Check1")
-            ochkFlExt.Caption = ""
+            oCheck = oItem.Specific
+            oCheck.DataBind.SetBound(True, "", "Check1")
+            oCheck.Caption = ""
 
             oItem = oForm.Items.Add("Text1", SAPbouiCOM.BoFormItemTypes.it_EDIT)
             oItem.Width = 150
@@ -310,13 +308,13 @@ Partial Friend Class ClientRepForm
             oEdit = oItem.Specific
             oEdit.DataBind.SetBound(True, "", "ToDate")
 
-            ' ochkFlExt now refers to Check1, the unlabeled box on the date rows. The date fields
+            ' oCheck now refers to Check1, the unlabeled box on the date rows. The date fields
             ' are enabled only when it is checked. Otherwise they are emptied and disabled, with
             ' focus moved away first. Errors in this block are swallowed, so the layout carries
             ' on.
             Try
 
-                If ochkFlExt.Checked = True Then
+                If oCheck.Checked = True Then
                     oEdit = oForm.Items.Item("Text1").Specific
                     oitemtmp.Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                     oForm.Items.Item("Text1").Enabled = True
@@ -376,10 +374,10 @@ Partial Friend Class ClientRepForm
             oItem.Left = oForm.ClientWidth - 15 - oItem.Width
             oItem.Top = pos0 + 4 * posincr
             oItem.Height = 19
-            ochkFlExt = oItem.Specific
-            ochkFlExt.DataBind.SetBound(True, "", "ChFltr")
-            ochkFlExt.Checked = False
-            ochkFlExt.Caption = oLng("Fltr", "Filter by Document Number")
+            oCheck = oItem.Specific
+            oCheck.DataBind.SetBound(True, "", "ChFltr")
+            oCheck.Checked = False
+            oCheck.Caption = oLng("Fltr", "Filter by Document Number")
 
             ' ChHide and ChShow become one option group at the GroupWith call, so only one can be
             ' selected. Each is still bound to its own data source. Both start disabled, as do
@@ -494,16 +492,16 @@ Partial Friend Class ClientRepForm
             ' Check2 (All Clients) was just created unchecked, so the Else branch normally runs
             ' and the client grid stays enabled. When it is checked, the grid is disabled and its
             ' CardCode column gets the CFL1 choose-from-list.
-            ochkFlExt = oForm.Items.Item("Check2").Specific
-            If ochkFlExt.Checked = True Then
+            oCheck = oForm.Items.Item("Check2").Specific
+            If oCheck.Checked = True Then
                 oForm.Items.Item("grClients").Enabled = False
                 Dim ocfl1 As SAPbouiCOM.EditTextColumn
-                ocfl1 = oGridTypes.Columns.Item("CardCode")
+                ocfl1 = oGridClients.Columns.Item("CardCode")
                 ocfl1.ChooseFromListUID = "CFL1"
                 ocfl1.ChooseFromListAlias = "CardCode"
             Else
 
-                oGridTypes = oForm.Items.Item("grClients").Specific
+                oGridClients = oForm.Items.Item("grClients").Specific
                 oForm.Items.Item("grClients").Enabled = True
             End If
         Catch ex As Exception

@@ -14,7 +14,7 @@ Partial Friend Class ClientRepForm
     Dim m_sOrderBy As String = "ASC"
     Dim bSQL As Boolean = False
 
-    Private field As New Object
+    Private oPrintLock As New Object
 
     Public Sub New(ByRef app As SAPbouiCOM.Application, ByRef parent As SAPbouiCOM.Form, ByRef oCfg As SyletorInterfaceConfig, _
                                                         ByRef oSBO As SBOHandler, _

@@ -45,8 +45,8 @@ Partial Friend Class ClientRepForm
                         ' Column 0 of the selected-object table is taken as the card code.
                         sCardCode = oDataTable.GetValue(0, iIndex)
                         If pVal.ItemUID = "grClients" Then
-                            oDTDocTypes.Columns.Item("CardCode").Cells.Item(iRow).Value = sCardCode
-                            oDTDocTypes.Rows.Add()
+                            oDTClients.Columns.Item("CardCode").Cells.Item(iRow).Value = sCardCode
+                            oDTClients.Rows.Add()
                             iRow = iRow + 1
                         End If
                     Next
@@ -88,9 +88,9 @@ Partial Friend Class ClientRepForm
                     oGridItem = oForm.Items.Item("grClients")
                     oGridItem.Height = 150
                     oGridItem.Width = 250
-                    oGridTypes.RowHeaders.Width = 20
+                    oGridClients.RowHeaders.Width = 20
                     Dim oGridColumn As SAPbouiCOM.GridColumn
-                    oGridColumn = oGridTypes.Columns.Item("CardCode")
+                    oGridColumn = oGridClients.Columns.Item("CardCode")
                     oGridColumn.Width = oGridItem.Width - 40
 
                     ' The result grid has no columns until the first query runs, so it is not
@@ -164,24 +164,24 @@ Partial Friend Class ClientRepForm
                                             s = oGrid.DataTable.GetValue(7, pVal.Row)
                                         End If
 
-                                        Dim menucode As SAPbouiCOM.MenuItem
+                                        Dim oMenuItem As SAPbouiCOM.MenuItem
                                         ' The target form is opened through its menu entry taken
                                         ' from oConfig. It is then read back as the active form.
-                                        menucode = oAppSBO.Menus.Item(oConfig.DocTypeToMenu(sSelect))
-                                        menucode.Activate()
+                                        oMenuItem = oAppSBO.Menus.Item(oConfig.DocTypeToMenu(sSelect))
+                                        oMenuItem.Activate()
 
-                                        Dim OTF As SAPbouiCOM.Form
-                                        OTF = oAppSBO.Forms.ActiveForm
+                                        Dim oTargetForm As SAPbouiCOM.Form
+                                        oTargetForm = oAppSBO.Forms.ActiveForm
 
                                         ' If the active form is still this report, no other form
                                         ' came up and there is nothing to search in.
-                                        If OTF.TypeEx = "ClientRep" Then
-                                            If OTF.TypeEx = "ClientRep" Then
+                                        If oTargetForm.TypeEx = "ClientRep" Then
+                                            If oTargetForm.TypeEx = "ClientRep" Then
                                                 Exit Sub
                                             End If
                                             Exit Sub
-                                        ElseIf OTF.TypeEx = "385" Then
-                                            oItem = OTF.Items.Item("18")
+                                        ElseIf oTargetForm.TypeEx = "385" Then
+                                            oItem = oTargetForm.Items.Item("18")
                                             oAppSBO.SendKeys("{TAB}")
                                             oAppSBO.SendKeys("{TAB}")
                                             Dim oActiveForm As SAPbouiCOM.Form
@@ -199,17 +199,17 @@ Partial Friend Class ClientRepForm
 
                                         ' Find mode makes the value typed below act as a search
                                         ' key instead of an edit of the current record.
-                                        OTF.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
+                                        oTargetForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
 
                                         ' The text box and button ids differ per document type and
                                         ' come from oConfig under the same key as the menu.
-                                        oItem = OTF.Items.Item(oConfig.DocTypeToTextBoxId(sSelect))
+                                        oItem = oTargetForm.Items.Item(oConfig.DocTypeToTextBoxId(sSelect))
 
                                         Dim oTextNum As SAPbouiCOM.EditText
                                         oTextNum = oItem.Specific
                                         oTextNum.Value = s
 
-                                        oItem = OTF.Items.Item(oConfig.DocTypeToButtonId(sSelect))
+                                        oItem = oTargetForm.Items.Item(oConfig.DocTypeToButtonId(sSelect))
 
                                         Dim oButton As SAPbouiCOM.Button
                                         oButton = oItem.Specific
@@ -317,13 +317,13 @@ Partial Friend Class ClientRepForm
                             If oCheck.Checked Then
                                 oForm.Items.Item("grClients").Enabled = True
                                 Dim oEditColumn As SAPbouiCOM.EditTextColumn
-                                oEditColumn = oGridTypes.Columns.Item("CardCode")
+                                oEditColumn = oGridClients.Columns.Item("CardCode")
                                 ' Attaching CFL1 to the CardCode column makes each cell open the
                                 ' chooser that the handler at the top fills in.
                                 oEditColumn.ChooseFromListUID = "CFL1"
                                 oEditColumn.ChooseFromListAlias = "CardCode"
                             Else
-                                oGridTypes = oForm.Items.Item("grClients").Specific
+                                oGridClients = oForm.Items.Item("grClients").Specific
                                 oForm.Items.Item("grClients").Enabled = False
                             End If
 
@@ -406,14 +406,14 @@ Partial Friend Class ClientRepForm
                                 ' Try.
                                 oForm.Freeze(True)
 
-                                Dim sExtractor As String
-                                sExtractor = ""
+                                Dim sExtensions As String
+                                sExtensions = ""
                                 oCheck = oForm.Items.Item("ChExt").Specific
                                 ' The extractor text is used only while ChExt is checked.
                                 ' Otherwise an empty string is passed on.
                                 If oCheck.Checked Then
                                     oText = oForm.Items.Item("TxtExt").Specific
-                                    sExtractor = oText.String
+                                    sExtensions = oText.String
                                 End If
 
                                 If oForm Is Nothing Then oForm = oAppSBO.Forms.Item("ClientRep")
@@ -467,23 +467,23 @@ Partial Friend Class ClientRepForm
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
-                                Dim sDrEx As String
-                                Dim sRcEx As String
+                                Dim sIsIct As String
+                                Dim sIsIns As String
                                 ' These flags stay "N" unless particular combo values are chosen
                                 ' for OPCH or OINV. They are then passed to BuildAddQueryString.
-                                sRcEx = "N"
-                                sDrEx = "N"
+                                sIsIns = "N"
+                                sIsIct = "N"
 
                                 If oValidVal.Description <> "0" Then
                                     doctype = oConfig.DocTypeToTableName(oValidVal.Value)
                                     If (doctype = "OPCH" AndAlso oValidVal.Value = "חשבוניות שריון רכש") Then
-                                        sRcEx = "Y"
+                                        sIsIns = "Y"
                                     End If
                                     If (doctype = "OINV") Then
                                         If (oValidVal.Value = "חשבוניות מס קבלה") Then
-                                            sDrEx = "Y"
+                                            sIsIct = "Y"
                                         ElseIf (oValidVal.Value = "חשבוניות שריון") Then
-                                            sRcEx = "Y"
+                                            sIsIns = "Y"
                                         End If
                                     End If
 
@@ -492,25 +492,25 @@ Partial Friend Class ClientRepForm
                                 End If
 
                                 oCheck = oForm.Items.Item("Check2").Specific
-                                ' arrIc starts with one empty slot. The first code fills it and
+                                ' aClientCodes starts with one empty slot. The first code fills it and
                                 ' each further code grows the array by one. For example, codes
                                 ' "A", "" and "B" give {"A", "B"}. When no codes are collected, it
                                 ' stays a single empty string.
-                                Dim arrIc(0) As String
+                                Dim aClientCodes(0) As String
                                 ' Card codes are collected only while Check2 is enabled and
                                 ' unchecked. If no row holds a code, Perform stops without a
                                 ' message.
                                 If Not oCheck.Checked And oForm.Items.Item("Check2").Enabled Then
                                     Dim nCode As Long
                                     nCode = 0
-                                    For l As Long = 0 To oDTDocTypes.Rows.Count - 1
-                                        If oDTDocTypes.Columns.Item("CardCode").Cells.Item(l).Value <> "" Then
+                                    For l As Long = 0 To oDTClients.Rows.Count - 1
+                                        If oDTClients.Columns.Item("CardCode").Cells.Item(l).Value <> "" Then
                                             If nCode = 0 Then
-                                                arrIc(UBound(arrIc)) = oDTDocTypes.Columns.Item("CardCode").Cells.Item(l).Value
+                                                aClientCodes(UBound(aClientCodes)) = oDTClients.Columns.Item("CardCode").Cells.Item(l).Value
                                                 nCode = 1
                                             Else
-                                                ReDim Preserve arrIc(UBound(arrIc) + 1)
-                                                arrIc(UBound(arrIc)) = oDTDocTypes.Columns.Item("CardCode").Cells.Item(l).Value
+                                                ReDim Preserve aClientCodes(UBound(aClientCodes) + 1)
+                                                aClientCodes(UBound(aClientCodes)) = oDTClients.Columns.Item("CardCode").Cells.Item(l).Value
                                             End If
                                         End If
                                     Next
@@ -548,7 +548,7 @@ Partial Friend Class ClientRepForm
                                 ' grid is filled.
                                 oProgressBar = oAppSBO.StatusBar.CreateProgressBar("Loading Data", 50, True)
                                 oProgressBar.Value = 0
-                                sSqlQuery = BuildAddQueryString(doctype, sDrEx, sRcEx)
+                                sSqlQuery = BuildAddQueryString(doctype, sIsIct, sIsIns)
                                 Dim status As String
                                 ' "0" means no status filter. Descriptions "1" and "2" become "O"
                                 ' and "C", and any other description, such as one from the OSCL
@@ -580,17 +580,17 @@ Partial Friend Class ClientRepForm
                                 ' Server variant over the HANA one.
                                 If doctype = "0" Then
                                     If bSQL Then
-                                        FillTableFor2(sSqlQuery, arrIc, status, sExtractor)
+                                        FillTableFor2(sSqlQuery, aClientCodes, status, sExtensions)
                                     Else
-                                        FillHanaTableFor2(sSqlQuery, arrIc, status, sExtractor)
+                                        FillHanaTableFor2(sSqlQuery, aClientCodes, status, sExtensions)
                                     End If
 
 
                                 Else
                                     If bSQL Then
-                                        FillTable(doctype, sSqlQuery, arrIc, status, sExtractor)
+                                        FillTable(doctype, sSqlQuery, aClientCodes, status, sExtensions)
                                     Else
-                                        FillHanaTable(doctype, sSqlQuery, arrIc, status, sExtractor)
+                                        FillHanaTable(doctype, sSqlQuery, aClientCodes, status, sExtensions)
                                     End If
 
                                 End If

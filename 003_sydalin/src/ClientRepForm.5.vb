@@ -171,7 +171,7 @@ Partial Friend Class ClientRepForm
             End If
             Directory.CreateDirectory(sTempPath)
 
-            Dim nFilePath As Integer
+            Dim nResult As Integer
             For Each sCurrentFileName In aFileName
                 Dim sNewPath As String
                 ' A missing file is only reported here. File.Copy then throws, and the Catch below
@@ -181,12 +181,12 @@ Partial Friend Class ClientRepForm
                 End If
                 sNewPath = sTempPath & "\" & System.IO.Path.GetFileName(sCurrentFileName)
                 Dim sTempFilePath As String = sNewPath
-                Dim nTimeStamp As Integer = 1
+                Dim nSuffix As Integer = 1
                 ' Name clashes get a numbered suffix. For example, two files both named a.pdf from
                 ' different folders become a.pdf and a_1.pdf.
                 While IO.File.Exists(sTempFilePath)
-                    sTempFilePath = sTempPath & "\" & System.IO.Path.GetFileNameWithoutExtension(sNewPath) & "_" & nTimeStamp.ToString & System.IO.Path.GetExtension(sNewPath)
-                    nTimeStamp = nTimeStamp + 1
+                    sTempFilePath = sTempPath & "\" & System.IO.Path.GetFileNameWithoutExtension(sNewPath) & "_" & nSuffix.ToString & System.IO.Path.GetExtension(sNewPath)
+                    nSuffix = nSuffix + 1
                 End While
                 sNewPath = sTempFilePath
                 If Not System.IO.File.Exists(sNewPath) Then
@@ -202,10 +202,10 @@ Partial Friend Class ClientRepForm
                     sNewPath = ConvertToPDF(sNewPath, sExt)
                 End If
                 ' The list name must match the one passed to MergeFileList.
-                nFilePath = oPDF.AddToFileList("FilesToMerge", sNewPath)
+                nResult = oPDF.AddToFileList("FilesToMerge", sNewPath)
             Next
 
-            nFilePath = oPDF.MergeFileList("FilesToMerge", sTempPath & "\merged_file_list.pdf")
+            nResult = oPDF.MergeFileList("FilesToMerge", sTempPath & "\merged_file_list.pdf")
 
             ' UseShellExecute opens the merged file with the default PDF viewer.
             Dim startInfo As ProcessStartInfo = New ProcessStartInfo(sTempPath & "\merged_file_list.pdf")
@@ -453,9 +453,9 @@ Partial Friend Class ClientRepForm
         For i As Integer = 0 To aList.Length - 1
             str = aList(i).Trim(" ")
             If str <> "" Then
-                ' The lock makes reports print one at a time across threads. field must be set
+                ' The lock makes reports print one at a time across threads. oPrintLock must be set
                 ' beforehand, because SyncLock on Nothing throws.
-                SyncLock Me.field
+                SyncLock Me.oPrintLock
                     oHandler.PrintReport(str, False)
                     Thread.Sleep(100)
                 End SyncLock

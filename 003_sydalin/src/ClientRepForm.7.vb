@@ -5,7 +5,7 @@ Partial Friend Class ClientRepForm
 
     Private Sub FillHanaTableFor2(ByVal sAddStr As String, ByVal aClientCode() As String, ByVal sDocStatus As String, Optional ByVal sFltr As String = "")
 
-        Dim sCon As String = ""
+        Dim sQuery As String = ""
         Dim odbcConn As OdbcConnection = Nothing
         Dim odbcCommand As OdbcCommand = Nothing
         Dim odbcDataReader As OdbcDataReader = Nothing
@@ -54,37 +54,37 @@ Partial Friend Class ClientRepForm
             End If
             Dim oChk As SAPbouiCOM.CheckBox = oForm.Items.Item("Check3").Specific
 
-            Dim stboName As String = "ODLN"
+            Dim sTable As String = "ODLN"
 
-            sFrom = oSAPDbName & "." & stboName & " as sap "
+            sFrom = oSAPDbName & "." & sTable & " as sap "
 
             If sAddStr <> "" Then
-                sFrom = "(SELECT * FROM " & oSAPDbName & "." & stboName & "  WHERE " & sAddStr & ") as sap "
+                sFrom = "(SELECT * FROM " & oSAPDbName & "." & sTable & "  WHERE " & sAddStr & ") as sap "
             End If
 
             If oChk.Checked = True Then
-                sCon = "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
+                sQuery = "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
                             & "IFNULL(Path ,N'') """ & oLng("Path", "Path") & """, " _
                             & sDocDate & " """ & oLng("Date", "Date") & """, " _
                             & "IFNULL(Description,N'') """ & oLng("Description", "Description") & """, " _
                             & "IFNULL(Remarks,N'') """ & oLng("Remarks", "Remarks") & """ , " _
-                            & sDocNum & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(stboName) & "' """ & oLng("doctype", "Document Type") & """ , " _
+                            & sDocNum & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(sTable) & "' """ & oLng("doctype", "Document Type") & """ , " _
                             & sCardCode & " """ & oLng("client", "Client Number") & """, " _
                             & sCardName & " """ & oLng("clname", "Client Name") & """ " _
-                            & " FROM " & m_sSyletorDB & "." & m_sTableName & " Right Join " & sFrom & "ON DocNumber LIKE " & oConfig.TableNameToItemName(stboName) _
-                            & " AND DocTable LIKE N'" & stboName & "' "
+                            & " FROM " & m_sSyletorDB & "." & m_sTableName & " Right Join " & sFrom & "ON DocNumber LIKE " & oConfig.TableNameToItemName(sTable) _
+                            & " AND DocTable LIKE N'" & sTable & "' "
             Else
 
-                sCon = "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
+                sQuery = "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
                            & "Path """ & oLng("Path", "Path") & """, " _
                            & sDocDate & " """ & oLng("Date", "Date") & """, " _
                            & "Description """ & oLng("Description", "Description") & """, " _
                            & "Remarks """ & oLng("Remarks", "Remarks") & """, " _
-                           & oConfig.TableNameToItemName(stboName) & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(stboName) & "' """ & oLng("doctype", "Document Type") & """, " _
+                           & oConfig.TableNameToItemName(sTable) & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(sTable) & "' """ & oLng("doctype", "Document Type") & """, " _
                            & sCardCode & " """ & oLng("client", "Client Number") & """, " _
                            & sCardName & " """ & oLng("clname", "Client Name") & """ " _
-                           & " FROM " & m_sSyletorDB & "." & m_sTableName & ", " & oSAPDbName & "." & stboName _
-                           & " WHERE DocNumber LIKE " & oConfig.TableNameToItemName(stboName) & " And DocTable LIKE N'" & stboName & "'"
+                           & " FROM " & m_sSyletorDB & "." & m_sTableName & ", " & oSAPDbName & "." & sTable _
+                           & " WHERE DocNumber LIKE " & oConfig.TableNameToItemName(sTable) & " And DocTable LIKE N'" & sTable & "'"
 
             End If
 
@@ -92,25 +92,25 @@ Partial Friend Class ClientRepForm
             oChk2 = oForm.Items.Item("Check2").Specific
             If Not oChk2.Checked Then
                 If oChk.Checked Then
-                    sCon = sCon & " WHERE ("
+                    sQuery = sQuery & " WHERE ("
                 Else
-                    sCon = sCon & " AND ("
+                    sQuery = sQuery & " AND ("
                 End If
                 Dim i As Int64
                 For i = 0 To aClientCode.Length - 1
                     Dim sClient As String = aClientCode(i)
                     sClient = sClient.Replace("'", "''")
-                    sCon = sCon & sCardCode & " LIKE N'" & sClient & "'"
+                    sQuery = sQuery & sCardCode & " LIKE N'" & sClient & "'"
                     If i < aClientCode.Length - 1 Then
-                        sCon = sCon & " OR "
+                        sQuery = sQuery & " OR "
                     Else
-                        sCon = sCon & ")"
+                        sQuery = sQuery & ")"
                     End If
                 Next
             End If
 
             If sAddStr <> "" Then
-                sCon = sCon & " AND " & sAddStr
+                sQuery = sQuery & " AND " & sAddStr
             End If
 
 
@@ -133,65 +133,65 @@ Partial Friend Class ClientRepForm
             End If
 
             If strWhereClause.Length > 0 Then
-                sCon = sCon & " AND (" & strWhereClause & ")"
+                sQuery = sQuery & " AND (" & strWhereClause & ")"
             End If
             'end
 
-            sCon = sCon & " UNION ALL "
+            sQuery = sQuery & " UNION ALL "
 
-            stboName = "ORDR"
-            sFrom = oSAPDbName & "." & stboName & " as sap "
+            sTable = "ORDR"
+            sFrom = oSAPDbName & "." & sTable & " as sap "
 
             If sAddStr <> "" Then
-                sFrom = "(SELECT * FROM " & oSAPDbName & "." & stboName & "  WHERE " & sAddStr & ") as sap "
+                sFrom = "(SELECT * FROM " & oSAPDbName & "." & sTable & "  WHERE " & sAddStr & ") as sap "
             End If
 
             If oChk.Checked = True Then
-                sCon = sCon & "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
+                sQuery = sQuery & "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
                             & "IFNULL(Path ,N'') """ & oLng("Path", "Path") & """, " _
                             & sDocDate & " """ & oLng("Date", "Date") & """, " _
                             & "IFNULL(Description,N'') """ & oLng("Description", "Description") & """, " _
                             & "IFNULL(Remarks,N'') """ & oLng("Remarks", "Remarks") & """, " _
-                            & sDocNum & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(stboName) & "' """ & oLng("doctype", "Document Type") & """, " _
+                            & sDocNum & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(sTable) & "' """ & oLng("doctype", "Document Type") & """, " _
                             & sCardCode & " """ & oLng("client", "Client Number") & """, " _
                             & sCardName & " """ & oLng("clname", "Client Name") & """ " _
-                            & " FROM " & m_sSyletorDB & "." & m_sTableName & " Right Join " & sFrom & "ON DocNumber LIKE " & oConfig.TableNameToItemName(stboName) _
-                            & " AND DocTable LIKE N'" & stboName & "' "
+                            & " FROM " & m_sSyletorDB & "." & m_sTableName & " Right Join " & sFrom & "ON DocNumber LIKE " & oConfig.TableNameToItemName(sTable) _
+                            & " AND DocTable LIKE N'" & sTable & "' "
             Else
-                sCon = sCon & "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
+                sQuery = sQuery & "SELECT CAST(row_number() over (ORDER BY " & sOrderCmd & ") AS nvarchar(10)) ""#"", " _
                           & "Path """ & oLng("Path", "Path") & """, " _
                            & sDocDate & " """ & oLng("Date", "Date") & """, " _
                           & "Description """ & oLng("Description", "Description") & """, " _
                           & "Remarks """ & oLng("Remarks", "Remarks") & """, " _
-                          & oConfig.TableNameToItemName(stboName) & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(stboName) & "' """ & oLng("doctype", "Document Type") & """, " _
+                          & oConfig.TableNameToItemName(sTable) & " """ & oLng("docnum", "Document Number") & """, N'" & oConfig(sTable) & "' """ & oLng("doctype", "Document Type") & """, " _
                           & sCardCode & " """ & oLng("client", "Client Number") & """, " _
                           & sCardName & " """ & oLng("clname", "Client Name") & """ " _
-                          & " FROM " & m_sSyletorDB & "." & m_sTableName & ", " & oSAPDbName & "." & stboName _
-                          & " WHERE DocNumber LIKE " & oConfig.TableNameToItemName(stboName) & " And DocTable LIKE N'" & stboName & "'"
+                          & " FROM " & m_sSyletorDB & "." & m_sTableName & ", " & oSAPDbName & "." & sTable _
+                          & " WHERE DocNumber LIKE " & oConfig.TableNameToItemName(sTable) & " And DocTable LIKE N'" & sTable & "'"
             End If
 
             If Not oChk2.Checked Then
                 If oChk.Checked Then
-                    sCon = sCon & " WHERE ("
+                    sQuery = sQuery & " WHERE ("
                 Else
-                    sCon = sCon & " AND ("
+                    sQuery = sQuery & " AND ("
                 End If
                 Dim i As Int64
                 For i = 0 To aClientCode.Length - 1
                     Dim sClient As String = aClientCode(i)
                     sClient = sClient.Replace("'", "''")
-                    sCon = sCon & sCardCode & " LIKE N'" & sClient & "'"
+                    sQuery = sQuery & sCardCode & " LIKE N'" & sClient & "'"
                     If i < aClientCode.Length - 1 Then
-                        sCon = sCon & " OR "
+                        sQuery = sQuery & " OR "
                     Else
-                        sCon = sCon & ")"
+                        sQuery = sQuery & ")"
                     End If
 
                 Next
             End If
 
             If sAddStr <> "" Then
-                sCon = sCon & " AND " & sAddStr
+                sQuery = sQuery & " AND " & sAddStr
             End If
 
             BuildColumns(True)
@@ -217,34 +217,34 @@ Partial Friend Class ClientRepForm
             End If
 
             If strWhereClause.Length > 0 Then
-                sCon = sCon & " AND (" & strWhereClause & ")"
+                sQuery = sQuery & " AND (" & strWhereClause & ")"
             End If
             'end
 
             If sDocStatus <> "0" Then
-                If stboName = "OSCL" Then
-                    sCon = sCon & " AND ""status"" like '" & Replace(sDocStatus, "'", "''") & "'"
-                ElseIf stboName = "OCLG" Then
+                If sTable = "OSCL" Then
+                    sQuery = sQuery & " AND ""status"" like '" & Replace(sDocStatus, "'", "''") & "'"
+                ElseIf sTable = "OCLG" Then
                     If sDocStatus = "C" Then
-                        sCon = sCon & " AND ""Closed"" like 'Y'"
+                        sQuery = sQuery & " AND ""Closed"" like 'Y'"
                     Else
-                        sCon = sCon & " AND ""Closed"" like 'N'"
+                        sQuery = sQuery & " AND ""Closed"" like 'N'"
                     End If
 
                 Else
-                    sCon = sCon & " AND ""DocStatus"" like '" & Replace(sDocStatus, "'", "''") & "'"
+                    sQuery = sQuery & " AND ""DocStatus"" like '" & Replace(sDocStatus, "'", "''") & "'"
                 End If
             End If
 
             ' A UNION is sorted by its result columns, so the sort key goes by its place in the select list.
             Dim aOutCols() As String = {"#", "Path", sDocDate, "Description", "Remarks", sDocNum, "", sCardCode, sCardName}
-            sCon = sCon & " ORDER BY " & (Array.IndexOf(aOutCols, m_sSortBy) + 1) & " " & m_sOrderBy & If(m_sSortBy = sDocNum, "", ", 6 " & m_sOrderBy)
+            sQuery = sQuery & " ORDER BY " & (Array.IndexOf(aOutCols, m_sSortBy) + 1) & " " & m_sOrderBy & If(m_sSortBy = sDocNum, "", ", 6 " & m_sOrderBy)
 
             odbcConn = New OdbcConnection(Me.SAPConnectionString)
 
             odbcConn.Open()
 
-            oDataTable.ExecuteQuery(sCon)
+            oDataTable.ExecuteQuery(sQuery)
 
             odbcConn.Close()
 
@@ -253,8 +253,8 @@ Partial Friend Class ClientRepForm
 
 
         Catch ex As Exception
-            LogInfo("Error in sub RepForm::FillHanaTableFor2: " & ex.Message & vbCrLf & "SQL Query : " & sCon)
-            LogInfo("Error in sub RepForm::FillHanaTableFor2: " & ex.Message & " SQL Query : " & sCon)
+            LogInfo("Error in sub RepForm::FillHanaTableFor2: " & ex.Message & vbCrLf & "SQL Query : " & sQuery)
+            LogInfo("Error in sub RepForm::FillHanaTableFor2: " & ex.Message & " SQL Query : " & sQuery)
         Finally
             Cleanup(odbcDataReader, odbcCommand, odbcConn)
         End Try

@@ -15,8 +15,8 @@ Namespace sydalin
             Dim comm As Odbc.OdbcCommand = Nothing
             Dim reader As Odbc.OdbcDataReader = Nothing
             Try
-                Dim iClient As SAPbouiCOM.CheckBox
-                Dim iAddConn As SAPbouiCOM.CheckBox
+                Dim oChkWithoutFiles As SAPbouiCOM.CheckBox
+                Dim oChkAllClients As SAPbouiCOM.CheckBox
 
                 Dim TargetCompanyDB As String
                 Dim CardNameCol As String = "CardName"
@@ -24,7 +24,7 @@ Namespace sydalin
                 Dim DocDateCol As String = "DocDate"
                 Dim DocNumCol As String = "DocNum"
                 Dim sJournalTable As String
-                Dim sFullJournalTable As String
+                Dim sJoinTable As String
 
                 TargetCompanyDB = oAppSBO.Company.DatabaseName
                 TargetCompanyDB = TargetCompanyDB.ToUpper
@@ -122,18 +122,18 @@ Namespace sydalin
 
                 End If
 
-                iClient = oForm.Items.Item("Check3").Specific
+                oChkWithoutFiles = oForm.Items.Item("Check3").Specific
                 If sTableName = "OJDT" Then
-                    sFullJournalTable = TargetCompanyDB & "." & sJournalTable
+                    sJoinTable = TargetCompanyDB & "." & sJournalTable
                 Else
-                    sFullJournalTable = TargetCompanyDB & "." & sTableName
+                    sJoinTable = TargetCompanyDB & "." & sTableName
                 End If
 
                 If sTableName = "OJDT" Then
-                    If iClient.Checked Then
+                    If oChkWithoutFiles.Checked Then
                         sHanaQry = "SELECT CAST(row_number() over (ORDER BY " & sOrderBy & ") AS nvarchar(10)) ""#"", ""PATH"" """ & oLng("Path", "Path") & """, """ & sJournalTable & """.""" & DocDateCol & """ """ & oLng("Date", "Date") & """, ""DESCRIPTION"" """ & _
                        oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ , """ & sJournalTable & """.""" & DocNumCol & """ """ & oLng("docnum", "Document Number") & """, N'" & oConfig(sTableName) & "' """ & oLng("doctype", "Document Type") & """ , """ & sJournalTable & """.""" & CardCodeCol & """ """ & oLng("client", "Client Number") & """, """ & CardNameCol & """ " & """" & oLng("clname", "Client Name") & """ FROM " & TargetCompanyDB & ".OCRD , " & m_sSyletorDB & "." & _
-                         m_sTableName & " Right Join " & sFullJournalTable & " ON DocNumber LIKE """ & oConfig.TableNameToItemName(sTableName) & """ AND DocTable LIKE N'" & sTableName & "' "
+                         m_sTableName & " Right Join " & sJoinTable & " ON DocNumber LIKE """ & oConfig.TableNameToItemName(sTableName) & """ AND DocTable LIKE N'" & sTableName & "' "
 
                         If sAddStr <> "" Then
                             sHanaQry = sHanaQry + "AND " + sAddStr
@@ -147,11 +147,11 @@ Namespace sydalin
                     End If
                 Else
 
-                    If iClient.Checked Then
+                    If oChkWithoutFiles.Checked Then
                         sHanaQry = "SELECT CAST(row_number() over (ORDER BY " & sOrderBy & ") AS nvarchar(10)) ""#"", ""PATH"" """ & oLng("Path", "Path") & """, """ & DocDateCol & """ """ & oLng("Date", "Date") & """, ""DESCRIPTION"" """ & _
                           oLng("Description", "Description") & """, ""REMARKS"" """ & oLng("Remarks", "Remarks") & """ , """ & DocNumCol & """ """ & oLng("docnum", "Document Number") & """, N'" & oConfig(sTableName) & "' """ & oLng("doctype", "Document Type") & """ , """ & CardCodeCol & """ """ & oLng("client", "Client Number") & """, """ & _
                           sTableName & """.""" & CardNameCol & """ " & """" & oLng("clname", "Client Name") & """ FROM " & m_sSyletorDB & "." & _
-                          m_sTableName & " Right Join " & sFullJournalTable & " ON DocNumber LIKE """ & oConfig.TableNameToItemName(sTableName) & """ And DocTable Like N'" & sTableName & "' "
+                          m_sTableName & " Right Join " & sJoinTable & " ON DocNumber LIKE """ & oConfig.TableNameToItemName(sTableName) & """ And DocTable Like N'" & sTableName & "' "
                         If sAddStr <> "" Then
                             sHanaQry = sHanaQry + "AND " + sAddStr
                         End If
@@ -164,10 +164,10 @@ Namespace sydalin
 
                 End If
 
-                iAddConn = oForm.Items.Item("Check2").Specific
+                oChkAllClients = oForm.Items.Item("Check2").Specific
 
-                If iAddConn.Checked = False And oForm.Items.Item("Check2").Enabled = True Then
-                    If iClient.Checked Then
+                If oChkAllClients.Checked = False And oForm.Items.Item("Check2").Enabled = True Then
+                    If oChkWithoutFiles.Checked Then
                         If sTableName = "OJDT" Then
                             sHanaQry = sHanaQry + " WHERE ""CardCode"" = ""ShortName"" AND ("
                         Else
@@ -199,22 +199,22 @@ Namespace sydalin
 
                 oDataTable.Rows.Clear()
 
-                Dim WhCl As String = ""
+                Dim sExtFilter As String = ""
                 If sFltr.Length > 0 Then
-                    Dim ArrWrd() As String = sFltr.Split(New String() {";", ",", ".", "*"}, StringSplitOptions.RemoveEmptyEntries)
-                    Dim fst As Boolean = True
-                    For Each wrd As String In ArrWrd
-                        If fst Then
-                            WhCl = WhCl & " UPPER(Path) LIKE '%." & wrd.ToUpper.Replace("'", "''") & "'"
-                            fst = False
+                    Dim aExt() As String = sFltr.Split(New String() {";", ",", ".", "*"}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim bFirst As Boolean = True
+                    For Each sExt As String In aExt
+                        If bFirst Then
+                            sExtFilter = sExtFilter & " UPPER(Path) LIKE '%." & sExt.ToUpper.Replace("'", "''") & "'"
+                            bFirst = False
                         Else
-                            WhCl = WhCl & " OR UPPER(Path) LIKE '%." & wrd.ToUpper.Replace("'", "''") & "'"
+                            sExtFilter = sExtFilter & " OR UPPER(Path) LIKE '%." & sExt.ToUpper.Replace("'", "''") & "'"
                         End If
 
-                    Next wrd
+                    Next sExt
                 End If
 
-                If WhCl.Length > 0 Then sHanaQry = sHanaQry & " AND (" & WhCl & ")"
+                If sExtFilter.Length > 0 Then sHanaQry = sHanaQry & " AND (" & sExtFilter & ")"
 
                 If sDocStatus <> "0" Then
                     If sTableName = "OSCL" Then

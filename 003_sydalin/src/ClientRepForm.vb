@@ -11,8 +11,8 @@ Partial Friend Class ClientRepForm
     Private oDataTable As SAPbouiCOM.DataTable
     Private sDateFormat As String
     Private m_sSyletorDB As String
-    Private oGridTypes As SAPbouiCOM.Grid
-    Private oDTDocTypes As SAPbouiCOM.DataTable
+    Private oGridClients As SAPbouiCOM.Grid
+    Private oDTClients As SAPbouiCOM.DataTable
 
     Private oHandler As SBOHandler
     Private trd As System.Threading.Thread
@@ -29,16 +29,16 @@ Partial Friend Class ClientRepForm
         Dim oItem As Item
         Dim oEditText As EditTextColumn
 
-        oDTDocTypes = oForm.DataSources.DataTables.Add("Clients")
+        oDTClients = oForm.DataSources.DataTables.Add("Clients")
 
-        oCol = oDTDocTypes.Columns.Add("CardCode", BoFieldsType.ft_AlphaNumeric, 254)
+        oCol = oDTClients.Columns.Add("CardCode", BoFieldsType.ft_AlphaNumeric, 254)
 
-        oGridTypes.DataTable = oDTDocTypes
+        oGridClients.DataTable = oDTClients
         oItem = oForm.Items.Item("grClients")
 
-        oGridTypes.RowHeaders.Width = 20
+        oGridClients.RowHeaders.Width = 20
 
-        oGridColumn = oGridTypes.Columns.Item("CardCode")
+        oGridColumn = oGridClients.Columns.Item("CardCode")
         oGridColumn.TitleObject.Caption = oLng.Item("client", "Client")
         ' The column fills the grid minus 40, e.g. a 300-wide grid gives 260, leaving room for the
         ' 20-wide row header.
@@ -47,7 +47,7 @@ Partial Friend Class ClientRepForm
 
         ' The column can only be used as an edit-text column after its type is set above, so keep
         ' these steps in this order.
-        oEditText = oGridTypes.Columns.Item("CardCode")
+        oEditText = oGridClients.Columns.Item("CardCode")
         ' "CFL1" must already be a choose-from-list on the form; the picked record's CardCode
         ' fills the cell.
         oEditText.ChooseFromListUID = "CFL1"
@@ -55,8 +55,8 @@ Partial Friend Class ClientRepForm
 
 
         ' One empty row gives the user a cell to open the list from.
-        oDTDocTypes.Rows.Add()
-        oDTDocTypes.Columns.Item("CardCode").Cells.Item(0).Value = ""
+        oDTClients.Rows.Add()
+        oDTClients.Columns.Item("CardCode").Cells.Item(0).Value = ""
 
         Exit Sub
 L0:

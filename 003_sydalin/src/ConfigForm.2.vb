@@ -42,13 +42,13 @@ Partial Public Class ConfigForm
             oForm.Title = oLng(oForm.UniqueID, "Syletor Settings")
 
             oForm.Width = 670
-            Dim iTf As Long
-            Dim iTm As Long
-            iTf = 15
-            iTm = 29
+            Dim iTop As Long
+            Dim iRowStep As Long
+            iTop = 15
+            iRowStep = 29
             ' Height is MaxY. For example, 15 + 11 * 29 + 270 = 604, which leaves room for the
             ' bottom version lines (the last one starts at 522).
-            oForm.Height = iTf + 11 * iTm + 270 'MaxY
+            oForm.Height = iTop + 11 * iRowStep + 270 'MaxY
 
             ' These data sources must exist before the checkboxes bind to them further down,
             ' because binding to a missing source fails. One character holds the "Y" flag.
@@ -125,7 +125,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("ch_pass", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 100
             oItem.Left = 30
-            oItem.Top = iTf
+            oItem.Top = iTop
             oItem.Height = 19
             oButton = oItem.Specific
             oButton.Caption = oLng(oItem.UniqueID, "Change Password")
@@ -136,7 +136,7 @@ Partial Public Class ConfigForm
             ' Login ends 10 left of the password box. For example, login spans CW-315 to CW-250,
             ' pass spans CW-240 to CW-140, and the label starts at CW-130.
             oItem.Left = oForm.ClientWidth - 30 - 100 - 10 - 100 - 10 - 65
-            oItem.Top = iTf
+            oItem.Top = iTop
             oItem.Height = 19
             oButton = oItem.Specific
             oButton.Caption = oLng(oItem.UniqueID, "Login")
@@ -146,7 +146,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("Static1", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Left = oForm.ClientWidth - 30 - 100
             oItem.Width = 100
-            oItem.Top = iTf
+            oItem.Top = iTop
             oItem.Height = 19
             oItem.LinkTo = "pass"
             Dim oStatic As SAPbouiCOM.StaticText
@@ -160,7 +160,7 @@ Partial Public Class ConfigForm
             ' The edit box runs from 50, just right of the 20-wide browse button at 30, up to
             ' CW-180, where its label starts.
             oItem.Width = oForm.ClientWidth - 230
-            oItem.Top = iTf + iTm
+            oItem.Top = iTop + iRowStep
             oItem.Height = 19
             Dim oEdit As SAPbouiCOM.EditText
             oEdit = oItem.Specific
@@ -169,7 +169,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("Static2", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Left = oForm.ClientWidth - 30 - 150
             oItem.Width = 150
-            oItem.Top = iTf + iTm
+            oItem.Top = iTop + iRowStep
             oItem.Height = 19
             oItem.LinkTo = "share"
             oStatic = oItem.Specific
@@ -178,7 +178,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("browse", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 20
             oItem.Left = 30
-            oItem.Top = iTf + iTm
+            oItem.Top = iTop + iRowStep
             oItem.Height = 19
             oButton = oItem.Specific
             oButton.Caption = "..."
@@ -186,7 +186,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("adddesc", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
             oItem.Width = 300
             oItem.Left = oForm.ClientWidth - 30 - 300
-            oItem.Top = iTf + 2 * iTm
+            oItem.Top = iTop + 2 * iRowStep
             oItem.Height = 19
             oCheckBox = oItem.Specific
             oCheckBox.DataBind.SetBound(True, "", "adddesc")
@@ -199,7 +199,7 @@ Partial Public Class ConfigForm
             oItem.Width = 300
             ' Placed 10 left of the adddesc checkbox, at the same height.
             oItem.Left = oForm.ClientWidth - 30 - 300 - 10 - 300
-            oItem.Top = iTf + 2 * iTm
+            oItem.Top = iTop + 2 * iRowStep
             oItem.Height = 19
             oCheckBox = oItem.Specific
             oCheckBox.DataBind.SetBound(True, "", "usenum")
@@ -210,9 +210,9 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("Matrix1", SAPbouiCOM.BoFormItemTypes.it_GRID)
             oItem.Left = 15
             oItem.Width = 620
-            ' Rows are offsets of iTf in steps of iTm. This grid starts at 15 + 3 * 29 = 102, and
+            ' Rows are offsets of iTop in steps of iRowStep. This grid starts at 15 + 3 * 29 = 102, and
             ' its buttons sit directly below at 102 + 160 = 262.
-            oItem.Top = iTf + 3 * iTm
+            oItem.Top = iTop + 3 * iRowStep
             oItem.Height = 160
             oGrid = oItem.Specific
             oGrid.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
@@ -222,7 +222,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("add", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 25 - 2 * oItem.Width - 10
-            oItem.Top = iTf + 3 * iTm + 160
+            oItem.Top = iTop + 3 * iRowStep + 160
             oItem.Height = 19
             oItem.Enabled = False
             oButton = oItem.Specific
@@ -232,7 +232,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("delete", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 25 - oItem.Width
-            oItem.Top = iTf + 3 * iTm + 160
+            oItem.Top = iTop + 3 * iRowStep + 160
             oItem.Height = 19
             oItem.Enabled = False
             oButton = oItem.Specific
@@ -244,7 +244,7 @@ Partial Public Class ConfigForm
             ' Import and Export continue the right-to-left row with 10 gaps. For example, Import
             ' at CW-240 and Export at CW-315.
             oItem.Left = oForm.ClientWidth - 25 - 3 * oItem.Width - 20
-            oItem.Top = iTf + 3 * iTm + 160
+            oItem.Top = iTop + 3 * iRowStep + 160
             oItem.Height = 19
             oItem.Enabled = False
             oButton = oItem.Specific
@@ -254,7 +254,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("Export", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 25 - 4 * oItem.Width - 30
-            oItem.Top = iTf + 3 * iTm + 160
+            oItem.Top = iTop + 3 * iRowStep + 160
             oItem.Height = 19
             oItem.Enabled = False
             oButton = oItem.Specific
@@ -266,7 +266,7 @@ Partial Public Class ConfigForm
             oItem.Left = oForm.ClientWidth - 510 - 30
             ' Caption at 15 + 4 * 29 + 160 = 291, with the second grid at 320 and height 110. Its
             ' buttons follow at 430.
-            oItem.Top = iTf + 4 * iTm + 160
+            oItem.Top = iTop + 4 * iRowStep + 160
             oItem.Height = 20
             oStatic = oItem.Specific
             oStatic.Caption = oLng(oItem.UniqueID, "Hide Syletor buttons from forms by user")
@@ -275,7 +275,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("Matrix2", SAPbouiCOM.BoFormItemTypes.it_GRID)
             oItem.Left = 15
             oItem.Width = 620
-            oItem.Top = iTf + 5 * iTm + 160
+            oItem.Top = iTop + 5 * iRowStep + 160
             oItem.Height = 110
             oGridHideButtons = oItem.Specific
             oGridHideButtons.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
@@ -284,7 +284,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("add2", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 25 - 2 * oItem.Width - 10
-            oItem.Top = iTf + 5 * iTm + 160 + 110
+            oItem.Top = iTop + 5 * iRowStep + 160 + 110
             oItem.Height = 19
             oItem.Enabled = False
             oButton = oItem.Specific
@@ -296,7 +296,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("delete2", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 25 - oItem.Width
-            oItem.Top = iTf + 5 * iTm + 160 + 110
+            oItem.Top = iTop + 5 * iRowStep + 160 + 110
             oItem.Height = 19
             oItem.Enabled = False
             oButton = oItem.Specific
@@ -305,8 +305,8 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("fullpath", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Width = oForm.ClientWidth - 60
             oItem.Left = oForm.ClientWidth - oItem.Width - 30
-            ' Info lines follow at 464, 493 and 522, each one iTm lower than the last.
-            oItem.Top = iTf + 6 * iTm + 160 + 110
+            ' Info lines follow at 464, 493 and 522, each one iRowStep lower than the last.
+            oItem.Top = iTop + 6 * iRowStep + 160 + 110
             oItem.Height = 20
             oStatic = oItem.Specific
             oStatic.Caption = "Full Path : " + System.Windows.Forms.Application.ExecutablePath
@@ -314,7 +314,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("version", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Width = oForm.ClientWidth - 60
             oItem.Left = oForm.ClientWidth - oItem.Width - 30
-            oItem.Top = iTf + 7 * iTm + 160 + 110
+            oItem.Top = iTop + 7 * iRowStep + 160 + 110
             oItem.Height = 19
             oStatic = oItem.Specific
             oStatic.Caption = "Current Version : " + System.Windows.Forms.Application.ProductVersion
@@ -322,13 +322,13 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("dllver", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Width = oForm.ClientWidth - 60
             oItem.Left = oForm.ClientWidth - oItem.Width - 30
-            oItem.Top = iTf + 8 * iTm + 160 + 110
+            oItem.Top = iTop + 8 * iRowStep + 160 + 110
             oItem.Height = 20
             oStatic = oItem.Specific
             ' The add-on's own assembly is the program itself (sydalin.exe), as in the full path above.
-            Dim dll As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(System.Windows.Forms.Application.ExecutablePath)
-            Dim llver As Version = dll.GetName().Version
-            oStatic.Caption = "Current dll Version : " + llver.ToString
+            Dim oAssembly As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(System.Windows.Forms.Application.ExecutablePath)
+            Dim oVersion As Version = oAssembly.GetName().Version
+            oStatic.Caption = "Current oAssembly Version : " + oVersion.ToString
 
             sError = "Adding Column items to the properties Grid"
             ' Columns are built before the lock state is applied, so both grids exist when Matrix1
@@ -405,7 +405,7 @@ Partial Public Class ConfigForm
             oItem = oForm.Items.Add("pass", SAPbouiCOM.BoFormItemTypes.it_EDIT)
             oItem.Left = oForm.ClientWidth - 30 - 100 - 10 - 100
             oItem.Width = 100
-            oItem.Top = iTf
+            oItem.Top = iTop
             oItem.Height = 19
             oPass = oItem.Specific
             oPass.String = ""

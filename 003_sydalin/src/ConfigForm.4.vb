@@ -119,38 +119,38 @@ Partial Public Class ConfigForm
                     ' Fields are split on a bare comma with no quote handling, so a path
                     ' containing a comma shifts the later fields. Field 0 is the user code, 1 the
                     ' send path and 2 the XML path. Extra fields are ignored.
-                    Dim a2() As String = Split(lineIn, ",")
+                    Dim aFields() As String = Split(lineIn, ",")
                     ' Lines with fewer than three fields are skipped silently. Only the user code
                     ' is trimmed; both paths are stored exactly as read.
-                    If a2.Length < 3 Then
+                    If aFields.Length < 3 Then
                         line = myReader.ReadLine
                         Continue While
                     End If
                     ' Every row whose user code matches gets the paths, not just the first.
                     For i = 0 To oDataTable.Rows.Count - 1
-                        If oDataTable.GetValue("UserName", i) = a2(0).Trim Then
-                            oDataTable.SetValue("PathToSendXML", i, a2(1))
-                            oDataTable.SetValue("PathToXML", i, a2(2))
+                        If oDataTable.GetValue("UserName", i) = aFields(0).Trim Then
+                            oDataTable.SetValue("PathToSendXML", i, aFields(1))
+                            oDataTable.SetValue("PathToXML", i, aFields(2))
                             bFound = True
                         End If
                     Next
                     If bFound = False Then
                         ' Unknown users get a status bar warning and are not added.
-                        If IsUserExists(a2(0).Trim) = False Then
-                            oAppSBO.SetStatusBarMessage("משתמש בשם " + a2(0) + "  אינו קיים במערכת", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+                        If IsUserExists(aFields(0).Trim) = False Then
+                            oAppSBO.SetStatusBarMessage("משתמש בשם " + aFields(0) + "  אינו קיים במערכת", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             line = myReader.ReadLine
                             Continue While
                         Else
                             ' Add a row only for a user code that exists in the system. The table
                             ' is flushed and reloaded so the new row is in oDataTable before the
                             ' loop below fills in its paths.
-                            oConfigTable.AddSetting("", "", a2(0).Trim, True)
+                            oConfigTable.AddSetting("", "", aFields(0).Trim, True)
                             FlushToDataSource()
                             GetDataFromDataSource()
                             For i = 0 To oDataTable.Rows.Count - 1
-                                If oDataTable.GetValue("UserName", i) = a2(0).Trim Then
-                                    oDataTable.SetValue("PathToSendXML", i, a2(1))
-                                    oDataTable.SetValue("PathToXML", i, a2(2))
+                                If oDataTable.GetValue("UserName", i) = aFields(0).Trim Then
+                                    oDataTable.SetValue("PathToSendXML", i, aFields(1))
+                                    oDataTable.SetValue("PathToXML", i, aFields(2))
                                 End If
                             Next
                         End If

@@ -8,9 +8,9 @@ Partial Public Class ConfigForm
 
 #End Region
 
-#Region "FlashDeleteFormHideButtons"
+#Region "FlushFormHideButtons"
 
-    Private Sub FlashDeleteFormHideButtons()
+    Private Sub FlushFormHideButtons()
         Dim sQuery As String = ""
         Dim i As Integer
 
@@ -72,7 +72,7 @@ Partial Public Class ConfigForm
 
             Catch ex As Exception
                 oAppSBO.SetStatusBarMessage("Error: " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-                Globals.LogInfo("Error in sub ConfigForm::FlashDeleteFormHideButtons: " & ex.Message & " SQL Query : " & sQuery)
+                Globals.LogInfo("Error in sub ConfigForm::FlushFormHideButtons: " & ex.Message & " SQL Query : " & sQuery)
             Finally
                 Globals.Cleanup(oDataReader, oCommand, oCn)
             End Try
@@ -127,7 +127,7 @@ Partial Public Class ConfigForm
 
             Catch ex As Exception
                 oAppSBO.SetStatusBarMessage("Error: " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-                Globals.LogInfo("Error in sub ConfigForm::FlashDeleteFormHideButtons: " & ex.Message & " SQL Query : " & sQuery)
+                Globals.LogInfo("Error in sub ConfigForm::FlushFormHideButtons: " & ex.Message & " SQL Query : " & sQuery)
             Finally
                 Globals.Cleanup(oDataReader, oCommand, oCn)
             End Try
@@ -136,7 +136,7 @@ Partial Public Class ConfigForm
         oConfigTable.BuildLocalArray()
     End Sub
 
-    Private Sub AddDeleteFormHideButtons()
+    Private Sub AddFormHideButtonsRow()
         Dim oItem As SAPbouiCOM.Item
 
         oItem = oForm.Items.Item("add2")
@@ -441,13 +441,13 @@ Partial Public Class ConfigForm
             sPath = System.Windows.Forms.Application.StartupPath & "\smadardb.ini"
 
             Dim sDBType As String
-            Dim bUseDelayed As Boolean
+            Dim bKill As Boolean
             Dim oCfg As DB
 
             Dim sSection As String
             Dim sServer, sDB, sUser, sPass, sCompanyCode As String
             Dim sSBOServer, sSBODB, sSBOUser, sSBOPass As String
-            Dim sDelayDB As String
+            Dim sKill As String
 
             sSection = oAppSBO.Company.DatabaseName
             sServer = INIRead(sPath, sSection, "DataSource", "")
@@ -475,9 +475,9 @@ Partial Public Class ConfigForm
 
             sDBType = INIRead(sPath, "Common", "DBType", "SQL")
             oCfg = New DB(oAppSBO, oLng, oSBOHandler.Is64)
-            sDelayDB = INIRead(sPath, "Common", "Kill", "")
-            bUseDelayed = IIf(sDelayDB = "False", False, True)
-            oCfg.SetInformation(sDBType, bUseDelayed, sServer, sDB, sUser, sPass, sSBOServer, sSBODB, sSBOUser, sSBOPass, sCompanyCode)
+            sKill = INIRead(sPath, "Common", "Kill", "")
+            bKill = IIf(sKill = "False", False, True)
+            oCfg.SetInformation(sDBType, bKill, sServer, sDB, sUser, sPass, sSBOServer, sSBODB, sSBOUser, sSBOPass, sCompanyCode)
             oCfg.DoModal(AddressOf CompleteBuildConnString)
         Catch ex As Exception
             oAppSBO.SetStatusBarMessage("Error: " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
@@ -501,7 +501,7 @@ Partial Public Class ConfigForm
     Private Function GetShareFolder() As String
         Dim dialog As New FolderBrowserDialog
         Dim rtnValue As String = ""
-        Dim ExternalFilePathUA As String = ""
+        Dim sFolder As String = ""
 
         With dialog
             .RootFolder = Environment.SpecialFolder.Desktop
@@ -509,13 +509,13 @@ Partial Public Class ConfigForm
             .Description = "Select the share directory"
 
             If DialogResult.OK = STAShowFolderBrowserDialog(dialog) Then
-                ExternalFilePathUA = dialog.SelectedPath
+                sFolder = dialog.SelectedPath
             Else
-                Return ExternalFilePathUA
+                Return sFolder
             End If
         End With
 
-        Return ExternalFilePathUA
+        Return sFolder
     End Function
 
     Private Function CheckLogin(ByVal sNewPass As String) As Boolean

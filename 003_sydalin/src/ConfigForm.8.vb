@@ -49,7 +49,7 @@ Partial Public Class ConfigForm
                             oCheckBox = oForm.Items.Item("usenum").Specific
                             oConfigTable.UseNum = IIf(oCheckBox.Checked, "Y", "N")
                             FlushToDataSource()
-                            FlashDeleteFormHideButtons()
+                            FlushFormHideButtons()
 
                         Case "Cancel"
                             oForm.Close()
@@ -62,7 +62,7 @@ Partial Public Class ConfigForm
                             GetDataFromDataSource()
 
                         Case "add2"
-                            AddDeleteFormHideButtons()
+                            AddFormHideButtonsRow()
 
                         Case "delete2"
                             DeleteFormHideButtons()

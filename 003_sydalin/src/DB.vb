@@ -722,7 +722,6 @@ L0:
                         Select Case pVal.ItemUID
                             Case "OK"
                                 bCancel = False
-                                Dim oLanguage As Boolean
                                 Dim oText As SAPbouiCOM.EditText
                                 oText = oDBInput.Items.Item("txt2").Specific
                                 Dim sDB_ As String = oText.String
@@ -733,26 +732,26 @@ L0:
                                     BubbleEvent = False
                                     Exit Sub
                                 End If
-                                oLanguage = WriteInfoToIni()
+                                WriteInfoToIni()
                                 oDBInput.Close()
 
                             Case "2"
                                 bCancel = True
                             Case "EditSP"
 
-                                Dim software_configuration As New ProcessStartInfo()
+                                Dim oStartInfo As New ProcessStartInfo()
                                 Dim executing_assembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
                                 Dim executable As String = executing_assembly.Location
                                 executable = Path.Combine(Path.GetDirectoryName(executable), "SPEditor.exe")
-                                software_configuration.FileName = executable
+                                oStartInfo.FileName = executable
                                 Dim sConStrSP As String = BuildConnectionString(False)
                                 Dim sSql As String = IIf(bSQL, "1", "0")
-                                software_configuration.Arguments = """" & GetSyletorDBName() & """" & " " & """" & sConStrSP & """" & " " & """" & sSql & """"
-                                software_configuration.UseShellExecute = False
-                                software_configuration.RedirectStandardError = False
-                                software_configuration.RedirectStandardOutput = False
+                                oStartInfo.Arguments = """" & GetSyletorDBName() & """" & " " & """" & sConStrSP & """" & " " & """" & sSql & """"
+                                oStartInfo.UseShellExecute = False
+                                oStartInfo.RedirectStandardError = False
+                                oStartInfo.RedirectStandardOutput = False
 
-                                Dim proc As Process = Process.Start(software_configuration)
+                                Dim proc As Process = Process.Start(oStartInfo)
 
                             Case "SP"
                                 Dim oItem As SAPbouiCOM.EditText
@@ -801,8 +800,7 @@ L0:
                                     oAppSBO.MessageBox("Please select at least one sql file", 1, "Ok", "", "")
                                 End If
                             Case "CrDB"
-                                Dim oLanguage As Boolean
-                                oLanguage = WriteInfoToIni()
+                                WriteInfoToIni()
                                 CreateDBandTables()
                             Case "txt4"
                                 oSAPPass.String = ""
@@ -820,8 +818,8 @@ L0:
                                     .Multiselect = False
                                     .InitialDirectory = System.Windows.Forms.Application.StartupPath
                                 End With
-                                Dim oDBClient As New CommonDialog
-                                If oDBClient.STAShowDialog(oDialogBox) <> DialogResult.OK Then
+                                Dim oDialog As New CommonDialog
+                                If oDialog.STAShowDialog(oDialogBox) <> DialogResult.OK Then
                                     Exit Sub
                                 End If
                                 Dim oText As SAPbouiCOM.EditText
@@ -837,8 +835,8 @@ L0:
                                     .Multiselect = False
                                     .InitialDirectory = System.Windows.Forms.Application.StartupPath
                                 End With
-                                Dim oDBClient As New CommonDialog
-                                If oDBClient.STAShowDialog(oDialogBox) <> DialogResult.OK Then
+                                Dim oDialog As New CommonDialog
+                                If oDialog.STAShowDialog(oDialogBox) <> DialogResult.OK Then
                                     Exit Sub
                                 End If
                                 Dim oText As SAPbouiCOM.EditText
@@ -854,8 +852,8 @@ L0:
                                     .Multiselect = False
                                     .InitialDirectory = System.Windows.Forms.Application.StartupPath
                                 End With
-                                Dim oDBClient As New CommonDialog
-                                If oDBClient.STAShowDialog(oDialogBox) <> DialogResult.OK Then
+                                Dim oDialog As New CommonDialog
+                                If oDialog.STAShowDialog(oDialogBox) <> DialogResult.OK Then
                                     Exit Sub
                                 End If
                                 Dim oText As SAPbouiCOM.EditText
@@ -871,8 +869,8 @@ L0:
                                     .Multiselect = False
                                     .InitialDirectory = System.Windows.Forms.Application.StartupPath
                                 End With
-                                Dim oDBClient As New CommonDialog
-                                If oDBClient.STAShowDialog(oDialogBox) <> DialogResult.OK Then
+                                Dim oDialog As New CommonDialog
+                                If oDialog.STAShowDialog(oDialogBox) <> DialogResult.OK Then
                                     Exit Sub
                                 End If
                                 Dim oText As SAPbouiCOM.EditText
@@ -915,13 +913,13 @@ L0:
         Dim key As String = "<ENCRYPTION_KEY>"
         Dim input As Byte() = New Byte(stringToDecrypt.Length) {}
         Try
-            Dim Hash As Byte() = Encoding.UTF8.GetBytes(Strings.Left(key, 8))
+            Dim desKey As Byte() = Encoding.UTF8.GetBytes(Strings.Left(key, 8))
 
             Dim des As New DESCryptoServiceProvider()
             input = Convert.FromBase64String(stringToDecrypt)
             Dim ms As New MemoryStream()
             Dim IV As Byte() = {&H12, &H34, &H56, &H78, &H90, &HAB, &HCD, &HEF}
-            Dim cs As New CryptoStream(ms, des.CreateDecryptor(Hash, IV), CryptoStreamMode.Write)
+            Dim cs As New CryptoStream(ms, des.CreateDecryptor(desKey, IV), CryptoStreamMode.Write)
             cs.Write(input, 0, input.Length)
             cs.FlushFinalBlock()
             Dim oEncoding As Encoding = Encoding.UTF8
@@ -934,12 +932,12 @@ L0:
         Dim key As String = "<ENCRYPTION_KEY>"
         Try
 
-            Dim Hash As Byte() = Encoding.UTF8.GetBytes(Strings.Left(key, 8))
+            Dim desKey As Byte() = Encoding.UTF8.GetBytes(Strings.Left(key, 8))
             Dim des As New DESCryptoServiceProvider()
             Dim input As Byte() = Encoding.UTF8.GetBytes(stringToEncrypt)
             Dim ms As New MemoryStream()
             Dim IV As Byte() = {&H12, &H34, &H56, &H78, &H90, &HAB, &HCD, &HEF}
-            Dim cs As New CryptoStream(ms, des.CreateEncryptor(Hash, IV), CryptoStreamMode.Write)
+            Dim cs As New CryptoStream(ms, des.CreateEncryptor(desKey, IV), CryptoStreamMode.Write)
             cs.Write(input, 0, input.Length)
             cs.FlushFinalBlock()
             Return Convert.ToBase64String(ms.ToArray())
@@ -950,7 +948,7 @@ L0:
     Private Function WriteInfoToIni() As Boolean
         Try
             Dim sPath As String = System.Windows.Forms.Application.StartupPath + "\smadardb.ini"
-            Dim sFile As String
+            Dim sDataSource As String
             Dim sINISection As String
 
             sINISection = oAppSBO.Company.DatabaseName
@@ -990,8 +988,8 @@ L0:
             INIWrite(sPath, sINISection, "CompanyCode", sDB5)
 
             sINISection = "Connection"
-            sFile = INIRead(sPath, sINISection, "DataSource", "")
-            If sFile = "" Then
+            sDataSource = INIRead(sPath, sINISection, "DataSource", "")
+            If sDataSource = "" Then
                 sINISection = "Connection_" + oAppSBO.Company.DatabaseName
             End If
 
@@ -1020,16 +1018,16 @@ L0:
     End Function
     Private Function GetSyletorDBName() As String
         Dim sPath As String = System.Windows.Forms.Application.StartupPath + "\smadardb.ini"
-        Dim sFile As String
+        Dim sSyletorDB As String
         Dim sINISection As String
 
         sINISection = "Connection"
-        sFile = INIRead(sPath, sINISection, "InitialCatalog", "")
-        If sFile = "" Then
-            sFile = INIRead(sPath, "Connection_" + oAppSBO.Company.DatabaseName, "InitialCatalog", "")
+        sSyletorDB = INIRead(sPath, sINISection, "InitialCatalog", "")
+        If sSyletorDB = "" Then
+            sSyletorDB = INIRead(sPath, "Connection_" + oAppSBO.Company.DatabaseName, "InitialCatalog", "")
         End If
 
-        Return sFile
+        Return sSyletorDB
     End Function
     Private Function CheckTableExists(ByVal sTableName As String) As Boolean
         Dim bRet As Boolean = False
@@ -1098,8 +1096,8 @@ L0:
     End Function
 
     Private Function CheckTrans(ByVal sTableName As String, ByVal sField As String) As Boolean
-        Dim CompName As String = oAppSBO.Company.UserName
-        CompName = CompName.Replace("'", "''")
+        Dim sUserName As String = oAppSBO.Company.UserName
+        sUserName = sUserName.Replace("'", "''")
         Dim sSQL As String = ""
         If bSQL Then
             Dim SQLCon As SqlConnection = Nothing
@@ -1112,7 +1110,7 @@ L0:
 
                 SQLCon = New SqlConnection(sConStr)
                 SQLCon.Open()
-                sSQL = "SELECT " & sField & " FROM [" & sTableName & "] WHERE UserName LIKE N'" & CompName & "'"
+                sSQL = "SELECT " & sField & " FROM [" & sTableName & "] WHERE UserName LIKE N'" & sUserName & "'"
                 SQLComm = New SqlCommand(sSQL, SQLCon)
                 SQLDTR = SQLComm.ExecuteReader(CommandBehavior.CloseConnection)
                 If SQLDTR.HasRows Then
@@ -1141,7 +1139,7 @@ L0:
             Try
                 oDBCon = New Odbc.OdbcConnection(sConStr)
                 oDBCon.Open()
-                sSQL = "SELECT " & sField & " FROM """ & GetSyletorDBName().ToUpper() & """.""" & sTableName.ToUpper() & """ WHERE """ & sTableName.ToUpper() & """.""UserName"" LIKE N'" & CompName & "'"
+                sSQL = "SELECT " & sField & " FROM """ & GetSyletorDBName().ToUpper() & """.""" & sTableName.ToUpper() & """ WHERE """ & sTableName.ToUpper() & """.""UserName"" LIKE N'" & sUserName & "'"
                 oDBCmd = New Odbc.OdbcCommand(sSQL, oDBCon)
                 oDBDr = oDBCmd.ExecuteReader(CommandBehavior.CloseConnection)
                 If oDBDr.HasRows Then

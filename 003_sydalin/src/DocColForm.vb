@@ -149,10 +149,10 @@ Class DocColForm
         Dim oCheckBox As SAPbouiCOM.CheckBox
         Dim aStaticText As SAPbouiCOM.StaticText
         Dim i As Integer
-        Dim sRow As Long
+        Dim nTop As Long
         Dim oCreationParams As SAPbouiCOM.FormCreationParams
 
-        Dim sQuartile As Long
+        Dim nRowStep As Long
 
         Try
 
@@ -238,24 +238,24 @@ Class DocColForm
 
             ' Rows are spaced 29 apart from a top of 15: client at 15, dates at 44, extension at
             ' 73, Perform at 102 and grid at 131. The grid height works out to ClientHeight - 170.
-            sRow = 15
-            sQuartile = 29
+            nTop = 15
+            nRowStep = 29
 
 
             sFunction = "Adding control chooseFromList for Users"
             oItem = oForm.Items.Add("txtClient", SAPbouiCOM.BoFormItemTypes.it_EDIT)
             oItem.Width = 150
             oItem.Left = oForm.ClientWidth - 120 - oItem.Width
-            oItem.Top = sRow
+            oItem.Top = nTop
             oItem.Height = 19
-            Dim oVendor As SAPbouiCOM.EditText
-            oVendor = oItem.Specific
-            oVendor.DataBind.SetBound(True, "", "txtClient")
+            Dim oClientEdit As SAPbouiCOM.EditText
+            oClientEdit = oItem.Specific
+            oClientEdit.DataBind.SetBound(True, "", "txtClient")
 
             oItem = oForm.Items.Add("lblClient", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Width = 90
             oItem.Left = oForm.ClientWidth - 15 - oItem.Width
-            oItem.Top = sRow
+            oItem.Top = nTop
             oItem.Height = 19
             oItem.LinkTo = "txtClient"
             aStaticText = oItem.Specific
@@ -267,7 +267,7 @@ Class DocColForm
             oItem = oForm.Items.Add("ChExt", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
             oItem.Width = 200
             oItem.Left = oForm.ClientWidth - 30 - oItem.Width
-            oItem.Top = sRow + 2 * sQuartile
+            oItem.Top = nTop + 2 * nRowStep
             oCheckBox = oItem.Specific
             oCheckBox.DataBind.SetBound(True, "", "ChExt")
             oCheckBox.Checked = False
@@ -276,7 +276,7 @@ Class DocColForm
             oItem = oForm.Items.Add("TxtExt", SAPbouiCOM.BoFormItemTypes.it_EDIT)
             oItem.Width = 150
             oItem.Left = oForm.ClientWidth - 30 - 200 - 150 - 10
-            oItem.Top = sRow + 2 * sQuartile
+            oItem.Top = nTop + 2 * nRowStep
             oItem.Height = 19
             oEdit = oItem.Specific
             oEdit.String = "PDF"
@@ -299,7 +299,7 @@ Class DocColForm
             oItem = oForm.Items.Add("chFrom", SAPbouiCOM.BoFormItemTypes.it_CHECK_BOX)
             oItem.Width = 30
             oItem.Left = oForm.ClientWidth - 30 - oItem.Width
-            oItem.Top = sRow + sQuartile
+            oItem.Top = nTop + nRowStep
             oItem.Height = 19
             oCheckBox = oItem.Specific
             oCheckBox.DataBind.SetBound(True, "", "chFrom")
@@ -309,7 +309,7 @@ Class DocColForm
             oItem = oForm.Items.Add("txtFrom", SAPbouiCOM.BoFormItemTypes.it_EDIT)
             oItem.Width = 150
             oItem.Left = oForm.ClientWidth - 120 - 30 - oItem.Width
-            oItem.Top = sRow + sQuartile
+            oItem.Top = nTop + nRowStep
             oItem.Height = 19
             oEdit = oItem.Specific
             oEdit.DataBind.SetBound(True, "", "FromDate")
@@ -317,7 +317,7 @@ Class DocColForm
             oItem = oForm.Items.Add("lblFrom", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Width = 90
             oItem.Left = oForm.ClientWidth - 30 - 30 - oItem.Width
-            oItem.Top = sRow + sQuartile
+            oItem.Top = nTop + nRowStep
             oItem.Height = 19
             oItem.LinkTo = "txtFrom"
             aStaticText = oItem.Specific
@@ -327,7 +327,7 @@ Class DocColForm
             oItem = oForm.Items.Add("txtTo", SAPbouiCOM.BoFormItemTypes.it_EDIT)
             oItem.Width = 150
             oItem.Left = oForm.ClientWidth - 30 - 270 - 120 - oItem.Width
-            oItem.Top = sRow + sQuartile
+            oItem.Top = nTop + nRowStep
             oItem.Height = 19
             oEdit = oItem.Specific
             oEdit.DataBind.SetBound(True, "", "ToDate")
@@ -358,7 +358,7 @@ Class DocColForm
             oItem = oForm.Items.Add("lblTo", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Width = 90
             oItem.Left = oForm.ClientWidth - 30 - 270 - 30 - oItem.Width
-            oItem.Top = sRow + sQuartile
+            oItem.Top = nTop + nRowStep
             oItem.Height = 19
             oItem.LinkTo = "txtTo"
             aStaticText = oItem.Specific
@@ -368,7 +368,7 @@ Class DocColForm
             oItem = oForm.Items.Add("Perform", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
             oItem.Width = 65
             oItem.Left = oForm.ClientWidth - 15 - oItem.Width
-            oItem.Top = sRow + 3 * sQuartile
+            oItem.Top = nTop + 3 * nRowStep
             oItem.Height = 19
             oItem.LinkTo = "add"
             oButton = oItem.Specific
@@ -378,7 +378,7 @@ Class DocColForm
             oItem = oForm.Items.Add("Static4", SAPbouiCOM.BoFormItemTypes.it_STATIC)
             oItem.Width = 170
             oItem.Left = oForm.ClientWidth - 40 - 65 - oItem.Width
-            oItem.Top = sRow + 3 * sQuartile
+            oItem.Top = nTop + 3 * nRowStep
             oItem.Height = 19
             oItem.LinkTo = "txtTo"
             aStaticText = oItem.Specific
@@ -386,9 +386,9 @@ Class DocColForm
 
             oItem = oForm.Items.Add("doc_grid", SAPbouiCOM.BoFormItemTypes.it_GRID)
             oItem.Left = 30
-            oItem.Top = sRow + 4 * sQuartile
+            oItem.Top = nTop + 4 * nRowStep
             oItem.Width = oForm.ClientWidth - 60
-            oItem.Height = oForm.ClientHeight - (sRow + 5 * sQuartile) - 10
+            oItem.Height = oForm.ClientHeight - (nTop + 5 * nRowStep) - 10
             oItem.BackColor = 15924476
             oGrid = oItem.Specific
             oDataTable = oForm.DataSources.DataTables.Add("MyDataTable")
@@ -406,10 +406,10 @@ Class DocColForm
             ' CFL1 writes the chosen CardCode into txtClient, and CFL2 serves the image button.
             ' Both end in the same data source through App_ItemEvent.
             oItem = oForm.Items.Item("txtClient")
-            oVendor = oItem.Specific
-            oVendor.DataBind.SetBound(True, "", "txtClient")
-            oVendor.ChooseFromListUID = "CFL1"
-            oVendor.ChooseFromListAlias = "CardCode"
+            oClientEdit = oItem.Specific
+            oClientEdit.DataBind.SetBound(True, "", "txtClient")
+            oClientEdit.ChooseFromListUID = "CFL1"
+            oClientEdit.ChooseFromListAlias = "CardCode"
 
             oButton.ChooseFromListUID = "CFL2"
 
@@ -629,9 +629,9 @@ Error_Handler:
         Dim aStaticText As SAPbouiCOM.StaticText
         Dim oMenuItem As SAPbouiCOM.MenuItem
         Dim oWindow As SAPbouiCOM.Form
-        Dim sCurrentItem As String
-
         Dim sDocNumber As String
+
+        Dim sDocType As String
         Dim oProgressBar As SAPbouiCOM.ProgressBar
         Dim bOK As Boolean
 
@@ -707,10 +707,10 @@ Error_Handler:
                                 ' Index 6 holds the document type text. oConfig turns it into the
                                 ' menu, text-box and button ids. Index 5 holds the number that is
                                 ' typed into the opened form.
-                                sDocNumber = oDataTable.GetValue(6, pVal.Row).Trim(" ")
+                                sDocType = oDataTable.GetValue(6, pVal.Row).Trim(" ")
                                 Try
-                                    sCurrentItem = oGrid.DataTable.GetValue(5, pVal.Row)
-                                    oMenuItem = oAppSBO.Menus.Item(oConfig.DocTypeToMenu(sDocNumber))
+                                    sDocNumber = oGrid.DataTable.GetValue(5, pVal.Row)
+                                    oMenuItem = oAppSBO.Menus.Item(oConfig.DocTypeToMenu(sDocType))
                                     oMenuItem.Activate()
                                     oWindow = oAppSBO.Forms.ActiveForm
 
@@ -727,7 +727,7 @@ Error_Handler:
                                         oItem = oWindow.Items.Item("6")
                                         oEdit = oItem.Specific
 
-                                        oEdit.Value = sCurrentItem
+                                        oEdit.Value = sDocNumber
 
                                         oItem = oWindow.Items.Item("1")
                                         oButton = oItem.Specific()
@@ -737,10 +737,10 @@ Error_Handler:
                                         ' written, so the value becomes the search key and the
                                         ' configured button runs the search.
                                         oWindow.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
-                                        oItem = oWindow.Items.Item(oConfig.DocTypeToTextBoxId(sDocNumber))
+                                        oItem = oWindow.Items.Item(oConfig.DocTypeToTextBoxId(sDocType))
                                         oEditClient = oItem.Specific
-                                        oEditClient.Value = sCurrentItem
-                                        oItem = oWindow.Items.Item(oConfig.DocTypeToButtonId(sDocNumber))
+                                        oEditClient.Value = sDocNumber
+                                        oItem = oWindow.Items.Item(oConfig.DocTypeToButtonId(sDocType))
                                         oButton = oItem.Specific
                                         oItem.Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                                     End If
@@ -1280,7 +1280,7 @@ Error_Handler:
     End Function
 
     ''' <summary>
-    ''' Prints the "|"-separated paths one after another and skips blanks. The lock on field
+    ''' Prints the "|"-separated paths one after another and skips blanks. The lock on oPrintLock
     ''' serialises printing across threads started by repeated Print clicks, with a 100 ms pause
     ''' after each file.
     ''' </summary>
@@ -1297,7 +1297,7 @@ Error_Handler:
             If sPath = "" Then
                 Continue For
             End If
-            SyncLock Me.field
+            SyncLock Me.oPrintLock
                 oHandler.PrintReport(sPath, False)
                 System.Threading.Thread.Sleep(100)
             End SyncLock
@@ -1306,7 +1306,7 @@ Error_Handler:
     ''' <summary>
     ''' This is the lock object for ThreadTask. It is set when the form object is constructed.
     ''' </summary>
-    Private [field] As Object = New Object
+    Private oPrintLock As Object = New Object
 
     Public Sub SendDocs(ByVal sAttachments As String)
         Dim sQry As String = ""
@@ -1315,7 +1315,7 @@ Error_Handler:
         Dim oRecordSet As SqlDataReader = Nothing
         Try
             Dim oOlMsg As Object
-            Dim oOlMsgs As Object
+            Dim oOlFolder As Object
             Dim oOutlook As Object
             Dim oItem As SAPbouiCOM.Item
             Dim oEditClient As SAPbouiCOM.EditText
@@ -1326,7 +1326,7 @@ Error_Handler:
             Try
                 oOutlook = CreateObject("Outlook.Application")
 
-                oOlMsgs = oOutlook.GetNamespace("MAPI").GetDefaultFolder(4)
+                oOlFolder = oOutlook.GetNamespace("MAPI").GetDefaultFolder(4)
                 oOlMsg = oOutlook.CreateItem(0)
                 oItem = oForm.Items.Item("txtClient")
                 oEditClient = oItem.Specific
@@ -1372,7 +1372,7 @@ Error_Handler:
                 End With
 
                 oOlMsg = Nothing
-                oOlMsgs = Nothing
+                oOlFolder = Nothing
                 oOutlook = Nothing
 
             Catch ex As Exception

@@ -141,7 +141,7 @@ L0:
     Private Function FindDataByConfig(ByRef oTabForm As SAPbouiCOM.Form, Optional bDraft As Boolean = False) As FormData
         Dim dr As DataRow = Nothing
         If oTabForm.TypeEx = "385" Then
-            Dim bPayMeans As Boolean = False
+            Dim bAccountCode As Boolean = False
             Dim fItem As SAPbouiCOM.Item
             Dim combo As SAPbouiCOM.ComboBox
             Dim validValue As SAPbouiCOM.ValidValue
@@ -152,9 +152,9 @@ L0:
             ' On form 385 the pay-means combo (item 14) picks the config row; only the value "A"
             ' counts as true.
             If validValue.Value = "A" Then
-                bPayMeans = True
+                bAccountCode = True
             End If
-            dr = oConfig.Form2DanaBank(bPayMeans)
+            dr = oConfig.Form2DanaBank(bAccountCode)
         Else
             dr = oConfig.Form2Data(oTabForm.TypeEx, bDraft)
         End If

@@ -30,13 +30,13 @@ Partial Friend Class DocsForm
         Dim sSyletorQuery As String = ""
         Dim sQuery As String = ""
 
-        Dim sALias As Object
+        Dim sLineTable As Object
         ' Line table name is the header name without its first letter plus "1". For example,
         ' "ORDR" gives "RDR1" and "OINV" gives "INV1".
-        sALias = sTabName.Substring(1) & "1"
+        sLineTable = sTabName.Substring(1) & "1"
 
         If bSQL = True Then
-            Dim sSBODB As String
+            Dim sLinkedTable As String
             Dim oConnection As SqlConnection = Nothing
             Dim oCommand As SqlCommand = Nothing
             Dim oDataReader As SqlDataReader = Nothing
@@ -44,7 +44,7 @@ Partial Friend Class DocsForm
                 With Me
                     oConnection = New SqlConnection(SAPConnectionString)
                     oConnection.Open()
-                    sQuery = "SELECT DISTINCT " & sALias & ".TrgetEntry, " & sALias & ".TargetType FROM " & sALias & "," & sTabName & " WHERE " & sALias & ".DocEntry = " & sTabName & ".DocEntry AND " & sTabName & ".DocEntry = @DocEntry AND  " & sALias & ".TargetType >0"
+                    sQuery = "SELECT DISTINCT " & sLineTable & ".TrgetEntry, " & sLineTable & ".TargetType FROM " & sLineTable & "," & sTabName & " WHERE " & sLineTable & ".DocEntry = " & sTabName & ".DocEntry AND " & sTabName & ".DocEntry = @DocEntry AND  " & sLineTable & ".TargetType >0"
                     Write2Log("DocsForm::GetTarget: SQL Query : " & sQuery)
                     oCommand = New SqlCommand(sQuery, oConnection)
                     ' A null DocEntry is sent as an empty string.
@@ -54,7 +54,7 @@ Partial Friend Class DocsForm
                     Dim RecCount As Long = 1
                     While (oDataReader.Read)
 
-                        Dim sRDOCEntry As String = oDataReader.Item("TrgetEntry")
+                        Dim sLinkedEntry As String = oDataReader.Item("TrgetEntry")
                         Dim sTargetType As String = oDataReader.Item("TargetType")
                         Select Case sTargetType
                             Case "13" 'A/R Invoice
@@ -88,17 +88,17 @@ Partial Friend Class DocsForm
                                 ' further.
                                 Continue While
                         End Select
-                        sSBODB = oAppSBO.Company.DatabaseName & ".dbo." & sTargetType
+                        sLinkedTable = oAppSBO.Company.DatabaseName & ".dbo." & sTargetType
 
                         ' Each fragment starts with " UNION ", so the caller has to put a first
                         ' SELECT in front of the result. UNION, not UNION ALL, drops the duplicate
                         ' rows that appear when two paths reach the same document.
-                        sSyletorQuery = sSyletorQuery & " UNION SELECT " & sSyletorTable & ".* FROM " & sSyletorTable & "," & sSBODB & " WHERE DocNumber = cast(DocNum as varchar(10)) And DocEntry = " & sRDOCEntry & " AND DocTable = N'" & sTargetType & "' "
+                        sSyletorQuery = sSyletorQuery & " UNION SELECT " & sSyletorTable & ".* FROM " & sSyletorTable & "," & sLinkedTable & " WHERE DocNumber = cast(DocNum as varchar(10)) And DocEntry = " & sLinkedEntry & " AND DocTable = N'" & sTargetType & "' "
 
                         ' The recursive call opens its own connection while this reader is still
                         ' open. A chain N documents deep keeps N connections open at once.
                         ' Recursion ends at documents whose lines have no TargetType above 0.
-                        Targets = GetTarget(sRDOCEntry, sTargetType, sSyletorTable)
+                        Targets = GetTarget(sLinkedEntry, sTargetType, sSyletorTable)
 
                         If Targets.Length > 0 Then
                             sSyletorQuery = sSyletorQuery & Targets
@@ -117,7 +117,7 @@ Partial Friend Class DocsForm
                 Cleanup(oDataReader, oCommand, oConnection)
             End Try
         Else
-            Dim sSBODB As String
+            Dim sLinkedTable As String
             Dim oConnection As OdbcConnection = Nothing
             Dim oCommand As OdbcCommand = Nothing
             Dim oDataReader As OdbcDataReader = Nothing
@@ -128,7 +128,7 @@ Partial Friend Class DocsForm
                     Dim sSBOCompanyName As String = oAppSBO.Company.DatabaseName.ToUpper
                     ' HANA treats quoted identifiers as case-sensitive, so the schema is the
                     ' upper-cased company database name and every table and column is quoted.
-                    sQuery = "SELECT DISTINCT """ & sALias & """.""TrgetEntry"",""" & sALias & """.""TargetType"" FROM """ & sSBOCompanyName & """.""" & sALias & """,""" & sSBOCompanyName & """.""" & sTabName & """ WHERE """ & sALias & """.""DocEntry"" = """ & sTabName & """.""DocEntry"" AND """ & sTabName & """.""DocEntry"" = ? AND ""TargetType"" >0"
+                    sQuery = "SELECT DISTINCT """ & sLineTable & """.""TrgetEntry"",""" & sLineTable & """.""TargetType"" FROM """ & sSBOCompanyName & """.""" & sLineTable & """,""" & sSBOCompanyName & """.""" & sTabName & """ WHERE """ & sLineTable & """.""DocEntry"" = """ & sTabName & """.""DocEntry"" AND """ & sTabName & """.""DocEntry"" = ? AND ""TargetType"" >0"
                     LogInfo("DocsForm::GetTarget: SQL Query : " & sQuery)
                     oCommand = New OdbcCommand(sQuery, oConnection)
                     ' ODBC placeholders are positional, so the "?" name given here is ignored and
@@ -138,7 +138,7 @@ Partial Friend Class DocsForm
                     Dim RecCount As Long = 1
                     While (oDataReader.Read)
 
-                        Dim sRDOCEntry As String = oDataReader.Item("TrgetEntry")
+                        Dim sLinkedEntry As String = oDataReader.Item("TrgetEntry")
                         Dim sTargetType As String = oDataReader.Item("TargetType")
                         ' This list has no case for 540000006 or 1470000113, so purchase
                         ' quotations and requests are skipped on this branch.
@@ -168,12 +168,12 @@ Partial Friend Class DocsForm
                             Case Else
                                 Continue While
                         End Select
-                        sSBODB = """" & oAppSBO.Company.DatabaseName.ToUpper() & """.""" & sTargetType & """"
+                        sLinkedTable = """" & oAppSBO.Company.DatabaseName.ToUpper() & """.""" & sTargetType & """"
                         ' The custom table is qualified with sSyletorDB only on HANA. In the SQL
                         ' Server branch it resolves in the connection's current database.
-                        sSyletorQuery = sSyletorQuery & " UNION SELECT " & sSyletorTable & ".* FROM """ & sSyletorDB.ToUpper & """.""" & sSyletorTable & """," & sSBODB & " WHERE ""DOCNUMBER"" = ""DocNum"" And ""DocEntry"" = " & sRDOCEntry & " AND ""DOCTABLE"" = N'" & sTargetType & "' "
+                        sSyletorQuery = sSyletorQuery & " UNION SELECT " & sSyletorTable & ".* FROM """ & sSyletorDB.ToUpper & """.""" & sSyletorTable & """," & sLinkedTable & " WHERE ""DOCNUMBER"" = ""DocNum"" And ""DocEntry"" = " & sLinkedEntry & " AND ""DOCTABLE"" = N'" & sTargetType & "' "
 
-                        Targets = GetTarget(sRDOCEntry, sTargetType, sSyletorTable)
+                        Targets = GetTarget(sLinkedEntry, sTargetType, sSyletorTable)
 
                         If Targets.Length > 0 Then
                             sSyletorQuery = sSyletorQuery & Targets
@@ -202,11 +202,11 @@ Partial Friend Class DocsForm
         Dim sSyletorQuery As String = ""
         Dim sQuery As String = ""
 
-        Dim sALias As Object
-        sALias = sTabName.Substring(1) & "1"
+        Dim sLineTable As Object
+        sLineTable = sTabName.Substring(1) & "1"
 
         If bSQL = True Then
-            Dim sSBODB As Object
+            Dim sLinkedTable As Object
             Dim oConnection As SqlConnection = Nothing
             Dim oCommand As SqlCommand = Nothing
             Dim oDataReader As SqlDataReader = Nothing
@@ -214,7 +214,7 @@ Partial Friend Class DocsForm
                 With Me
                     oConnection = New SqlConnection(SAPConnectionString)
                     oConnection.Open()
-                    sQuery = "SELECT DISTINCT   " & sALias & ".BaseType,  " & sALias & ".BaseEntry FROM " & sALias & "," & sTabName & " WHERE " & sALias & ".DocEntry = " & sTabName & ".DocEntry AND " & sTabName & ".DocEntry = @DocEntry AND  " & sALias & ".BaseType >0"
+                    sQuery = "SELECT DISTINCT   " & sLineTable & ".BaseType,  " & sLineTable & ".BaseEntry FROM " & sLineTable & "," & sTabName & " WHERE " & sLineTable & ".DocEntry = " & sTabName & ".DocEntry AND " & sTabName & ".DocEntry = @DocEntry AND  " & sLineTable & ".BaseType >0"
                     oCommand = New SqlCommand(sQuery, oConnection)
                     oCommand.Parameters.AddWithValue("@DocEntry", If(sDocEntry, ""))
                     Write2Log("DocsForm::GetBase: SQL Query : " & sQuery)
@@ -222,7 +222,7 @@ Partial Friend Class DocsForm
                     Dim RecCount As Long = 1
                     While (oDataReader.Read)
 
-                        Dim sRDOCEntry As String = oDataReader.Item("BaseEntry")
+                        Dim sLinkedEntry As String = oDataReader.Item("BaseEntry")
                         Dim sBaseType As String = oDataReader.Item("BaseType")
                         Select Case sBaseType
                             Case "13" 'A/R Invoice
@@ -254,14 +254,14 @@ Partial Friend Class DocsForm
                             Case Else
                                 Continue While
                         End Select
-                        sSBODB = oAppSBO.Company.DatabaseName & ".dbo." & sBaseType
+                        sLinkedTable = oAppSBO.Company.DatabaseName & ".dbo." & sBaseType
                         ' DocNum is cast to text so it compares with DocNumber. DocTable takes the
                         ' header table code, for example "ORDR", not the numeric type.
-                        sSyletorQuery = sSyletorQuery & " UNION SELECT " & sSyletorTable & ".* FROM " & sSyletorTable & "," & sSBODB & " WHERE DocNumber = cast(DocNum as varchar(10)) And DocEntry = " & sRDOCEntry & " AND DocTable = N'" & sBaseType & "' "
+                        sSyletorQuery = sSyletorQuery & " UNION SELECT " & sSyletorTable & ".* FROM " & sSyletorTable & "," & sLinkedTable & " WHERE DocNumber = cast(DocNum as varchar(10)) And DocEntry = " & sLinkedEntry & " AND DocTable = N'" & sBaseType & "' "
 
                         ' Each base document's own bases are added right after its fragment, so
                         ' the whole chain back to the first document is included.
-                        Bases = GetBase(sRDOCEntry, sBaseType, sSyletorTable)
+                        Bases = GetBase(sLinkedEntry, sBaseType, sSyletorTable)
                         If Bases.Length > 0 Then
                             sSyletorQuery = sSyletorQuery & Bases
                         End If
@@ -276,7 +276,7 @@ Partial Friend Class DocsForm
             End Try
 
         Else
-            Dim sSBODB As String
+            Dim sLinkedTable As String
             Dim oConnection As OdbcConnection = Nothing
             Dim oCommand As OdbcCommand = Nothing
             Dim oDataReader As OdbcDataReader = Nothing
@@ -285,7 +285,7 @@ Partial Friend Class DocsForm
                     oConnection = New OdbcConnection(SAPConnectionString)
                     oConnection.Open()
                     Dim sSBOCompanyName As String = oAppSBO.Company.DatabaseName.ToUpper
-                    sQuery = "SELECT DISTINCT """ & sALias & """.""BaseType"",""" & sALias & """.""BaseEntry"" FROM """ & sSBOCompanyName & """.""" & sALias & """,""" & sSBOCompanyName & """.""" & sTabName & """ WHERE """ & sALias & """.""DocEntry"" = """ & sTabName & """.""DocEntry"" AND """ & sTabName & """.""DocEntry"" = ? AND """ & sALias & """.""BaseType"" >0"
+                    sQuery = "SELECT DISTINCT """ & sLineTable & """.""BaseType"",""" & sLineTable & """.""BaseEntry"" FROM """ & sSBOCompanyName & """.""" & sLineTable & """,""" & sSBOCompanyName & """.""" & sTabName & """ WHERE """ & sLineTable & """.""DocEntry"" = """ & sTabName & """.""DocEntry"" AND """ & sTabName & """.""DocEntry"" = ? AND """ & sLineTable & """.""BaseType"" >0"
                     LogInfo("DocsForm::GetBase: SQL Query : " & sQuery)
                     oCommand = New OdbcCommand(sQuery, oConnection)
                     oCommand.Parameters.AddWithValue("?", If(sDocEntry, ""))
@@ -294,7 +294,7 @@ Partial Friend Class DocsForm
                     Dim RecCount As Long = 1
                     While (oDataReader.Read)
 
-                        Dim sRDOCEntry As String = oDataReader.Item("BaseEntry")
+                        Dim sLinkedEntry As String = oDataReader.Item("BaseEntry")
                         Dim sBaseType As String = oDataReader.Item("BaseType")
                         Select Case sBaseType
                             Case "13" 'A/R Invoice
@@ -322,11 +322,11 @@ Partial Friend Class DocsForm
                             Case Else
                                 Continue While
                         End Select
-                        sSBODB = """" & oAppSBO.Company.DatabaseName.ToUpper() & """.""" & sBaseType & """"
+                        sLinkedTable = """" & oAppSBO.Company.DatabaseName.ToUpper() & """.""" & sBaseType & """"
 
-                        sSyletorQuery = sSyletorQuery & " UNION SELECT " & sSyletorTable & ".* FROM """ & sSyletorDB.ToUpper & """.""" & sSyletorTable & """," & sSBODB & " WHERE ""DOCNUMBER"" = ""DocNum"" And ""DocEntry"" = " & sRDOCEntry & " AND ""DOCTABLE"" = N'" & sBaseType & "' "
+                        sSyletorQuery = sSyletorQuery & " UNION SELECT " & sSyletorTable & ".* FROM """ & sSyletorDB.ToUpper & """.""" & sSyletorTable & """," & sLinkedTable & " WHERE ""DOCNUMBER"" = ""DocNum"" And ""DocEntry"" = " & sLinkedEntry & " AND ""DOCTABLE"" = N'" & sBaseType & "' "
 
-                        Bases = GetBase(sRDOCEntry, sBaseType, sSyletorTable)
+                        Bases = GetBase(sLinkedEntry, sBaseType, sSyletorTable)
 
                         If Bases.Length > 0 Then
                             sSyletorQuery = sSyletorQuery & Bases
@@ -356,11 +356,11 @@ Partial Friend Class DocsForm
             Or oForm.TypeEx = "179" Then
             Dim oItem As SAPbouiCOM.Item
             Dim oCombo As SAPbouiCOM.ComboBox
-            Dim sSelectedRestult As String
+            Dim sSelected As String
             oItem = oForm.Items.Item("81")
             oCombo = oItem.Specific
-            sSelectedRestult = oCombo.Selected.Value
-            If sSelectedRestult = "6" Then
+            sSelected = oCombo.Selected.Value
+            If sSelected = "6" Then
                 bIsDraft = True
             End If
         End If

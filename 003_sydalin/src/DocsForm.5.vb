@@ -33,10 +33,10 @@ Partial Friend Class DocsForm
                     ' the text; only cell values go through AddSqlValue.
                     sSQLStatment(0) = "UPDATE [" + Me.sTableName + "] SET "
 
-                    Dim sGeneralProxyPath As String
+                    Dim sCellValue As String
                     Dim oColumn As SAPbouiCOM.DataColumn
-                    Dim sGercShni As String
-                    Dim sHour As Int16
+                    Dim sDocTable As String
+                    Dim nTime As Int16
                     Dim sTime As String
                     Dim doDocDate As Date
 
@@ -57,38 +57,38 @@ Partial Friend Class DocsForm
                                 ' to parse. Either error throws into the Catch and the row is not
                                 ' updated. Being a number, it goes in as a literal, not a
                                 ' parameter.
-                                sHour = Int16.Parse(sTime.Replace(":", ""))
+                                nTime = Int16.Parse(sTime.Replace(":", ""))
                                 sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
-                                sSQLStatment(0) = sSQLStatment(0) & CType(sHour, String) & ", "
+                                sSQLStatment(0) = sSQLStatment(0) & CType(nTime, String) & ", "
                             ElseIf oColumn.Name = "HiddenPath" Then
                                 'Do Nothing
 
                             ElseIf oColumn.Name = "DocTable" Then
                                 sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
 
-                                sGercShni = CType(Me.oDataTable.GetValue(i, nRow), String).Trim(" ")
+                                sDocTable = CType(Me.oDataTable.GetValue(i, nRow), String).Trim(" ")
                                 ' Values that are not already table codes are mapped through
                                 ' FormNameToTableName first.
-                                If (Not (SBOHandler.IsTableA1(sGercShni))) Then
-                                    sGercShni = oConfig.FormNameToTableName(sGercShni)
+                                If (Not (SBOHandler.IsTableA1(sDocTable))) Then
+                                    sDocTable = oConfig.FormNameToTableName(sDocTable)
                                 End If
 
                                 ' Only 13, 15, 18, 21 and 22 are kept; any other result, including
                                 ' an empty one, is saved as 13.
-                                If sGercShni <> "15" Then
-                                    If sGercShni <> "21" Then
-                                        If sGercShni <> "22" Then
-                                            If sGercShni <> "13" Then
-                                                If sGercShni <> "15" Then
-                                                    If sGercShni <> "18" Then
-                                                        sGercShni = "13"
+                                If sDocTable <> "15" Then
+                                    If sDocTable <> "21" Then
+                                        If sDocTable <> "22" Then
+                                            If sDocTable <> "13" Then
+                                                If sDocTable <> "15" Then
+                                                    If sDocTable <> "18" Then
+                                                        sDocTable = "13"
                                                     End If
                                                 End If
                                             End If
                                         End If
                                     End If
                                 End If
-                                sSQLStatment(0) = sSQLStatment(0) & AddSqlValue(oSQLCommand, sGercShni) & ", "
+                                sSQLStatment(0) = sSQLStatment(0) & AddSqlValue(oSQLCommand, sDocTable) & ", "
                             ElseIf oColumn.Name = "Path" And oConfigTable.HiddenPath = "Y" Then
                                 'NewPath
                                 sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
@@ -97,13 +97,13 @@ Partial Friend Class DocsForm
                                 ' column; HiddenPath itself is never written. VB's And evaluates
                                 ' both sides, so oConfigTable is read for every alphanumeric
                                 ' column that reaches this test.
-                                sGeneralProxyPath = CType(oDataTable.GetValue("HiddenPath", nRow), String).Trim(" ")
-                                sSQLStatment(0) = sSQLStatment(0) & AddSqlValue(oSQLCommand, sGeneralProxyPath) & ", "
+                                sCellValue = CType(oDataTable.GetValue("HiddenPath", nRow), String).Trim(" ")
+                                sSQLStatment(0) = sSQLStatment(0) & AddSqlValue(oSQLCommand, sCellValue) & ", "
                             Else
                                 'Defauld option for top form;
                                 sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
-                                sGeneralProxyPath = CType(Me.oDataTable.GetValue(i, nRow), String).Trim(" ")
-                                sSQLStatment(0) = sSQLStatment(0) & AddSqlValue(oSQLCommand, sGeneralProxyPath) & ", "
+                                sCellValue = CType(Me.oDataTable.GetValue(i, nRow), String).Trim(" ")
+                                sSQLStatment(0) = sSQLStatment(0) & AddSqlValue(oSQLCommand, sCellValue) & ", "
 
 
                             End If
@@ -164,10 +164,10 @@ Partial Friend Class DocsForm
                     ' and the table must exist under upper-case names.
                     sSQLStatment(0) = "UPDATE """ + sSyletorDB.ToUpper + """.""" + Me.sTableName.ToUpper + """ SET "
 
-                    Dim sGeneralProxyPath As String
+                    Dim sCellValue As String
                     Dim oColumn As SAPbouiCOM.DataColumn
                     Dim sFormName As String
-                    Dim sHour As Int16
+                    Dim nTime As Int16
                     Dim sTime As String
                     Dim doDocDate As Date
 
@@ -179,9 +179,9 @@ Partial Friend Class DocsForm
                             If oColumn.Name = "Time" Then
                                 'we should convert time to a number.
                                 sTime = Me.oDataTable.GetValue(i, nRow).ToString
-                                sHour = Int16.Parse(sTime.Replace(":", ""))
+                                nTime = Int16.Parse(sTime.Replace(":", ""))
                                 sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
-                                sSQLStatment(0) = sSQLStatment(0) & CType(sHour, String) & ", "
+                                sSQLStatment(0) = sSQLStatment(0) & CType(nTime, String) & ", "
                             ElseIf oColumn.Name = "HiddenPath" Then
                                 'Do Nothing
                                 Continue For
@@ -196,13 +196,13 @@ Partial Friend Class DocsForm
                             ElseIf oColumn.Name = "Path" And oConfigTable.HiddenPath = "Y" Then
                                 'NewPath
                                 sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
-                                sGeneralProxyPath = CType(oDataTable.GetValue("HiddenPath", nRow), String).Trim(" ")
-                                sSQLStatment(0) = sSQLStatment(0) & AddOdbcValue(oODBCCommand, sGeneralProxyPath) & ", "
+                                sCellValue = CType(oDataTable.GetValue("HiddenPath", nRow), String).Trim(" ")
+                                sSQLStatment(0) = sSQLStatment(0) & AddOdbcValue(oODBCCommand, sCellValue) & ", "
                             Else
                                 'Defauld option for top form;
                                 sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
-                                sGeneralProxyPath = CType(Me.oDataTable.GetValue(i, nRow), String).Trim(" ")
-                                sSQLStatment(0) = sSQLStatment(0) & AddOdbcValue(oODBCCommand, sGeneralProxyPath) & ", "
+                                sCellValue = CType(Me.oDataTable.GetValue(i, nRow), String).Trim(" ")
+                                sSQLStatment(0) = sSQLStatment(0) & AddOdbcValue(oODBCCommand, sCellValue) & ", "
 
 
                             End If
@@ -270,10 +270,10 @@ Partial Friend Class DocsForm
                         ' command would carry the previous row's parameters into this statement.
                         oSQLCommand = oSQLConnection.CreateCommand
                         sSQLStatment(0) = "UPDATE [" + Me.sTableName + "] SET "
-                        Dim sGeneralProxyPath As String
+                        Dim sCellValue As String
                         Dim oColumn As SAPbouiCOM.DataColumn
-                        Dim sGercShni As String
-                        Dim sHour As Int16
+                        Dim sDocTable As String
+                        Dim nTime As Int16
                         Dim sTime As String
                         Dim doDocDate As Date
 
@@ -283,9 +283,9 @@ Partial Friend Class DocsForm
                                 If oColumn.Name = "Time" Then
                                     'we should convert time to a number.
                                     sTime = Me.oDataTable.GetValue(i, j).ToString
-                                    sHour = Int16.Parse(sTime.Replace(":", ""))
+                                    nTime = Int16.Parse(sTime.Replace(":", ""))
                                     sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
-                                    sSQLStatment(0) = sSQLStatment(0) & CType(sHour, String) & ", "
+                                    sSQLStatment(0) = sSQLStatment(0) & CType(nTime, String) & ", "
                                 ElseIf oColumn.Name = "HiddenPath" Then
                                     'Do Nothing
                                     Continue For
@@ -293,13 +293,13 @@ Partial Friend Class DocsForm
                                 ElseIf oColumn.Name = "Path" And oConfigTable.HiddenPath = "Y" Then
                                     'NewPath
                                     sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
-                                    sGeneralProxyPath = CType(oDataTable.GetValue("HiddenPath", j), String).Trim(" ")
-                                    sSQLStatment(0) = sSQLStatment(0) & AddSqlValue(oSQLCommand, sGeneralProxyPath) & ", "
+                                    sCellValue = CType(oDataTable.GetValue("HiddenPath", j), String).Trim(" ")
+                                    sSQLStatment(0) = sSQLStatment(0) & AddSqlValue(oSQLCommand, sCellValue) & ", "
                                 Else
                                     'Defauld option for top form;
                                     sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
-                                    sGeneralProxyPath = CType(Me.oDataTable.GetValue(i, j), String).Trim(" ")
-                                    sSQLStatment(0) = sSQLStatment(0) & AddSqlValue(oSQLCommand, sGeneralProxyPath) & ", "
+                                    sCellValue = CType(Me.oDataTable.GetValue(i, j), String).Trim(" ")
+                                    sSQLStatment(0) = sSQLStatment(0) & AddSqlValue(oSQLCommand, sCellValue) & ", "
 
 
                                 End If
@@ -349,9 +349,9 @@ Partial Friend Class DocsForm
 
                         sSQLStatment(0) = "UPDATE """ + sSyletorDB.ToUpper + """.""" + Me.sTableName.ToUpper + """ SET "
 
-                        Dim sGeneralProxyPath As String
+                        Dim sCellValue As String
                         Dim oColumn As SAPbouiCOM.DataColumn
-                        Dim sHour As Int16
+                        Dim nTime As Int16
                         Dim sTime As String
                         Dim doDocDate As Date
 
@@ -363,9 +363,9 @@ Partial Friend Class DocsForm
                                 If oColumn.Name = "Time" Then
                                     'we should convert time to a number.
                                     sTime = Me.oDataTable.GetValue(i, j).ToString
-                                    sHour = Int16.Parse(sTime.Replace(":", ""))
+                                    nTime = Int16.Parse(sTime.Replace(":", ""))
                                     sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
-                                    sSQLStatment(0) = sSQLStatment(0) & CType(sHour, String) & ", "
+                                    sSQLStatment(0) = sSQLStatment(0) & CType(nTime, String) & ", "
                                 ElseIf oColumn.Name = "HiddenPath" Then
                                     'Do Nothing
                                     Continue For
@@ -373,13 +373,13 @@ Partial Friend Class DocsForm
                                 ElseIf oColumn.Name = "Path" And oConfigTable.HiddenPath = "Y" Then
                                     'NewPath
                                     sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
-                                    sGeneralProxyPath = CType(oDataTable.GetValue("HiddenPath", j), String).Trim(" ")
-                                    sSQLStatment(0) = sSQLStatment(0) & AddOdbcValue(oODBCCommand, sGeneralProxyPath) & ", "
+                                    sCellValue = CType(oDataTable.GetValue("HiddenPath", j), String).Trim(" ")
+                                    sSQLStatment(0) = sSQLStatment(0) & AddOdbcValue(oODBCCommand, sCellValue) & ", "
                                 Else
                                     'Defauld option for top form;
                                     sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
-                                    sGeneralProxyPath = CType(Me.oDataTable.GetValue(i, j), String).Trim(" ")
-                                    sSQLStatment(0) = sSQLStatment(0) & AddOdbcValue(oODBCCommand, sGeneralProxyPath) & ", "
+                                    sCellValue = CType(Me.oDataTable.GetValue(i, j), String).Trim(" ")
+                                    sSQLStatment(0) = sSQLStatment(0) & AddOdbcValue(oODBCCommand, sCellValue) & ", "
 
 
                                 End If

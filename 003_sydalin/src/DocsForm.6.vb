@@ -380,29 +380,29 @@ Partial Class DocsForm
                                 ' grid rows must stay in the same order as the data table rows.
                                 If oGrid.Rows.SelectedRows.Count = 0 Then
                                     For i = 0 To oDataTable.Rows.Count - 1 Step 1
-                                        Dim sDocNo As String = ""
+                                        Dim sFilePath As String = ""
 
                                         ' The file path is read from column 11 when HiddenPath is
                                         ' "Y", otherwise from column 2. Only the exact value "Y"
                                         ' selects column 11. Trim(" ") strips spaces only.
                                         If oConfigTable.HiddenPath = "Y" Then
-                                            sDocNo = oDataTable.GetValue(11, i).Trim(" ")
+                                            sFilePath = oDataTable.GetValue(11, i).Trim(" ")
                                         Else
-                                            sDocNo = oDataTable.GetValue(2, i).Trim(" ")
+                                            sFilePath = oDataTable.GetValue(2, i).Trim(" ")
                                         End If
-                                        oHandler.PrintReport(sDocNo, False)
+                                        oHandler.PrintReport(sFilePath, False)
                                     Next
                                 Else
                                     For i = 0 To oGrid.Rows.Count - 1 Step 1
                                         If oGrid.Rows.IsSelected(i) Then
-                                            Dim sDocNo As String = ""
+                                            Dim sFilePath As String = ""
 
                                             If oConfigTable.HiddenPath = "Y" Then
-                                                sDocNo = oDataTable.GetValue(11, i).Trim(" ")
+                                                sFilePath = oDataTable.GetValue(11, i).Trim(" ")
                                             Else
-                                                sDocNo = oDataTable.GetValue(2, i).Trim(" ")
+                                                sFilePath = oDataTable.GetValue(2, i).Trim(" ")
                                             End If
-                                            oHandler.PrintReport(sDocNo, False)
+                                            oHandler.PrintReport(sFilePath, False)
                                         End If
                                     Next
                                 End If
@@ -420,29 +420,29 @@ Partial Class DocsForm
                                 Dim sAttachPathFile As String = ""
                                 If oGrid.Rows.SelectedRows.Count = 0 Then
                                     For i = 0 To oDataTable.Rows.Count - 1 Step 1
-                                        Dim sDocNo As String = ""
+                                        Dim sFilePath As String = ""
 
                                         If oConfigTable.HiddenPath = "Y" Then
-                                            sDocNo = oDataTable.GetValue(11, i).Trim(" ")
+                                            sFilePath = oDataTable.GetValue(11, i).Trim(" ")
                                         Else
-                                            sDocNo = oDataTable.GetValue(2, i).Trim(" ")
+                                            sFilePath = oDataTable.GetValue(2, i).Trim(" ")
                                         End If
                                         ' Builds a comma-separated list with a trailing comma,
                                         ' e.g. "a.pdf,b.pdf," for two rows. It stays empty when
                                         ' the data table has no rows.
-                                        sAttachPathFile &= sDocNo & ","
+                                        sAttachPathFile &= sFilePath & ","
                                     Next
                                 Else
                                     For i = 0 To oGrid.Rows.Count - 1 Step 1
                                         If oGrid.Rows.IsSelected(i) Then
-                                            Dim sDocNo As String = ""
+                                            Dim sFilePath As String = ""
 
                                             If oConfigTable.HiddenPath = "Y" Then
-                                                sDocNo = oDataTable.GetValue(11, i).Trim(" ")
+                                                sFilePath = oDataTable.GetValue(11, i).Trim(" ")
                                             Else
-                                                sDocNo = oDataTable.GetValue(2, i).Trim(" ")
+                                                sFilePath = oDataTable.GetValue(2, i).Trim(" ")
                                             End If
-                                            sAttachPathFile &= sDocNo & ","
+                                            sAttachPathFile &= sFilePath & ","
                                         End If
                                     Next
                                 End If
@@ -498,16 +498,16 @@ Partial Class DocsForm
                                     dlgRet = oAppSBO.MessageBox(sMsg, 1, oLng("Yes", "Yes"), oLng("No", "No"), "")
                                     If dlgRet = 1 Then
                                         For i = 0 To oDataTable.Rows.Count - 1 Step 1
-                                            Dim sDocNo As String = ""
+                                            Dim sFilePath As String = ""
 
                                             If oConfigTable.HiddenPath = "Y" Then
-                                                sDocNo = oDataTable.GetValue(11, i).Trim(" ")
+                                                sFilePath = oDataTable.GetValue(11, i).Trim(" ")
                                             Else
-                                                sDocNo = oDataTable.GetValue(2, i).Trim(" ")
+                                                sFilePath = oDataTable.GetValue(2, i).Trim(" ")
                                             End If
                                             iSignCount += 1
 
-                                            If SignDocs(sDocNo, i, iSignCount, oDataTable.Rows.Count) Then
+                                            If SignDocs(sFilePath, i, iSignCount, oDataTable.Rows.Count) Then
                                                 iSuccess += 1
                                             End If
                                         Next
@@ -524,18 +524,18 @@ Partial Class DocsForm
                                     If dlgRet = 1 Then
                                         For i = 0 To oGrid.Rows.Count - 1 Step 1
                                             If oGrid.Rows.IsSelected(i) Then
-                                                Dim sDocNo As String = ""
+                                                Dim sFilePath As String = ""
 
                                                 If oConfigTable.HiddenPath = "Y" Then
-                                                    sDocNo = oDataTable.GetValue(11, i).Trim(" ")
+                                                    sFilePath = oDataTable.GetValue(11, i).Trim(" ")
                                                 Else
-                                                    sDocNo = oDataTable.GetValue(2, i).Trim(" ")
+                                                    sFilePath = oDataTable.GetValue(2, i).Trim(" ")
                                                 End If
                                                 iSignCount += 1
-                                                sFuncName = "Trying to sign " & sDocNo
+                                                sFuncName = "Trying to sign " & sFilePath
                                                 ' SignDocs receives the running count and the total
                                                 ' so it can report progress, e.g. 2 of 5.
-                                                If SignDocs(sDocNo, i, iSignCount, oGrid.Rows.SelectedRows.Count) Then
+                                                If SignDocs(sFilePath, i, iSignCount, oGrid.Rows.SelectedRows.Count) Then
                                                     iSuccess += 1
                                                 End If
                                             End If

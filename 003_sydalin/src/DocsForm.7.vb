@@ -92,8 +92,8 @@ Partial Friend Class DocsForm
         Try
             Dim sArgs As String = """" + szDocIn + """"
             Dim info As New ProcessStartInfo()
-            Dim ass As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-            Dim SignerPath As String = ass.Location
+            Dim oAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
+            Dim SignerPath As String = oAssembly.Location
             SignerPath = IO.Path.Combine(IO.Path.GetDirectoryName(SignerPath), "SignPDF.exe")
             ' sCurrentCommand records the last step reached, so the error messages can point to
             ' where start-up failed.
@@ -461,9 +461,9 @@ Partial Friend Class DocsForm
             .Description = "Select the source directory"
         End With
 
-        Dim iDup As CommonDialog = New CommonDialog()
+        Dim oDialog As CommonDialog = New CommonDialog()
 
-        If System.Windows.Forms.DialogResult.OK <> iDup.STAShowFolderBrowserDialog(oDialogFolder) Then
+        If System.Windows.Forms.DialogResult.OK <> oDialog.STAShowFolderBrowserDialog(oDialogFolder) Then
             Return False
 
         End If

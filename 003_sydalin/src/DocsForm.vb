@@ -65,22 +65,22 @@ Partial Friend Class DocsForm
 
             sFuncName = "Set the oForm properties"
 
-            Dim ClientWidth As Double
-            Dim ClientHeight As Double
+            Dim dDesktopWidth As Double
+            Dim dDesktopHeight As Double
 
-            Dim forposRect As Rectangle = oConfigTable.ScanDocsFormPos
+            Dim rFormPos As Rectangle = oConfigTable.ScanDocsFormPos
 
             oForm.Title = oLng(oForm.UniqueID, "Scanned Documents")
-            ClientWidth = oAppSBO.Desktop.Width
-            ClientHeight = oAppSBO.Desktop.Height
+            dDesktopWidth = oAppSBO.Desktop.Width
+            dDesktopHeight = oAppSBO.Desktop.Height
 
             ' The config uses -1 for Left/Top and 0 for Width/Height to mean "not set". Each unset
             ' value falls back to a third of the desktop. For a 1200 x 900 desktop that gives Left
             ' 400, Width 400, Top 300 and Height 300.
-            oForm.Left = IIf(forposRect.Left = -1, ClientWidth / 3, forposRect.Left)
-            oForm.Width = IIf(forposRect.Width = 0, ClientWidth / 3, forposRect.Width)
-            oForm.Top = IIf(forposRect.Top = -1, ClientHeight / 3, forposRect.Top)
-            oForm.Height = IIf(forposRect.Height = 0, ClientHeight / 3, forposRect.Height)
+            oForm.Left = IIf(rFormPos.Left = -1, dDesktopWidth / 3, rFormPos.Left)
+            oForm.Width = IIf(rFormPos.Width = 0, dDesktopWidth / 3, rFormPos.Width)
+            oForm.Top = IIf(rFormPos.Top = -1, dDesktopHeight / 3, rFormPos.Top)
+            oForm.Height = IIf(rFormPos.Height = 0, dDesktopHeight / 3, rFormPos.Height)
 
             Dim boolAllowLink As Boolean
             Dim iLeft As Int64
@@ -337,7 +337,7 @@ Partial Friend Class DocsForm
         On Error GoTo ErrHandler
 
         Dim oNewColumn As SAPbouiCOM.DataColumn
-        Dim oGridColumm As SAPbouiCOM.GridColumn
+        Dim oGridColumn As SAPbouiCOM.GridColumn
         oDataTable = oForm.DataSources.DataTables.Add("ScanDocs")
         oDataTable.Clear()
 
@@ -361,61 +361,61 @@ Partial Friend Class DocsForm
         ' column, named as above.
         oGrid.DataTable = oDataTable
 
-        oGridColumm = oGrid.Columns.Item("Code")
-        oGridColumm.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        oGridColumm.TitleObject.Caption = "Code"
-        oGridColumm.Visible = False
+        oGridColumn = oGrid.Columns.Item("Code")
+        oGridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
+        oGridColumn.TitleObject.Caption = "Code"
+        oGridColumn.Visible = False
 
-        oGridColumm = oGrid.Columns.Item("DocNumber")
-        oGridColumm.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        oGridColumm.TitleObject.Caption = "Document Number"
-        oGridColumm.Visible = False
+        oGridColumn = oGrid.Columns.Item("DocNumber")
+        oGridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
+        oGridColumn.TitleObject.Caption = "Document Number"
+        oGridColumn.Visible = False
 
-        oGridColumm = oGrid.Columns.Item("Path")
-        oGridColumm.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        oGridColumm.TitleObject.Caption = oLng(oGridColumm.UniqueID, "Path")
+        oGridColumn = oGrid.Columns.Item("Path")
+        oGridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
+        oGridColumn.TitleObject.Caption = oLng(oGridColumn.UniqueID, "Path")
         ' When the config hides paths, the visible Path column is read-only. The full path stays
         ' in the invisible HiddenPath column.
         If oConfigTable.HiddenPath("") = "Y" Then
-            oGridColumm.Editable = False
+            oGridColumn.Editable = False
         Else
-            oGridColumm.Editable = True
+            oGridColumn.Editable = True
         End If
 
-        oGridColumm = oGrid.Columns.Item("DocTable")
-        oGridColumm.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        oGridColumm.TitleObject.Caption = oLng(oGridColumm.UniqueID, "Document Table")
-        oGridColumm.Visible = True
+        oGridColumn = oGrid.Columns.Item("DocTable")
+        oGridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
+        oGridColumn.TitleObject.Caption = oLng(oGridColumn.UniqueID, "Document Table")
+        oGridColumn.Visible = True
 
-        oGridColumm = oGrid.Columns.Item("Remarks")
-        oGridColumm.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        oGridColumm.TitleObject.Caption = oLng(oGridColumm.UniqueID, "Remarks")
-        oGridColumm.Editable = True
+        oGridColumn = oGrid.Columns.Item("Remarks")
+        oGridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
+        oGridColumn.TitleObject.Caption = oLng(oGridColumn.UniqueID, "Remarks")
+        oGridColumn.Editable = True
 
-        oGridColumm = oGrid.Columns.Item("Description")
-        oGridColumm.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        oGridColumm.TitleObject.Caption = oLng(oGridColumm.UniqueID, "Description")
-        oGridColumm.Editable = True
+        oGridColumn = oGrid.Columns.Item("Description")
+        oGridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
+        oGridColumn.TitleObject.Caption = oLng(oGridColumn.UniqueID, "Description")
+        oGridColumn.Editable = True
 
-        oGridColumm = oGrid.Columns.Item("Date")
-        oGridColumm.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        oGridColumm.TitleObject.Caption = oLng(oGridColumm.UniqueID, "Date")
-        oGridColumm.Editable = True
+        oGridColumn = oGrid.Columns.Item("Date")
+        oGridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
+        oGridColumn.TitleObject.Caption = oLng(oGridColumn.UniqueID, "Date")
+        oGridColumn.Editable = True
 
-        oGridColumm = oGrid.Columns.Item("Time")
-        oGridColumm.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        oGridColumm.TitleObject.Caption = oLng(oGridColumm.UniqueID, "Time")
-        oGridColumm.Editable = True
+        oGridColumn = oGrid.Columns.Item("Time")
+        oGridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
+        oGridColumn.TitleObject.Caption = oLng(oGridColumn.UniqueID, "Time")
+        oGridColumn.Editable = True
 
-        oGridColumm = oGrid.Columns.Item("UserName")
-        oGridColumm.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        oGridColumm.TitleObject.Caption = oLng(oGridColumm.UniqueID, "User")
-        oGridColumm.Editable = True
+        oGridColumn = oGrid.Columns.Item("UserName")
+        oGridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
+        oGridColumn.TitleObject.Caption = oLng(oGridColumn.UniqueID, "User")
+        oGridColumn.Editable = True
 
-        oGridColumm = oGrid.Columns.Item("Type")
-        oGridColumm.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
-        oGridColumm.TitleObject.Caption = oLng(oGridColumm.UniqueID, "Type")
-        oGridColumm.Visible = False
+        oGridColumn = oGrid.Columns.Item("Type")
+        oGridColumn.Type = SAPbouiCOM.BoGridColumnType.gct_EditText
+        oGridColumn.TitleObject.Caption = oLng(oGridColumn.UniqueID, "Type")
+        oGridColumn.Visible = False
 
         Dim oGridSignsAdded As SAPbouiCOM.GridColumn
         oGridSignsAdded = oGrid.Columns.Item("Signs")
