@@ -343,8 +343,7 @@ Catcher:
                 ' database name in upper case. ODBC binds "?" by position, so the parameter name
                 ' below is ignored and only the order counts.
                 sQuery = "SELECT ""OCPR"".""CardCode"",""Name"",""E_MailL"",""Position"",""Cellolar"" FROM """ + _dbname + """.""OCPR"",""" + _dbname + """.""" + sDocTable + """ WHERE ""OCPR"".""CardCode"" = """ + sDocTable + """.""CardCode"" AND """ + sDocTable + """.""DocNum"" = ?"
-                Dim eString As String = "GetDataFromDataSource Query: " + sQuery
-                Globals.LogInfo(eString)
+                Globals.LogInfo("GetDataFromDataSource Query: " + sQuery)
                 oCommand = New System.Data.Odbc.OdbcCommand(sQuery, oConnection)
                 oCommand.Parameters.AddWithValue("DocNum", sDocNumber)
 

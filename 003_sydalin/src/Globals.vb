@@ -34,8 +34,7 @@ Public Class Globals
                 ' depends on the machine settings.
                 msg = CStr(dt) & " " & msg
                 ' The log sits next to the add-on's program, named "<exe path>.log".
-                Dim curr_file As String = (System.Windows.Forms.Application.ExecutablePath)
-                Dim log_file_name As String = curr_file & ".log"
+                Dim log_file_name As String = System.Windows.Forms.Application.ExecutablePath & ".log"
                 If Not File.Exists(log_file_name) Then
                     Using file = New StreamWriter(New FileStream(log_file_name, FileMode.Create, FileAccess.Write))
                         file.WriteLine(msg)
@@ -108,8 +107,7 @@ Public Class Globals
             Try
                 Dim dt As DateTime = DateTime.Now
                 msg = CStr(dt) & " " & msg
-                Dim curr_file As String = (System.Windows.Forms.Application.ExecutablePath)
-                Dim log_file_name As String = curr_file & ".log"
+                Dim log_file_name As String = System.Windows.Forms.Application.ExecutablePath & ".log"
                 If Not File.Exists(log_file_name) Then
                     Using file = New StreamWriter(New FileStream(log_file_name, FileMode.Create, FileAccess.Write))
                         file.WriteLine(msg)

@@ -585,7 +585,6 @@ ERROR_HANDLER:
         Dim sSQL As String
         Dim sDateFormat As String = String.Empty
         Dim sDateSep As Object
-        Dim sError As String
 
         sSQL = ""
 
@@ -634,8 +633,7 @@ ERROR_HANDLER:
                 SqlConnection.ClearPool(oConnection)
             Catch ex As Exception
                 oAppSBO.SetStatusBarMessage("Error : " & ex.Message, BoMessageTime.bmt_Short, True)
-                sError = "Error in sub ProjectRepForm::GetDataFormat: " & ex.Message & vbNewLine & "SQL Query : " & sSQL
-                LogInfo(sError)
+                LogInfo("Error in sub ProjectRepForm::GetDataFormat: " & ex.Message & vbNewLine & "SQL Query : " & sSQL)
             Finally
                 Cleanup(oReader, oCommand, oConnection)
             End Try
@@ -676,8 +674,7 @@ ERROR_HANDLER:
                 oReader.Close()
             Catch ex As Exception
                 oAppSBO.SetStatusBarMessage("Error : " & ex.Message, BoMessageTime.bmt_Short, True)
-                sError = "Error in sub ProjectRepForm::GetDataFormat: " & ex.Message & vbNewLine & "SQL Query : " & sSQL
-                LogInfo(sError)
+                LogInfo("Error in sub ProjectRepForm::GetDataFormat: " & ex.Message & vbNewLine & "SQL Query : " & sSQL)
             Finally
                 Cleanup(oReader, oCommand, oConnection)
             End Try
@@ -1361,9 +1358,7 @@ ERROR_HANDLER:
 
             Return True
         Catch ex As Exception
-            Dim sError As String
-            sError = "Error in sub ClientRepForm::AllowDelete: " & ex.Message & vbNewLine & "SQL Query : " & sSelect
-            LogInfo(sError)
+            LogInfo("Error in sub ClientRepForm::AllowDelete: " & ex.Message & vbNewLine & "SQL Query : " & sSelect)
             ' A query failure counts as a refusal, so a row whose Signs cannot be read is never
             ' deleted.
             Return False
@@ -1457,7 +1452,6 @@ ERROR_HANDLER:
         Dim oConnection As SqlConnection = Nothing
         Dim oCommand As SqlCommand = Nothing
         Dim oReader As SqlDataReader = Nothing
-        Dim sError As String
 
         Try
             ' The statement runs on ConnectionString and names the table without a database
@@ -1472,8 +1466,7 @@ ERROR_HANDLER:
             ' total. Zero means no group matched any row.
             If oReader.RecordsAffected < 1 Then
                 oAppSBO.SetStatusBarMessage("Error : Failed to remove entry from Database", BoMessageTime.bmt_Short, True)
-                sError = "Failed to remove entry from Database : " & sSQL
-                LogInfo(sError)
+                LogInfo("Failed to remove entry from Database : " & sSQL)
                 oReader.Close()
                 SqlConnection.ClearPool(oConnection)
                 Return False
@@ -1482,8 +1475,7 @@ ERROR_HANDLER:
             oReader.Close()
             SqlConnection.ClearPool(oConnection)
         Catch ex As Exception
-            sError = "Error in sub ClientRepForm::DeleteSelected Failed to remove entry from Database: " & ex.Message & vbNewLine & "SQL Query : " & sSQL
-            LogInfo(sError)
+            LogInfo("Error in sub ClientRepForm::DeleteSelected Failed to remove entry from Database: " & ex.Message & vbNewLine & "SQL Query : " & sSQL)
             Return False
         Finally
             Cleanup(oReader, oCommand, oConnection)
@@ -1500,8 +1492,7 @@ ERROR_HANDLER:
                 File.Delete(sPath)
             Catch ex As Exception
                 oAppSBO.SetStatusBarMessage("Failed to remove file " & sPath, BoMessageTime.bmt_Short, True)
-                sError = "Error in sub ClientRepForm::DeleteSelected Failed to remove file " & sPath & " : " & ex.Message
-                LogInfo(sError)
+                LogInfo("Error in sub ClientRepForm::DeleteSelected Failed to remove file " & sPath & " : " & ex.Message)
                 Continue For
             End Try
         Next

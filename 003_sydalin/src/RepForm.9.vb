@@ -53,8 +53,7 @@ Partial Friend Class RepForm
 ' Errors are shown and logged but not raised; the caller continues.
 Exception_Handler:
 		oAppSBO.SetStatusBarMessage("Error : " & Err.Description, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-		Dim strException As String = "Error in sub RepForm::BuildColumns: " & Err.Description
-		Globals.LogInfo(strException)
+		Globals.LogInfo("Error in sub RepForm::BuildColumns: " & Err.Description)
 	End Sub
 
 #End Region

@@ -4,19 +4,16 @@ Namespace sydalin
 Partial Public Class SBOHandler
 
     Private Shared Sub AddMenuItemsToForm(ByVal oMenuForm As SAPbouiCOM.Form)
-        Dim sMessage As String
 
         If oMenuForm Is Nothing Then
-            sMessage = "SBOHandler::AddMenuItemsToForm oMenuForm is nothing"
-            LogInfo(sMessage)
+            LogInfo("SBOHandler::AddMenuItemsToForm oMenuForm is nothing")
             Exit Sub
         End If
 
         Dim oCreationPackage As SAPbouiCOM.MenuCreationParams
         oCreationPackage = App.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_MenuCreationParams)
         If oCreationPackage Is Nothing Then
-            sMessage = "SBOHandler::AddMenuItemsToForm oCreationPackage is nothing"
-            LogInfo(sMessage)
+            LogInfo("SBOHandler::AddMenuItemsToForm oCreationPackage is nothing")
             Exit Sub
         End If
 

@@ -447,8 +447,7 @@ Public Class SyletorInterfaceConfig
                 End If
                 Return aRows(0)
             Catch ex As Exception
-                Dim sErrMessage As String = "oConfig.Form2Data oSapFormDataTable.Select returned the error : " & ex.Message
-                Globals.LogInfo(sErrMessage)
+                Globals.LogInfo("oConfig.Form2Data oSapFormDataTable.Select returned the error : " & ex.Message)
                 Return Nothing
             End Try
 

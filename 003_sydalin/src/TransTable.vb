@@ -29,8 +29,7 @@ Public Class TransTable
         Get
             ' Enum member name of the current UI language. It serves both for the Hebrew check and
             ' as the U_Lang value matched in queries.
-            Dim B1Lang As String = oAppSBO.Language.ToString
-            Return B1Lang
+            Return oAppSBO.Language.ToString
         End Get
     End Property
 
