@@ -1,6 +1,6 @@
 ' Stand-in for the SAP Business One client and its UI API (SAPbouiCOM): the connection, the
 ' application object with its events and filters, menus, and the creation-parameter objects.
-' Only the members the add-on in 003_sydalin calls; everything is held in memory.
+' Only the members the add-on in sydalin calls; everything is held in memory.
 '
 ' Connection string (SboGuiApi.Connect, the add-on's command line), key=value pairs separated by ';'
 ' with "odbc" LAST, since everything after "odbc=" (';' included) is the company database's ODBC

@@ -1,5 +1,5 @@
 -- Stands in for: the SAP Business One company database of a small demo company, schema SBODEMO
--- on the HANA server. It holds only the tables and columns the add-on (003_sydalin) reads on its
+-- on the HANA server. It holds only the tables and columns the add-on (sydalin) reads on its
 -- HANA branch, in the SQL it hands to DataTable.ExecuteQuery and in its SQL Server branch, with a
 -- few rows: customers and vendors with contact persons and e-mail addresses, linked sales and
 -- purchase documents, journal entries with projects, service calls, users.
