@@ -1,6 +1,6 @@
 // Stand-in for the Quick PDF library's .NET wrapper class sydalin.DebenuPDFLibraryDLL1612.PDFLibrary
-// (version 16.12), with only the members the add-on calls (SBOHandler.5.vb PrintReport,
-// ClientRepForm.5.vb and ProjectRepForm.vb ConvertToPDF and JoinDocs).
+// (version 16.12), with only the members the add-on calls (SBOHandler.PrintAndButtons.vb PrintReport,
+// ClientRepForm.Actions.vb and ProjectRepForm.vb ConvertToPDF and JoinDocs).
 // There is no licence key here: UnlockKey never unlocks and Unlocked() is always 0, so the add-on
 // stops at its "QuickPDF not licensed" message. Every member that needs the licence refuses work
 // while the library is locked: it returns 0 (or an empty string) and changes nothing.
