@@ -32,6 +32,7 @@ Partial Friend Class ClientRepForm
         Dim cn As SqlClient.SqlConnection = Nothing
         Dim cmd As SqlClient.SqlCommand = Nothing
         Dim reader As SqlClient.SqlDataReader = Nothing
+        Dim bFrozen As Boolean = False
 
         Try
 
@@ -218,6 +219,14 @@ Partial Friend Class ClientRepForm
                         sSQL = sSQL & ")"
                     End If
                 Next
+            ElseIf oChkWithoutFiles.Checked Then
+                ' Without the client filter the right-join queries still need a WHERE, so the
+                ' conditions added below do not land in the join's ON clause.
+                If sTableName = "OJDT" Then
+                    sSQL = sSQL & " WHERE ref.CardCode =  sap.ShortName"
+                Else
+                    sSQL = sSQL & " WHERE 1 = 1"
+                End If
             End If
 
             ' The inner-join queries do not use sJoinStr, so this is the only place they get the
@@ -302,6 +311,7 @@ Partial Friend Class ClientRepForm
 
                 ' Freezing the form stops it from redrawing on every added row.
                 oForm.Freeze(True)
+                bFrozen = True
                 oDataTable.Rows.Clear()
                 While reader.Read
                     oDataTable.Rows.Add(1)
@@ -313,15 +323,16 @@ Partial Friend Class ClientRepForm
                     oDataTable.Columns("Date").Cells(iRows).Value = reader(oLng("Date", "Date"))
                     oDataTable.Columns("Description").Cells(iRows).Value = reader(oLng("Description", "Description"))
                     oDataTable.Columns("Remarks").Cells(iRows).Value = reader(oLng("Remarks", "Remarks"))
-                    oDataTable.Columns("DocType").Cells(iRows).Value = reader(oLng("doctype", "doctype"))
-                    oDataTable.Columns("DocNum").Cells(iRows).Value = reader(oLng("docnum", "docnum"))
-                    oDataTable.Columns("CardCode").Cells(iRows).Value = reader(oLng("client", "client"))
-                    oDataTable.Columns("CardName").Cells(iRows).Value = reader(oLng("clname", "clname"))
+                    oDataTable.Columns("DocType").Cells(iRows).Value = reader(oLng("doctype", "Document Type"))
+                    oDataTable.Columns("DocNum").Cells(iRows).Value = reader(oLng("docnum", "Document Number"))
+                    oDataTable.Columns("CardCode").Cells(iRows).Value = reader(oLng("client", "Client Number"))
+                    oDataTable.Columns("CardName").Cells(iRows).Value = reader(oLng("clname", "Client Name"))
                     iRows += 1
                 End While
 
                 reader.Close()
                 oForm.Freeze(False)
+                bFrozen = False
 
                 LogInfo("ClientRepForm::FillTable: After execute query : " & iRows & " entries")
                 cn.Close()
@@ -333,6 +344,9 @@ Partial Friend Class ClientRepForm
             End Try
 
         Catch exx As Exception
+            If bFrozen Then
+                oForm.Freeze(False)
+            End If
             LogInfo("Error in sub ClientRepForm::FillTable: " & exx.Message & vbNewLine & "SQL Query : " & sSQL)
             oAppSBO.SetStatusBarMessage("Error : " & exx.Message, 5, True)
         Finally
