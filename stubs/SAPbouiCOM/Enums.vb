@@ -121,6 +121,7 @@ End Enum
 
 Public Enum BoConditionOperation
     co_EQUAL = 1
+    co_NOT_EQUAL = 2
 End Enum
 
 Public Enum BoComboDisplayType

@@ -87,7 +87,7 @@ ErrorHandler:
             oCons = oCFL.GetConditions()
             oCon = oCons.Add()
             oCon.Alias = "CardType"
-            oCon.Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL
+            oCon.Operation = SAPbouiCOM.BoConditionOperation.co_NOT_EQUAL
             oCon.CondVal = "*"
             oCFL.SetConditions(oCons)
             ' The same creation parameters are reused with only the ID changed. The condition was
