@@ -284,7 +284,7 @@ Partial Friend Class ClientRepForm
                     Catch
                     End Try
 
-                Case SAPbouiCOM.BoEventTypes.et_CLICK
+                Case SAPbouiCOM.BoEventTypes.et_CLICK, SAPbouiCOM.BoEventTypes.et_COMBO_SELECT
                     sFuncName = "ClientRepForm et_CLICK"
                     Dim oText As SAPbouiCOM.EditText
                     Dim oItem As SAPbouiCOM.Item
@@ -334,6 +334,7 @@ Partial Friend Class ClientRepForm
 
                     Select Case pVal.ItemUID
                         Case "cmbType"
+                            If pVal.EventType <> SAPbouiCOM.BoEventTypes.et_COMBO_SELECT Then Exit Sub
 
                             oItem = oForm.Items.Item("cmbType")
 
@@ -399,6 +400,7 @@ Partial Friend Class ClientRepForm
                         Case "Delete"
                             DeleteSelected()
                         Case "Perform"
+                            Dim oProgressBar As SAPbouiCOM.ProgressBar = Nothing
                             Try
                                 sFuncName = "Perform PRESSED"
                                 ' Freezing stops redraws while the grid is refilled. The Finally
@@ -543,7 +545,6 @@ Partial Friend Class ClientRepForm
                                 End If
 
 
-                                Dim oProgressBar As SAPbouiCOM.ProgressBar
                                 ' The progress bar has a maximum of 50 and is stopped after the
                                 ' grid is filled.
                                 oProgressBar = oAppSBO.StatusBar.CreateProgressBar("Loading Data", 50, True)
@@ -633,6 +634,13 @@ Partial Friend Class ClientRepForm
                             Catch ex As Exception
                                 oAppSBO.SetStatusBarMessage("Failed to execute query with error :" & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             Finally
+                                If Not IsNothing(oProgressBar) Then
+                                    Try
+                                        oProgressBar.Stop()
+                                    Catch
+                                    End Try
+                                    oProgressBar = Nothing
+                                End If
                                 oForm.Freeze(False)
                             End Try
 
