@@ -51,10 +51,12 @@ Partial Friend Class ClientRepForm
                     If j = 2 Then
                         str = Format(oDataTable.GetValue(j, i), "dd/MM/yyyy").ToString
                     Else
-                        ' Carriage returns are stripped so that a value does not split its row
+                        ' Carriage returns and line feeds are stripped so that a value does not split its row
                         ' across lines.
-                        str = oDataTable.GetValue(j, i).ToString.Replace(ControlChars.Cr, "")
+                        str = oDataTable.GetValue(j, i).ToString.Replace(ControlChars.Cr, "").Replace(ControlChars.Lf, "")
                     End If
+                    ' A value holding a comma or a quote is quoted, with its quotes doubled.
+                    If str.IndexOfAny(New Char() {","c, """"c}) >= 0 Then str = """" & str.Replace("""", """""") & """"
                     str0 = str0 & str & ","
                 Next
                 objWriter.WriteLine(str0)
@@ -184,7 +186,7 @@ Partial Friend Class ClientRepForm
                 Dim nSuffix As Integer = 1
                 ' Name clashes get a numbered suffix. For example, two files both named a.pdf from
                 ' different folders become a.pdf and a_1.pdf.
-                While IO.File.Exists(sTempFilePath)
+                While IO.File.Exists(sTempFilePath) OrElse (LCase(Path.GetExtension(sTempFilePath)) <> ".pdf" AndAlso IO.File.Exists(Path.ChangeExtension(sTempFilePath, ".pdf")))
                     sTempFilePath = sTempPath & "\" & System.IO.Path.GetFileNameWithoutExtension(sNewPath) & "_" & nSuffix.ToString & System.IO.Path.GetExtension(sNewPath)
                     nSuffix = nSuffix + 1
                 End While
@@ -299,6 +301,7 @@ Partial Friend Class ClientRepForm
         Dim oSqlRd As SqlClient.SqlDataReader = Nothing
         Dim oVal As SAPbouiCOM.ValidValue
         Dim oParams As New List(Of SqlClient.SqlParameter)
+        Dim oAccepted As New List(Of Integer)
 
         oItem = oForm.Items.Item("cmbType")
         oCombo = oItem.Specific
@@ -363,6 +366,7 @@ Partial Friend Class ClientRepForm
                 oParams.Add(New SqlClient.SqlParameter("@DocNumber" & nParam, If(sDocNum, "")))
                 oParams.Add(New SqlClient.SqlParameter("@Path" & nParam, If(sPath, "")))
                 oArrList.Add(sPath)
+                oAccepted.Add(i)
                 msg = msg + "" & vbNewLine & "  - " & sPath
             End If
         Next
@@ -383,7 +387,7 @@ Partial Friend Class ClientRepForm
         'Get arrIndx
         arrIndx = New List(Of Integer)
         For i As Integer = 0 To oGrid.Rows.Count - 1
-            If oGrid.Rows.IsSelected(i) Then
+            If oGrid.Rows.IsSelected(i) AndAlso oAccepted.Contains(i) Then
                 arrIndx.Add(i)
             End If
         Next
