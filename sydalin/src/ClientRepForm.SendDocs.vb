@@ -109,6 +109,8 @@ Partial Friend Class ClientRepForm
             ' if 'from date / to date is filled in, get these
             Dim dFrom As Date
             Dim dTo As Date
+            Dim bFrom As Boolean
+            Dim bTo As Boolean
             Dim oItem As SAPbouiCOM.Item
             Dim oEdit As SAPbouiCOM.EditText
             Dim oEditFrom As SAPbouiCOM.EditText
@@ -116,14 +118,14 @@ Partial Friend Class ClientRepForm
             oItem = oForm.Items.Item("Text1")
             oEditFrom = oItem.Specific
             If oItem.Enabled Then
-                ' The parse result is ignored. A value that fails to parse, or a disabled field,
-                ' leaves the Date default in dFrom or dTo.
-                Date.TryParseExact(oEditFrom.String, sDateFormat, CultureInfo.CurrentCulture, DateTimeStyles.None, dFrom)
+                ' A value that fails to parse, or a disabled field, leaves that bound out of the
+                ' filter.
+                bFrom = Date.TryParseExact(oEditFrom.String, sDateFormat, CultureInfo.CurrentCulture, DateTimeStyles.None, dFrom)
             End If
             oItem = oForm.Items.Item("Text2")
             oEditTo = oItem.Specific
             If oItem.Enabled Then
-                Date.TryParseExact(oEditTo.String, sDateFormat, CultureInfo.CurrentCulture, DateTimeStyles.None, dTo)
+                bTo = Date.TryParseExact(oEditTo.String, sDateFormat, CultureInfo.CurrentCulture, DateTimeStyles.None, dTo)
             End If
 
             ' check if use filter = checked
@@ -136,15 +138,15 @@ Partial Friend Class ClientRepForm
             bUseDates = oCheckBox.Checked
             If bUseDates Then
                 ' we have dates to work with
-                If oEditFrom.String.Length > 0 And oEditTo.String.Length > 0 Then
+                If bFrom And bTo Then
                     ' both from and to
                     sWhere &= " " & sDateField & " BETWEEN N'" & dFrom.ToString("yyyy-MM-dd") & "' AND N'" & dTo.ToString("yyyy-MM-dd") & "'"
                 Else
-                    If oEditFrom.String.Length > 0 Then
+                    If bFrom Then
                         ' only from
                         sWhere &= " " & sDateField & " >= N'" & dFrom.ToString("yyyy-MM-dd") & "'"
                     Else
-                        If oEditTo.String.Length > 0 Then
+                        If bTo Then
                             ' only to
                             sWhere &= " " & sDateField & " <= N'" & dTo.ToString("yyyy-MM-dd") & "'"
                         End If
@@ -228,6 +230,8 @@ Partial Friend Class ClientRepForm
             ' if 'from date / to date is filled in, get these
             Dim dFrom As Date
             Dim dTo As Date
+            Dim bFrom As Boolean
+            Dim bTo As Boolean
             Dim oItem As SAPbouiCOM.Item
             Dim oEdit As SAPbouiCOM.EditText
             Dim oEditFrom As SAPbouiCOM.EditText
@@ -235,12 +239,12 @@ Partial Friend Class ClientRepForm
             oItem = oForm.Items.Item("Text1")
             oEditFrom = oItem.Specific
             If oItem.Enabled Then
-                Date.TryParseExact(oEditFrom.String, sDateFormat, CultureInfo.CurrentCulture, DateTimeStyles.None, dFrom)
+                bFrom = Date.TryParseExact(oEditFrom.String, sDateFormat, CultureInfo.CurrentCulture, DateTimeStyles.None, dFrom)
             End If
             oItem = oForm.Items.Item("Text2")
             oEditTo = oItem.Specific
             If oItem.Enabled Then
-                Date.TryParseExact(oEditTo.String, sDateFormat, CultureInfo.CurrentCulture, DateTimeStyles.None, dTo)
+                bTo = Date.TryParseExact(oEditTo.String, sDateFormat, CultureInfo.CurrentCulture, DateTimeStyles.None, dTo)
             End If
 
             ' check if use filter = checked
@@ -251,15 +255,15 @@ Partial Friend Class ClientRepForm
             bUseDates = oCheckBox.Checked
             If bUseDates Then
                 ' we have dates to work with
-                If oEditFrom.String.Length > 0 And oEditTo.String.Length > 0 Then
+                If bFrom And bTo Then
                     ' both from and to
                     sWhere &= " """ & sDateField & """ BETWEEN N'" & dFrom.ToString("yyyy-MM-dd") & "' AND N'" & dTo.ToString("yyyy-MM-dd") & "'"
                 Else
-                    If oEditFrom.String.Length > 0 Then
+                    If bFrom Then
                         ' only from
                         sWhere &= " """ & sDateField & """ >= N'" & dFrom.ToString("yyyy-MM-dd") & "'"
                     Else
-                        If oEditTo.String.Length > 0 Then
+                        If bTo Then
                             ' only to
                             sWhere &= " """ & sDateField & """ <= N'" & dTo.ToString("yyyy-MM-dd") & "'"
                         End If
@@ -297,18 +301,18 @@ Partial Friend Class ClientRepForm
             End If
             If sTableName = "OINV" Then
                 If sWhere = "" Then
-                    ' These column names are unquoted, unlike the date and link columns in this
+                    ' These column names are quoted, like the date and link columns in this
                     ' branch.
-                    sWhere = "isICT = N'" & sIsIct & "' And isIns = N'" & sIsIns & "'"
+                    sWhere = """isICT"" = N'" & sIsIct & "' And ""isIns"" = N'" & sIsIns & "'"
                 Else
-                    sWhere &= " And isICT = N'" & sIsIct & "' And isIns = N'" & sIsIns & "'"
+                    sWhere &= " And ""isICT"" = N'" & sIsIct & "' And ""isIns"" = N'" & sIsIns & "'"
                 End If
             End If
             If sTableName = "OPCH" Then
                 If sWhere = "" Then
-                    sWhere = "isIns = N'" & sIsIns & "'"
+                    sWhere = """isIns"" = N'" & sIsIns & "'"
                 Else
-                    sWhere &= " And isIns = N'" & sIsIns & "'"
+                    sWhere &= " And ""isIns"" = N'" & sIsIns & "'"
                 End If
             End If
         End If
