@@ -111,6 +111,8 @@ Partial Friend Class ClientRepForm
                             sQuery &= ")"
                         End If
                     Next
+                ElseIf oChkWithoutFiles.Checked Then
+                    sQuery &= " WHERE 1 = 1"
                 End If
                 If sAddStr <> "" Then
                     sQuery = sQuery & " AND " & sAddStr
@@ -131,6 +133,10 @@ Partial Friend Class ClientRepForm
                 End If
                 If sExtFilter.Length > 0 Then
                     sQuery = sQuery & " AND (" & sExtFilter & ")"
+                End If
+
+                If sDocStatus <> "0" Then
+                    sQuery = sQuery & " AND DocStatus like N'" & Replace(sDocStatus, "'", "''") & "'"
                 End If
 
                 sQuery &= " UNION ALL "
@@ -170,6 +176,8 @@ Partial Friend Class ClientRepForm
                             sQuery &= ")"
                         End If
                     Next
+                ElseIf oChkWithoutFiles.Checked Then
+                    sQuery &= " WHERE 1 = 1"
                 End If
                 If sAddStr <> "" Then
                     sQuery = sQuery & " AND " & sAddStr
