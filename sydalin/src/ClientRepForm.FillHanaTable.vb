@@ -189,6 +189,12 @@ Namespace sydalin
                         End If
                     Next
 
+                ElseIf oChkWithoutFiles.Checked Then
+                    If sTableName = "OJDT" Then
+                        sHanaQry = sHanaQry + " WHERE ""CardCode"" = ""ShortName"""
+                    Else
+                        sHanaQry = sHanaQry + " WHERE 1 = 1"
+                    End If
                 End If
 
                 If sAddStr <> "" Then

@@ -50,6 +50,16 @@ Public Class ClientRepTests
     End Sub
 
     <Fact>
+    Public Sub TheStatusFilterHoldsForDocumentsWithoutFiles()
+        Dim sOut As String = Run(sDir, "menu ClientRep" & vbLf & "combo ClientRep cmbType 133" & vbLf & "click ClientRep Check2" & vbLf &
+                                 "click ClientRep Check3" & vbLf & "combo ClientRep cmbStatus Open" & vbLf & "click ClientRep Perform" & vbLf & "show ClientRep" & vbLf)
+        ' the closed invoices 3001 and 3004 stay out
+        Dim lst = Rows(sOut, "ClientRep")
+        Assert.Equal(2, lst.Count)
+        Assert.Contains("| 3002 |", lst(0)) : Assert.Contains("| 3003 |", lst(1))
+    End Sub
+
+    <Fact>
     Public Sub DoubleClickOnADocumentNumberFindsItInItsForm()
         Dim sOut As String = Run(sDir, Invoices & "menuform 2053 133" & vbLf & "dblclick ClientRep ""doc_grid[Document Number,1]""" & vbLf & "show" & vbLf)
         Dim sForm As String = sOut.Substring(sOut.LastIndexOf("[form "))
