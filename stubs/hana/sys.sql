@@ -1,8 +1,8 @@
 -- Stands in for: HANA's SYS catalog views that the code reads, and its SYSTEM user.
 -- Run by start.sh as MariaDB's root; safe to run again.
 CREATE OR REPLACE VIEW sys.m_tables AS
-  SELECT UPPER(TABLE_SCHEMA) AS SCHEMA_NAME, UPPER(TABLE_NAME) AS TABLE_NAME, TABLE_TYPE
-  FROM information_schema.TABLES;
+  SELECT UPPER(TABLE_SCHEMA) AS SCHEMA_NAME, UPPER(TABLE_NAME) AS TABLE_NAME, 'COLUMN' AS TABLE_TYPE
+  FROM information_schema.TABLES WHERE TABLE_TYPE = 'BASE TABLE';
 -- DEFINITION is the whole CREATE statement, so the text can be sent back as it is.
 CREATE OR REPLACE VIEW sys.procedures AS
   SELECT UPPER(db) AS SCHEMA_NAME, name AS PROCEDURE_NAME,

@@ -131,7 +131,7 @@ L0:
             Dim oRdr As Odbc.OdbcDataReader = Nothing
 
             Try
-                sSQL = "SELECT TABLE_NAME  FROM ""SYS"".""M_TABLES"" WHERE TABLE_TYPE = 'BASE TABLE' AND TABLE_NAME = 'OPQT'"
+                sSQL = "SELECT TABLE_NAME  FROM ""SYS"".""M_TABLES"" WHERE TABLE_TYPE IN ('ROW', 'COLUMN') AND TABLE_NAME = 'OPQT'"
                 oConn = New Odbc.OdbcConnection(SAPConnectionString)
                 oConn.Open()
                 oCmd = New Odbc.OdbcCommand(sSQL, oConn)
