@@ -294,9 +294,9 @@ ErrHandle:
             Try
                 oConnection = New SqlClient.SqlConnection(SAPConnectionString)
                 oConnection.Open()
-                ' This branch matches with LIKE, so % and _ in the name act as wildcards. The ODBC
-                ' branch compares with =.
-                sSQL = "SELECT USER_CODE FROM OUSR where USER_CODE like @UserName"
+                ' This branch compares with =, the same as the ODBC
+                ' branch.
+                sSQL = "SELECT USER_CODE FROM OUSR where USER_CODE = @UserName"
                 oCommand = New SqlClient.SqlCommand(sSQL, oConnection)
                 ' A Nothing name is sent as an empty string, so the parameter always has a value.
                 oCommand.Parameters.AddWithValue("@UserName", If(sUserName, ""))
