@@ -172,11 +172,13 @@ Partial Public Class ConfigForm
             End Try
         Catch ex As Exception
             ' On any import error the progress bar is stopped so it does not stay on the status
-            ' bar. No message is shown.
+            ' bar. The error is shown on the status bar and logged.
             If Not IsNothing(oProgressBar) Then
                 oProgressBar.Stop()
                 oProgressBar = Nothing
             End If
+            oAppSBO.SetStatusBarMessage("Error in sub ImportUsersFromFile:  :" + ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            LogInfo("Error in sub ConfigForm::ImportUsersFromFile:  " + ex.Message)
         End Try
     End Sub
 
