@@ -58,7 +58,7 @@ Partial Public Class ConfigForm
 
                     ' With an empty user name, the cell keeps the value it had when its row was
                     ' added.
-                    If oSQLDataReader.Item("UserName") <> "" Then
+                    If oSQLDataReader.Item("UserName") IsNot DBNull.Value AndAlso oSQLDataReader.Item("UserName") <> "" Then
                         oDataTable.Columns.Item("UserName").Cells.Item(i).Value = oSQLDataReader.Item("UserName")
                     End If
                     step_id = "Set AllowFileName value"
@@ -217,7 +217,7 @@ Partial Public Class ConfigForm
 
                     step_id = "Set UserName value"
 
-                    If oODBCDataReader.Item("UserName") <> "" Then
+                    If oODBCDataReader.Item("UserName") IsNot DBNull.Value AndAlso oODBCDataReader.Item("UserName") <> "" Then
                         oDataTable.Columns.Item("UserName").Cells.Item(i).Value = oODBCDataReader.Item("UserName")
                     End If
                     step_id = "Set AllowFileName value"
