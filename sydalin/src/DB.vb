@@ -1230,15 +1230,16 @@ L0:
             Dim oDBCon As Odbc.OdbcConnection = Nothing
             Dim oDBCmd As Odbc.OdbcCommand = Nothing
             Dim oDBDr As Odbc.OdbcDataReader = Nothing
-            sSQL = "SELECT DEFINITION FROM SYS.PROCEDURES WHERE SCHEMA_NAME = " & SyletorDB & " and PROCEDURE_NAME = SP_HANA_ROLLBACK_ALL"
+            sSQL = "SELECT DEFINITION FROM SYS.PROCEDURES WHERE SCHEMA_NAME = ? and PROCEDURE_NAME = 'SP_HANA_ROLLBACK_ALL'"
 
             Try
                 oDBCon = New Odbc.OdbcConnection(sConStr_)
                 oDBCon.Open()
                 oDBCmd = oDBCon.CreateCommand
                 oDBCmd.CommandText = sSQL
+                oDBCmd.Parameters.AddWithValue("@schema", SyletorDB.ToUpper())
                 oDBDr = oDBCmd.ExecuteReader()
-                If oDBDr.Read And oDBDr("DEFINITION").ToString.Length > 0 Then
+                If oDBDr.Read AndAlso oDBDr("DEFINITION").ToString.Length > 0 Then
                     strSQL += oDBDr("DEFINITION").ToString()
                     strSQL = strSQL.Replace("CREATE", "ALTER")
                 Else
@@ -1256,6 +1257,8 @@ L0:
 
                 LogInfo("DB::InstallSP SQL Query : " & strSQL)
 
+                oDBCmd.Parameters.Clear()
+                oDBCmd.CommandText = strSQL
                 oDBCmd.ExecuteNonQuery()
 
                 oDBCon.Close()
@@ -1265,6 +1268,7 @@ L0:
                 'Clean-up
                 Cleanup(oDBDr, oDBCmd, oDBCon)
             End Try
+            Exit Sub
         End If
         'SQL DB (The default)
         Dim SQLCon As SqlConnection = Nothing
@@ -1308,6 +1312,7 @@ L0:
             LogInfo("Error in function DB::InstallSP Failed to create StoredProcedure : " & ex.Message & vbCrLf & "SQL Query : " & strSQL)
             Dim sError As String = ex.Message
             oAppSBO.SetStatusBarMessage("Error : " + sError, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            Exit Sub
         Finally
             Cleanup(SQLDTR, SQLComm, SQLCon)
         End Try
@@ -1324,15 +1329,16 @@ L0:
             Dim oDBCon As Odbc.OdbcConnection = Nothing
             Dim oDBCmd As Odbc.OdbcCommand = Nothing
             Dim oDBDr As Odbc.OdbcDataReader = Nothing
-            sSQL = "SELECT DEFINITION FROM SYS.PROCEDURES WHERE SCHEMA_NAME = " & SyletorDB & " and PROCEDURE_NAME = SP_HANA_INSERT_ALL"
+            sSQL = "SELECT DEFINITION FROM SYS.PROCEDURES WHERE SCHEMA_NAME = ? and PROCEDURE_NAME = 'SP_HANA_INSERT_ALL'"
 
             Try
                 oDBCon = New Odbc.OdbcConnection(sConStr_)
                 oDBCon.Open()
                 oDBCmd = oDBCon.CreateCommand
                 oDBCmd.CommandText = sSQL
+                oDBCmd.Parameters.AddWithValue("@schema", SyletorDB.ToUpper())
                 oDBDr = oDBCmd.ExecuteReader()
-                If oDBDr.Read And oDBDr("DEFINITION").ToString.Length > 0 Then
+                If oDBDr.Read AndAlso oDBDr("DEFINITION").ToString.Length > 0 Then
                     LogInfo("The StoredProcedure found try to add new company")
                     strSQL += oDBDr("DEFINITION").ToString()
                     strSQL = strSQL.Replace("CREATE", "ALTER")
@@ -1356,7 +1362,8 @@ L0:
                 strSQL = strSQL.Insert(iIndx - 1, sTmp)
 
                 LogInfo("DB::InstallSP SQL Query : " & strSQL)
-                oDBCmd.CommandText = sSQL
+                oDBCmd.Parameters.Clear()
+                oDBCmd.CommandText = strSQL
                 oDBCmd.ExecuteNonQuery()
                 oDBCon.Close()
             Catch ex As Exception
@@ -1365,6 +1372,7 @@ L0:
                 'Clean-up
                 Cleanup(oDBDr, oDBCmd, oDBCon)
             End Try
+            Exit Sub
         End If
         'SQL DB (The default)
         Dim SQLCon As SqlConnection = Nothing
@@ -1413,6 +1421,7 @@ L0:
             LogInfo("Error in function DB::InstallSP Failed to create StoredProcedure : " & ex.Message & vbCrLf & "SQL Query : " & strSQL)
             Dim sError As String = ex.Message
             oAppSBO.SetStatusBarMessage("Error : " + sError, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            Exit Sub
         Finally
             Cleanup(SQLDTR, SQLComm, SQLCon)
         End Try
@@ -1441,6 +1450,7 @@ L0:
                 oDBCon.Close()
             Catch ex As Exception
                 oAppSBO.SetStatusBarMessage("Error : " + ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+                Exit Sub
             Finally
                 'Clean-up
                 Cleanup(oDBDr, oDBCmd, oDBCon)
@@ -1468,6 +1478,7 @@ L0:
                 LogInfo("Error in function DB::InstallSP Failed to create StoredProcedure : " & ex.Message & vbCrLf & "SQL Query : " & strSQL)
                 Dim sError As String = ex.Message
                 oAppSBO.SetStatusBarMessage("Error : " + sError, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+                Exit Sub
             Finally
                 Cleanup(SQLDTR, SQLComm, SQLCon)
 
