@@ -126,7 +126,7 @@ Class DocColForm
         Dim cmdHana As System.Data.Odbc.OdbcCommand = Nothing
         Dim oRsHana As System.Data.Odbc.OdbcDataReader = Nothing
         Try
-            sQry = "SELECT TABLE_NAME  FROM ""SYS"".""M_TABLES"" WHERE TABLE_TYPE = 'BASE TABLE' AND TABLE_NAME = 'OPQT'"
+            sQry = "SELECT TABLE_NAME  FROM ""SYS"".""M_TABLES"" WHERE TABLE_TYPE IN ('ROW', 'COLUMN') AND TABLE_NAME = 'OPQT'"
             cnHana = New System.Data.Odbc.OdbcConnection(SAPConnectionString)
             cnHana.Open()
             cmdHana = New System.Data.Odbc.OdbcCommand(sQry, cnHana)
@@ -162,6 +162,8 @@ Class DocColForm
             For i = 0 To oAppSBO.Forms.Count - 1
                 If oAppSBO.Forms.Item(i).UniqueID = "DocCol" Then
                     oForm = oAppSBO.Forms.Item(i)
+                    oGrid = oForm.Items.Item("doc_grid").Specific
+                    oDataTable = oForm.DataSources.DataTables.Item("MyDataTable")
 
                     Exit Sub
                 End If
@@ -485,7 +487,7 @@ Error_Handler:
             oCons = oCFL.GetConditions()
             oCon = oCons.Add()
             oCon.Alias = "CardType"
-            oCon.Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL
+            oCon.Operation = SAPbouiCOM.BoConditionOperation.co_NOT_EQUAL
             oCon.CondVal = "*"
             oCFL.SetConditions(oCons)
 
@@ -890,7 +892,7 @@ Error_Handler:
                             End If
 
                             ' The progress bar has a maximum of 50 and is left at 0. It is stopped
-                            ' only after a successful load.
+                            ' once the load ends.
                             oProgressBar = oAppSBO.StatusBar.CreateProgressBar("Loading Data", 50, True)
                             oProgressBar.Value = 0
                             If bSQL Then
@@ -927,6 +929,9 @@ Error_Handler:
                                 Catch
 
                                 End Try
+                            Else
+                                oProgressBar.Stop()
+                                oProgressBar = Nothing
                             End If
                             oForm.Freeze(False)
 
@@ -1388,6 +1393,7 @@ Error_Handler:
         Dim sAddStr As String = ""
         Dim bDoDate As Boolean
         Dim dFrom, dTo As Date
+        Dim bFrom, bTo As Boolean
         Dim oCheckBox As SAPbouiCOM.CheckBox
         Dim oItem As SAPbouiCOM.Item
         Dim oEditFrom, oEditTo As SAPbouiCOM.EditText
@@ -1424,13 +1430,13 @@ Error_Handler:
             oItem = oForm.Items.Item("txtFrom")
             oEditFrom = oItem.Specific
             If oItem.Enabled AndAlso oEditFrom.String.Length > 0 Then
-                Date.TryParseExact(oEditFrom.String, sDateFormat, CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dFrom)
+                bFrom = Date.TryParseExact(oEditFrom.String, sDateFormat, CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dFrom)
             End If
 
             oItem = oForm.Items.Item("txtTo")
             oEditTo = oItem.Specific
             If oItem.Enabled AndAlso oEditTo.String.Length > 0 Then
-                Date.TryParseExact(oEditTo.String, sDateFormat, CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dTo)
+                bTo = Date.TryParseExact(oEditTo.String, sDateFormat, CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dTo)
             End If
 
             oCheckBox = oForm.Items.Item("chFrom").Specific
@@ -1438,13 +1444,13 @@ Error_Handler:
 
             If bDoDate Then
                 ' Both dates filled gives an inclusive BETWEEN; a single date gives an open-ended
-                ' bound. The test is on text length, not on whether parsing succeeded. A value
-                ' that does not parse leaves Date.MinValue, which is written as 0001-01-01.
-                If oEditFrom.String.Length > 0 And oEditTo.String.Length > 0 Then
+                ' bound. The test is on whether parsing succeeded, so a value that does not parse,
+                ' or a disabled box, leaves that bound out.
+                If bFrom And bTo Then
                     sAddStr = sAddStr & " """ & sDateField & """ BETWEEN N'" & dFrom.ToString("yyyy-MM-dd") & "' AND N'" & dTo.ToString("yyyy-MM-dd") & "'"
-                ElseIf oEditFrom.String.Length > 0 Then
+                ElseIf bFrom Then
                     sAddStr = sAddStr & " """ & sDateField & """ >= N'" & dFrom.ToString("yyyy-MM-dd") & "'"
-                ElseIf oEditTo.String.Length > 0 Then
+                ElseIf bTo Then
                     sAddStr = sAddStr & " """ & sDateField & """ <= N'" & dTo.ToString("yyyy-MM-dd") & "'"
                 End If
             End If
@@ -1463,6 +1469,7 @@ Error_Handler:
         Dim sAddStr As String = ""
         Dim bDoDate As Boolean
         Dim dFrom, dTo As Date
+        Dim bFrom, bTo As Boolean
         Dim oCheckBox As SAPbouiCOM.CheckBox
         Dim oItem As SAPbouiCOM.Item
         Dim oEditFrom, oEditTo As SAPbouiCOM.EditText
@@ -1499,13 +1506,13 @@ Error_Handler:
             oItem = oForm.Items.Item("txtFrom")
             oEditFrom = oItem.Specific
             If oItem.Enabled AndAlso oEditFrom.String.Length > 0 Then
-                Date.TryParseExact(oEditFrom.String, sDateFormat, CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dFrom)
+                bFrom = Date.TryParseExact(oEditFrom.String, sDateFormat, CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dFrom)
             End If
 
             oItem = oForm.Items.Item("txtTo")
             oEditTo = oItem.Specific
             If oItem.Enabled AndAlso oEditTo.String.Length > 0 Then
-                Date.TryParseExact(oEditTo.String, sDateFormat, CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dTo)
+                bTo = Date.TryParseExact(oEditTo.String, sDateFormat, CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dTo)
             End If
 
             oCheckBox = oForm.Items.Item("chFrom").Specific
@@ -1513,13 +1520,13 @@ Error_Handler:
 
             If bDoDate Then
                 ' Both dates filled gives an inclusive BETWEEN; a single date gives an open-ended
-                ' bound. The test is on text length, not on whether parsing succeeded. A value
-                ' that does not parse leaves Date.MinValue, which is written as 0001-01-01.
-                If oEditFrom.String.Length > 0 And oEditTo.String.Length > 0 Then
+                ' bound. The test is on whether parsing succeeded, so a value that does not parse,
+                ' or a disabled box, leaves that bound out.
+                If bFrom And bTo Then
                     sAddStr = sAddStr & " " & sDateField & " BETWEEN N'" & dFrom.ToString("yyyy-MM-dd") & "' AND N'" & dTo.ToString("yyyy-MM-dd") & "'"
-                ElseIf oEditFrom.String.Length > 0 Then
+                ElseIf bFrom Then
                     sAddStr = sAddStr & " " & sDateField & " >= N'" & dFrom.ToString("yyyy-MM-dd") & "'"
-                ElseIf oEditTo.String.Length > 0 Then
+                ElseIf bTo Then
                     sAddStr = sAddStr & " " & sDateField & " <= N'" & dTo.ToString("yyyy-MM-dd") & "'"
                 End If
             End If
@@ -1790,13 +1797,13 @@ Error_Handler:
     Private Sub BuildColumns(ByVal bClient As Boolean)
         On Error GoTo Error_Handler
         oDataTable.Clear()
+        oDataTable.Columns.Add("#", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
         oDataTable.Columns.Add("Path", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
         oDataTable.Columns.Add("Date", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
         oDataTable.Columns.Add("Description", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
         oDataTable.Columns.Add("Remarks", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
         oDataTable.Columns.Add("DocNum", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
         oDataTable.Columns.Add("DocType", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
-        oDataTable.Columns.Add("#", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
 
         oGrid.DataTable = oDataTable
 
