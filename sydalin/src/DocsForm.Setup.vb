@@ -79,9 +79,9 @@ L0:
                 If sTabType = "150" Then
                     ' COLLATE DATABASE_DEFAULT makes the comparison use the company database's
                     ' collation.
-                    sSQL = "SELECT DocEntry FROM " & sDB & ".[OITM] WHERE ItemCode COLLATE DATABASE_DEFAULT LIKE N'" & sOldID & "'"
+                    sSQL = "SELECT DocEntry FROM " & sDB & ".[OITM] WHERE ItemCode COLLATE DATABASE_DEFAULT = N'" & sOldID & "'"
                 Else
-                    sSQL = "SELECT DocEntry FROM " & sDB & ".[OCRD] WHERE CardCode COLLATE DATABASE_DEFAULT LIKE N'" & sOldID & "'"
+                    sSQL = "SELECT DocEntry FROM " & sDB & ".[OCRD] WHERE CardCode COLLATE DATABASE_DEFAULT = N'" & sOldID & "'"
                 End If
                 Dim stSql As String = "DocsForm::ReplaceCardId SQL Query : " & sSQL
                 Globals.LogInfo(stSql)
@@ -302,29 +302,31 @@ L0:
             Dim Con As System.Data.Odbc.OdbcConnection = Nothing
 
             Try
-                ' The HANA query reads no separator, so every pattern here uses "/".
-                sSQL = "SELECT ""DateFormat"" FROM """ & oAppSBO.Company.DatabaseName.ToUpper & """.""OADM"""
+                ' The HANA query also reads the separator, which every pattern here uses.
+                sSQL = "SELECT ""DateFormat"", ""DateSep"" FROM """ & oAppSBO.Company.DatabaseName.ToUpper & """.""OADM"""
                 Con = New System.Data.Odbc.OdbcConnection(SAPConnectionString)
                 Con.Open()
                 Cmd = New System.Data.Odbc.OdbcCommand(sSQL, Con)
                 rec = Cmd.ExecuteReader(CommandBehavior.CloseConnection)
                 Dim oCultureInfo As New Globalization.CultureInfo("he-IL")
                 System.Threading.Thread.CurrentThread.CurrentCulture = oCultureInfo
+                Dim sSep As Object
                 While rec.Read
                     sRet = rec("DateFormat")
+                    sSep = rec("DateSep")
                     Select Case sRet
                         Case "0"
-                            sRet = "dd/MM/yy"
+                            sRet = "dd" & sSep & "MM" & sSep & "yy"
                         Case "1"
-                            sRet = "dd/MM/yyyy"
+                            sRet = "dd" & sSep & "MM" & sSep & "yyyy"
                         Case "2"
-                            sRet = "MM/dd/yy"
+                            sRet = "MM" & sSep & "dd" & sSep & "yy"
                         Case "3"
-                            sRet = "MM/dd/yyyy"
+                            sRet = "MM" & sSep & "dd" & sSep & "yyyy"
                         Case "4"
-                            sRet = "yyyy/MM/dd"
+                            sRet = "yyyy" & sSep & "MM" & sSep & "dd"
                         Case "5"
-                            sRet = "dd/MMMM/yyyy"
+                            sRet = "dd" & sSep & "MMMM" & sSep & "yyyy"
                     End Select
                 End While
                 rec.Close()
@@ -403,9 +405,15 @@ L0:
             Try
                 Con = New System.Data.Odbc.OdbcConnection(SAPConnectionString)
                 Con.Open()
-                ' The HANA query always reads DocEntry by DocNum and DocDate, whatever sTabName
-                ' is.
-                sSQL = "SELECT """ & sTabName & """.""DocEntry"" FROM """ & sDB & """.""" & sTabName & """ WHERE """ & sTabName & """.""DocNum"" = ? AND ""DocDate"" = N'" & oDate.ToString("yyyy-MM-dd") & "'"
+                ' The HANA query picks its table and columns by sTabName as the SQL query above
+                ' does.
+                If SBOHandler.IsTableA1(sTabName) Then
+                    sSQL = "SELECT ""U_Z_Code"" FROM """ & sDB & """.""@" & sTabName & """ WHERE ""Code"" = ?"
+                ElseIf sTabName = "OJDT" Then
+                    sSQL = "SELECT ""TransId"" FROM """ & sDB & """.""" & sTabName & """ WHERE ""Number"" = ? AND ""RefDate"" = N'" & oDate.ToString("yyyy-MM-dd") & "'"
+                Else
+                    sSQL = "SELECT """ & sTabName & """.""DocEntry"" FROM """ & sDB & """.""" & sTabName & """ WHERE """ & sTabName & """.""DocNum"" = ? AND ""DocDate"" = N'" & oDate.ToString("yyyy-MM-dd") & "'"
+                End If
                 Dim stSql As String = "DocsForm::GetDocEntry: SQL Query : " & sSQL
                 Globals.LogInfo(stSql)
                 Cmd = New System.Data.Odbc.OdbcCommand(sSQL, Con)
@@ -414,7 +422,13 @@ L0:
                 rec = Cmd.ExecuteReader(CommandBehavior.CloseConnection)
                 Dim nRows As Long = 1
                 While rec.Read
-                    sDocEntry = rec("DocEntry")
+                    If SBOHandler.IsTableA1(sTabName) Then
+                        sDocEntry = rec("U_Z_Code")
+                    ElseIf sTabName = "OJDT" Then
+                        sDocEntry = rec("TransId")
+                    Else
+                        sDocEntry = rec("DocEntry")
+                    End If
                 End While
                 rec.Close()
             Catch Ex As Exception
