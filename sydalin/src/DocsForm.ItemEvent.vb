@@ -289,8 +289,9 @@ Partial Class DocsForm
 
                                 sFuncName = "Add PRESSED"
 
-                                ' Unlike "add", a True result here does not reload the grid.
+                                ' As with "add", the grid is reloaded only when AddNew returns True.
                                 If AddNew() Then
+                                    GetDataFromDataSource()
                                 End If
                             Case "folder"
                                 Dim oItem As SAPbouiCOM.Item
@@ -558,9 +559,9 @@ Partial Class DocsForm
                                 ' Failures are derived as total minus successes. With 5 selected
                                 ' and 3 signed, the message reads "3 signed successfully, 2
                                 ' failed". The summary is shown only when more than one document
-                                ' was in scope.
+                                ' was in scope and signing was attempted.
                                 Dim iUnSuccess As Integer = iSignTotal - iSuccess
-                                If iSignTotal > 1 Then
+                                If iSignTotal > 1 AndAlso iSignCount > 0 Then
                                     Dim description As String = "Sign process completed for " & iSignTotal.ToString & " documents. " & iSuccess.ToString & " signed successfully, " & iUnSuccess.ToString & " failed."
                                     oAppSBO.SetStatusBarMessage(description, 5, False)
                                 End If
