@@ -13,8 +13,8 @@ Partial Friend Class DocsForm
     Private Sub IncreseSigns(ByVal nIdx As Integer)
         Dim sQuery = ""
         Try
-            ' The grid count is raised before the database is written, and a failed UPDATE is only
-            ' logged, so the grid can show one more sign than the table holds.
+            ' The grid count is raised before the database is written, and put back if the UPDATE
+            ' fails, so the grid matches the table.
             Dim nSignsVal As Integer = Convert.ToInt32(oDataTable.GetValue(10, nIdx))
             oDataTable.SetValue(10, nIdx, nSignsVal + 1)
             ' The new count is read back from the grid and spliced into the SQL text. It came from
@@ -43,6 +43,7 @@ Partial Friend Class DocsForm
                     ' next Open starts a new physical connection.
                     SqlConnection.ClearPool(oConnection)
                 Catch exc As Exception
+                    oDataTable.SetValue(10, nIdx, nSignsVal)
                     LogInfo("Error in sub DocsForm::IncreseSigns: " & exc.Message & vbCrLf & "SQL Query : " & sQuery)
                 Finally
                     Cleanup(oReader, oCommand, oConnection)
@@ -71,6 +72,7 @@ Partial Friend Class DocsForm
                     oCommand.ExecuteNonQuery()
                     oConnection.Close()
                 Catch exc As Exception
+                    oDataTable.SetValue(10, nIdx, nSignsVal)
                     LogInfo("Error in sub DocsForm::IncreseSigns: " & exc.Message & vbCrLf & "SQL Query : " & sQuery)
                 Finally
                     Cleanup(oReader, oCommand, oConnection)
@@ -108,7 +110,7 @@ Partial Friend Class DocsForm
             End With
 
             sCurrentCommand = " ProcessStartInfo"
-            Dim oProc = System.Diagnostics.Process.Start(info)
+            Using oProc = System.Diagnostics.Process.Start(info)
             sCurrentCommand = " Process.Start"
             ' WaitForExit takes milliseconds. On timeout the signer is killed and False is
             ' returned, so the caller does not count a sign.
@@ -127,6 +129,7 @@ Partial Friend Class DocsForm
                 SignBySmartSign = False
                 Exit Function
             End If
+            End Using
 
         Catch ex As Win32Exception
             If ex.NativeErrorCode = ERROR_FILE_NOT_FOUND Then
@@ -138,7 +141,7 @@ Partial Friend Class DocsForm
             Return False
         Catch exc As Exception
             MsgBox.Show("Error in sub DocsForm::SBO_Application_FormDataEvent: " & exc.Message)
-            Return True
+            Return False
         End Try
         Return True
 
@@ -174,8 +177,8 @@ Partial Friend Class DocsForm
 
             End If
 
-            ' The extension check is case-sensitive, so a path ending in ".EXE" is refused.
-            If sSignerPath <> "" And System.IO.Path.GetExtension(sSignerPath) <> ".exe" Then
+            ' The extension check ignores case, so a path ending in ".EXE" is accepted.
+            If sSignerPath <> "" And Not String.Equals(System.IO.Path.GetExtension(sSignerPath), ".exe", StringComparison.OrdinalIgnoreCase) Then
                 MsgBox.Show("Missing Path to Signer executable application")
                 Return False
             End If
@@ -200,7 +203,7 @@ Partial Friend Class DocsForm
 
                     End With
 
-                    Dim oProc = System.Diagnostics.Process.Start(info)
+                    Using oProc = System.Diagnostics.Process.Start(info)
                     ' A timed-out signer is killed and counted as a failure.
                     If Not oProc.WaitForExit(oConfigTable.Timeout("")) Then
                         oProc.Kill()
@@ -217,6 +220,7 @@ Partial Friend Class DocsForm
                         oAppSBO.SetStatusBarMessage(sDoc & " signing failed. (" & nCur.ToString & " from " & nCnt.ToString & ")", , True)
                         Return False
                     End If
+                    End Using
 
                 Catch ex As Win32Exception
                     If ex.NativeErrorCode = ERROR_FILE_NOT_FOUND Then
