@@ -80,6 +80,7 @@ Partial Friend Class DocsForm
                     SqlClient.SqlConnection.ClearPool(dbConn)
                 Catch ex As Exception
                     LogInfo("Error in sub DocsForm::AddNew: " & ex.Message & vbNewLine & "SQL Query : " & sQuery)
+                    Throw
                 Finally
                     Cleanup(dbReader, dbCmd, dbConn)
                 End Try
@@ -110,6 +111,7 @@ Partial Friend Class DocsForm
                     dbConn.Close()
                 Catch ex As Exception
                     LogInfo("Error in sub DocsForm::AddNew: " & ex.Message & vbNewLine & "SQL Query : " & sQuery)
+                    Throw
                 Finally
                     Cleanup(dbReader, dbCmd, dbConn)
                 End Try
@@ -157,6 +159,7 @@ Partial Friend Class DocsForm
                     SqlClient.SqlConnection.ClearPool(dbConn)
                 Catch ex As Exception
                     LogInfo("Error in sub DocsForm::CompleteAddNew: " & ex.Message & vbNewLine & "SQL Query : " & sQuery)
+                    Throw
                 Finally
                     Cleanup(dbReader, dbCmd, dbConn)
                 End Try
@@ -181,6 +184,7 @@ Partial Friend Class DocsForm
                     dbConn.Close()
                 Catch ex As Exception
                     LogInfo("Error in sub DocsForm::CompleteAddNew: " & ex.Message & vbNewLine & "SQL Query : " & sQuery)
+                    Throw
                 Finally
                     Cleanup(dbReader, dbCmd, dbConn)
                 End Try
@@ -229,6 +233,7 @@ Partial Friend Class DocsForm
                     SqlClient.SqlConnection.ClearPool(dbConn)
                 Catch ex As Exception
                     LogInfo("Error in sub DocsForm::AllowDelete: " & ex.Message & vbNewLine & "SQL Query : " & sQuery)
+                    Throw
                 Finally
                     Cleanup(dbReader, dbCmd, dbConn)
                 End Try
@@ -255,6 +260,7 @@ Partial Friend Class DocsForm
                     dbReader.Close()
                 Catch ex As Exception
                     LogInfo("Error in sub DocsForm::AllowDelete: " & ex.Message & vbNewLine & "SQL Query : " & sQuery)
+                    Throw
                 Finally
                     Cleanup(dbReader, dbCmd2, dbConn2)
                 End Try
@@ -365,6 +371,7 @@ Partial Friend Class DocsForm
                         SqlClient.SqlConnection.ClearPool(dbConn)
                     Catch ex As Exception
                         LogInfo("Error in sub DocsForm::DeleteSelected: " & ex.Message & vbNewLine & "SQL Query : " & sQuery)
+                        arrFiles.RemoveAt(arrFiles.Count - 1)
                     Finally
                         Cleanup(dbReader, dbCmd, dbConn)
                     End Try
@@ -381,6 +388,7 @@ Partial Friend Class DocsForm
                         dbReader2.Close()
                     Catch ex As Exception
                         LogInfo("Error in sub DocsForm::DeleteSelected: " & ex.Message & vbNewLine & "SQL Query : " & sQuery)
+                        arrFiles.RemoveAt(arrFiles.Count - 1)
                     Finally
                         Cleanup(dbReader2, dbCmd2, dbConn2)
                     End Try
