@@ -145,6 +145,7 @@ Partial Friend Class DocsForm
                         SqlConnection.ClearPool(CN)
                     Catch ex As Exception
                         LogInfo("Error in sub DocsForm::DeleteSelected: " & ex.Message & ControlChars.NewLine & "SQL Query : " & sSQL)
+                        Return False
                     Finally
                         Globals.Cleanup(dr, cmd, CN)
                     End Try
@@ -163,14 +164,15 @@ Partial Friend Class DocsForm
                         dr.Close()
                     Catch ex As Exception
                         LogInfo("Error in sub DocsForm::DeleteSelected: " & ex.Message & ControlChars.NewLine & "SQL Query : " & sSQL)
+                        Return False
                     Finally
                         Globals.Cleanup(dr, cmd, CN)
                     End Try
 
                 End If
 
-                ' The inner handlers only log a failing query, so execution still reaches this
-                ' point after a database error.
+                ' The inner handlers log a failing query and return False, so execution reaches
+                ' this point only after the query has run.
                 If iRes = 1 Then Return True
 
                 For Each sFileName As String In lsFileNames
