@@ -172,7 +172,7 @@ Partial Friend Class DocsForm
                 oItem.Width = 45
                 oItem.Top = oForm.ClientHeight - 51
                 oItem.Height = 45
-                oItem.LinkTo = "add"
+                oItem.LinkTo = If(boolAllowLink, "folder", "add")
                 oButton = oItem.Specific
                 oButton.Type = SAPbouiCOM.BoButtonTypes.bt_Image
                 sPath = Application.StartupPath & "\updelete.png"
