@@ -50,6 +50,8 @@ Class EmailForm
                 If oAppSBO.Forms.Item(i).UniqueID = "EmailForm" Then
                     '* Found it
                     Me.oForm = oAppSBO.Forms.Item(i)
+                    oGrid = oForm.Items.Item("c_grid").Specific
+                    oDataTable = oForm.DataSources.DataTables.Item("Contacts")
                     Exit Sub
                 End If
             Next i
@@ -467,11 +469,11 @@ Catcher:
             oRecipients = oItem.Recipients
             Dim sTmpName As String = ""
             For i = 0 To oDataTable.Rows.Count - 1 Step 1
-                ' Any value other than "0" counts as ticked. A contact ticked in more than one box
+                ' Only "Y" counts as ticked. A contact ticked in more than one box
                 ' is added once for each box.
-                addTo = IIf(oDataTable.GetValue(0, i) = "0", False, True)   'To
-                addCC = IIf(oDataTable.GetValue(1, i) = "0", False, True)   'CC
-                addBCC = IIf(oDataTable.GetValue(2, i) = "0", False, True)   'BCC
+                addTo = IIf(oDataTable.GetValue(0, i) = "Y", True, False)   'To
+                addCC = IIf(oDataTable.GetValue(1, i) = "Y", True, False)   'CC
+                addBCC = IIf(oDataTable.GetValue(2, i) = "Y", True, False)   'BCC
                 sDest = oDataTable.GetValue(4, i)                           'Email
 
                 If addTo = True Then

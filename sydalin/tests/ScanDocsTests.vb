@@ -133,11 +133,14 @@ Public Class ScanDocsTests
     Public Sub EmailListsTheContactsAndSendWritesTheMail()
         Dim sPdf As String = Scans()
         Dim sOut As String = Run(sDir, Invoice & "menu mnuDocs_F_1" & vbLf & "click ScanDocs email" & vbLf & "show EmailForm" & vbLf &
-                                 "click EmailForm c_grid[To,0]" & vbLf & "click EmailForm c_grid[CC,1]" & vbLf & "click EmailForm send" & vbLf)
+                                 "click EmailForm c_grid[To,0]" & vbLf & "click EmailForm c_grid[CC,1]" & vbLf &
+                                 "click EmailForm c_grid[BCC,1]" & vbLf & "click EmailForm c_grid[BCC,1]" & vbLf & "click EmailForm send" & vbLf)
         Assert.Contains("Moshe Cohen | moshe@cohen-building.example", sOut)
         Dim mail As String = File.ReadAllText(Directory.GetFiles(Path.Combine(sDir, "outbox"))(0))
         Assert.Contains("To: moshe@cohen-building.example", mail)
         Assert.Contains("CC: rina@cohen-building.example", mail)
+        ' a box ticked and unticked again adds no one
+        Assert.Matches("(?m)^BCC: $", mail)
         Assert.Contains("Attachment: " & sPdf, mail)
     End Sub
 
