@@ -93,7 +93,7 @@ Public Class Globals
                 sw.Close()
                 sw.Close()
             End If
-            log4net.Config.XmlConfigurator.Configure(New System.IO.FileInfo("log4net.config"))
+            log4net.Config.XmlConfigurator.Configure(New System.IO.FileInfo(log_config_file))
             logger = log4net.LogManager.GetLogger("SyletorInterface.Logging")
         End If
         logger.Info(ex.Message)
