@@ -14,6 +14,8 @@ Public Class InputBox
     Private szTableName As String
     Private arrFileNames As String()
     Private oLng As TransTable = Nothing
+    Private szDescValue As String
+    Private szRemsValue As String
     ''' <summary>
     ''' Stays True unless OK is pressed, so closing with Cancel or the window's close box skips the
     ''' callback.
@@ -149,6 +151,13 @@ Public Class InputBox
                 Select Case pVal.ItemUID
                     Case "adddesc"
                         bCancel = False
+                        Dim oEdit As SAPbouiCOM.EditText
+                        Dim oEdit2 As SAPbouiCOM.EditText
+                        ' Reads the field values while the form still exists.
+                        oEdit = oInputForm.Items.Item("desc").Specific
+                        oEdit2 = oInputForm.Items.Item("rems").Specific
+                        szDescValue = oEdit.Value
+                        szRemsValue = oEdit2.Value
                         oInputForm.Close()
                     Case "2"
                     Case Else
@@ -159,16 +168,13 @@ Public Class InputBox
                     bModalInputBox = False
                 End If
                 If (bCancel = False) And (fnCompleteAddNewDelegate IsNot Nothing) Then
-                    Dim oEdit As SAPbouiCOM.EditText
-                    Dim oEdit2 As SAPbouiCOM.EditText
-                    ' Reads the field values before oInputForm is cleared below.
-                    oEdit = oInputForm.Items.Item("desc").Specific
-                    oEdit2 = oInputForm.Items.Item("rems").Specific
-                    fnCompleteAddNewDelegate(oEdit.Value, oEdit2.Value, szDocNumber, szTableName, arrFileNames, m_bFolder)
+                    ' Uses the field values read when OK was pressed.
+                    fnCompleteAddNewDelegate(szDescValue, szRemsValue, szDocNumber, szTableName, arrFileNames, m_bFolder)
                 End If
                 ' The instance is spent after this point. Later events are ignored, and DoModal
                 ' needs a new InputBox.
                 oInputForm = Nothing
+                oAppSBO = Nothing
         End Select
     End Sub
 
