@@ -27,6 +27,8 @@ Public Class LoginForm
         For i As Integer = 0 To oAppSBO.Forms.Count - 1
             If (oAppSBO.Forms.Item(i).UniqueID = "login") Then
                 oInputForm = oAppSBO.Forms.Item(i)
+                oPass = oInputForm.Items.Item("pass_box").Specific
+                bModalInputBox = True
                 Exit Sub
             End If
         Next
