@@ -27,7 +27,10 @@ Public Class PassForm
         Try
             CreatePassInput()
         Catch ex As Exception
-            oPassInput.Close()
+            oAppSBO.MessageBox(ex.Message)
+            If Not oPassInput Is Nothing Then
+                oPassInput.Close()
+            End If
             oPassInput = Nothing
         End Try
     End Sub
@@ -174,13 +177,13 @@ Public Class PassForm
                                 oOldPass.String = oOldPass.String & "*"
                                 ' Each key adds one character here and one asterisk, so both stay
                                 ' the same length.
-                                sOldTmp = sOldTmp + Chr(pVal.CharPressed)
+                                sOldTmp = sOldTmp + ChrW(pVal.CharPressed)
                             ElseIf pVal.ItemUID = "new1" Then
                                 oNew1Pass.String = oNew1Pass.String & "*"
-                                sNew1Tmp = sNew1Tmp + Chr(pVal.CharPressed)
+                                sNew1Tmp = sNew1Tmp + ChrW(pVal.CharPressed)
                             ElseIf pVal.ItemUID = "new2" Then
                                 oNew2Pass.String = oNew2Pass.String & "*"
-                                sNew2Tmp = sNew2Tmp + Chr(pVal.CharPressed)
+                                sNew2Tmp = sNew2Tmp + ChrW(pVal.CharPressed)
                             End If
                         Catch ex As Exception
                             oAppSBO.MessageBox(ex.Message)
@@ -230,6 +233,7 @@ Public Class PassForm
                         fnCompleteAddNewDelegate(sOldTmp, sNew1Tmp)
                     End If
                     oPassInput = Nothing
+                    oAppSBO = Nothing
             End Select
         End If
     End Sub
@@ -263,6 +267,7 @@ Public Class PassForm
         szOldPass = szOld
         szNewPass = szNew
         fnCompleteAddNewDelegate = AddNewFunc
+        If oPassInput Is Nothing Then Exit Sub
         oPassInput.Visible = True
         oPassInput.Select()
     End Sub
