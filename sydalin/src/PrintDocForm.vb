@@ -56,7 +56,7 @@ Friend Class PrintDocForm
 
         Dim prtSettings As PrinterSettings = New PrinterSettings
         sDefaultPrinter = prtSettings.PrinterName
-        oPrinterCombo.Select(sDefaultPrinter, SAPbouiCOM.BoSearchKey.psk_Index)
+        oPrinterCombo.Select(sDefaultPrinter, SAPbouiCOM.BoSearchKey.psk_ByValue)
 
     End Sub
     Private Sub LoadRegular()
@@ -596,16 +596,17 @@ L0:
                             Dim oCheckBox As SAPbouiCOM.CheckBox
                             oCheckBox = oForm.Items.Item("Check2").Specific
                             oForm.ActiveItem = "tmpEdt"
-                            If oCheckBox.Checked Then
-                                oForm.Items.Item("grClients").Enabled = True
-                                Dim oCol As SAPbouiCOM.EditTextColumn
-                                oCol = oGridTypes.Columns.Item("CardCode")
-                                oCol.ChooseFromListUID = "CFL1"
-                                oCol.ChooseFromListAlias = "CardCode"
-
+                            If Not oCheckBox.Checked Then
+                                oForm.Items.Item("Text3").Enabled = True
+                                oForm.Items.Item("Text4").Enabled = True
                             Else
-                                oGridTypes = oForm.Items.Item("grClients").Specific
-                                oForm.Items.Item("grClients").Enabled = False
+                                oDummy = oForm.Items.Item("Text3").Specific
+                                oDummy.String = ""
+
+                                oDummy = oForm.Items.Item("Text4").Specific
+                                oDummy.String = ""
+                                oForm.Items.Item("Text3").Enabled = False
+                                oForm.Items.Item("Text4").Enabled = False
                             End If
                         End If
                     Catch ex As Exception
@@ -645,8 +646,7 @@ L0:
                                 Else
                                     ' The values parsed here are only checked for presence.
                                     ' BuildAddQueryString reads and parses the fields again, and a
-                                    ' string that does not match sDateFormat leaves the date at
-                                    ' DateTime.MinValue.
+                                    ' string that does not match sDateFormat raises an error there.
                                     DateTime.TryParseExact(oEdit.String, sDateFormat, System.Globalization.CultureInfo.CurrentCulture, DateTimeStyles.None, dtFrom)
                                 End If
                             End If
@@ -713,6 +713,9 @@ L0:
                             sTableName = oConfig.DocTypeToTableName(sTableName)
                             sDateField = "DocDate"
                             sDocNumField = "DocNum"
+                            If sTableName = "OCTR" Then
+                                sDocNumField = "ContractID"
+                            End If
                             If sTableName = "OSCL" Then
                                 ' OSCL - Service Call stores the creation date as CreateDate.
                                 sDateField = "CreateDate"
@@ -863,12 +866,16 @@ L0:
         oItem = oForm.Items.Item("Text1")
         oEdit = oItem.Specific
         If oItem.Enabled Then
-            DateTime.TryParseExact(oEdit.String, sDateFormat, System.Globalization.CultureInfo.CurrentCulture, DateTimeStyles.None, dtFrom)
+            If Not DateTime.TryParseExact(oEdit.String, sDateFormat, System.Globalization.CultureInfo.CurrentCulture, DateTimeStyles.None, dtFrom) Then
+                Throw New FormatException("Invalid Date From")
+            End If
         End If
         oItem = oForm.Items.Item("Text2")
         oEdit = oItem.Specific
         If oItem.Enabled Then
-            DateTime.TryParseExact(oEdit.String, sDateFormat, System.Globalization.CultureInfo.CurrentCulture, DateTimeStyles.None, dtTo)
+            If Not DateTime.TryParseExact(oEdit.String, sDateFormat, System.Globalization.CultureInfo.CurrentCulture, DateTimeStyles.None, dtTo) Then
+                Throw New FormatException("Invalid Date To")
+            End If
         End If
         oCheckBox = oForm.Items.Item("Check1").Specific
         bFrom = oCheckBox.Checked
