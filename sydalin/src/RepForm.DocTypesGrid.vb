@@ -224,7 +224,7 @@ Partial Friend Class RepForm
             row = row + 1
         End If
 
-        If FormEnabled("60211") Then
+        If FormEnabled("65211") Then
             oDTDocTypes.Rows.Add()
             oDTDocTypes.Columns.Item("DocType").Cells.Item(row).Value = "הזמנת ייצור"
             oDTDocTypes.Columns.Item("FormNum").Cells.Item(row).Value = "65211"
