@@ -42,7 +42,7 @@ Partial Friend Class RepForm
             Dim oODBCCommand As System.Data.Odbc.OdbcCommand = Nothing
             Dim oODBCReader As System.Data.Odbc.OdbcDataReader = Nothing
             Try
-                strSQL = "SELECT TABLE_NAME  FROM ""SYS"".""M_TABLES"" WHERE TABLE_TYPE = 'BASE TABLE' AND TABLE_NAME = 'OPQT'"
+                strSQL = "SELECT TABLE_NAME  FROM ""SYS"".""M_TABLES"" WHERE TABLE_TYPE IN ('ROW', 'COLUMN') AND TABLE_NAME = 'OPQT'"
                 oODBCConnection = New System.Data.Odbc.OdbcConnection(SAPConnectionString)
                 oODBCConnection.Open()
                 oODBCCommand = New System.Data.Odbc.OdbcCommand(strSQL, oODBCConnection)
