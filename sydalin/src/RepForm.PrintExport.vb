@@ -36,7 +36,7 @@ Partial Class RepForm
         oItem = oForm.Items.Item("Text2")
         oEditText = oItem.Specific
         If oItem.Enabled = True Then
-            Date.TryParseExact(oEditText.String, sDateFormat, System.Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dToDate)
+            If Not Date.TryParseExact(oEditText.String, sDateFormat, System.Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, dToDate) Then dToDate = Date.MaxValue
         End If
 
         oEditText = oForm.Items.Item("Text3").Specific
@@ -84,7 +84,7 @@ Partial Class RepForm
             End If
 
             ' Joins the number and date conditions when both ranges are checked.
-            If bIsDateRange = True Then
+            If bIsDateRange = True And BuildAddQueryString <> "" Then
                 BuildAddQueryString = BuildAddQueryString + " AND "
             End If
         End If
@@ -267,6 +267,13 @@ Partial Class RepForm
         End Try
     End Sub
 
+    Private Function CsvField(ByVal sValue As String) As String
+        If sValue.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
+            Return """" & sValue.Replace("""", """""") & """"
+        End If
+        Return sValue
+    End Function
+
     Private Sub ExportReport()
 
         Dim j As Integer
@@ -321,7 +328,7 @@ Partial Class RepForm
                     Else
                         sCurVal = oDataTable.GetValue(j, i).ToString().Replace(vbCr, "")
                     End If
-                    sVal = sVal & sCurVal & ","
+                    sVal = sVal & CsvField(sCurVal) & ","
 
                 Next
                 sw.WriteLine(sVal)
