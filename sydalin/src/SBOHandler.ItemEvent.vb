@@ -113,9 +113,9 @@ Partial Public Class SBOHandler
                 Dim oLinksButton As SAPbouiCOM.Button = oLinksButtonItem.Specific
                 oLinksButton.Caption = oLng(oLinksButtonItem.UniqueID, "Copy Documents")
                 ' The button shows only outside add and find mode, and only when the form type is
-                ' not in FormsHideButtons. IndexOf is a substring test, so a list holding "1500"
-                ' also hides type "150".
-                oLinksButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (sFormsHideButtons.IndexOf(Form.TypeEx) < 0)
+                ' not in FormsHideButtons. Only a whole entry of that comma list matches, so a list
+                ' holding "1500" does not hide type "150".
+                oLinksButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0)
                 oLinksButtonItem.Enabled = oLinksButtonItem.Visible
             End If
 
@@ -168,15 +168,15 @@ Partial Public Class SBOHandler
                 oStopButtonItem.Enabled = oStopButtonItem.Visible
                 CheckIndicatorButtonStatus(Form, True)
             Else
-                oScanButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (sFormsHideButtons.IndexOf(Form.TypeEx) < 0)
+                oScanButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0)
                 oScanButtonItem.Enabled = oScanButtonItem.Visible
-                oSendButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (sFormsHideButtons.IndexOf(Form.TypeEx) < 0)
+                oSendButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0)
                 oSendButtonItem.Enabled = oSendButtonItem.Visible
-                oDocsButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (sFormsHideButtons.IndexOf(Form.TypeEx) < 0)
+                oDocsButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0)
                 oDocsButtonItem.Enabled = oDocsButtonItem.Visible
-                oIndButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (sFormsHideButtons.IndexOf(Form.TypeEx) < 0)
+                oIndButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0)
                 oIndButtonItem.Enabled = oIndButtonItem.Visible
-                oStopButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (sFormsHideButtons.IndexOf(Form.TypeEx) < 0)
+                oStopButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0)
                 oStopButtonItem.Enabled = oStopButtonItem.Visible
                 CheckIndicatorButtonStatus(Form)
 

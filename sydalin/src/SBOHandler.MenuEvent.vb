@@ -170,12 +170,12 @@ Partial Public Class SBOHandler
                 oItemStop.Enabled = oItemStop.Visible
             Else
                 ' The buttons are hidden in add and find mode and for form types in
-                ' sFormsHideButtons. IndexOf is a substring search on that string.
-                oItem.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
-                oItem2.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
-                oDocsItem.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
-                oInd.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
-                oItemStop.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
+                ' sFormsHideButtons, a comma list in which only a whole entry matches.
+                oItem.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And ("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0
+                oItem2.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And ("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0
+                oDocsItem.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And ("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0
+                oInd.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And ("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0
+                oItemStop.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And ("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0
 
                 ' Enabled always follows Visible, so a hidden button is never left enabled.
                 oItem.Enabled = oItem.Visible
@@ -191,7 +191,7 @@ Partial Public Class SBOHandler
                 itItem = GetFormItem(oConfig.LinksButtonKey, Form)
                 If itItem Is Nothing Then
                 Else
-                    itItem.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And sFormsHideButtons.IndexOf(Form.TypeEx) < 0
+                    itItem.Visible = (Form.Mode <> SAPbouiCOM.BoFormMode.fm_ADD_MODE And Form.Mode <> SAPbouiCOM.BoFormMode.fm_FIND_MODE) And ("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0
                     itItem.Enabled = itItem.Visible
                 End If
             End If

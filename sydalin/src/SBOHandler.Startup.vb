@@ -81,7 +81,7 @@ Partial Public Class SBOHandler
         oCreationPackage.String = oLng("btnshow", "Show syletor buttons")
         oCreationPackage.Image = ""
 
-        If sFormsHideButtons.IndexOf(oMenuForm.TypeEx) = -1 Then
+        If ("," & sFormsHideButtons & ",").IndexOf("," & oMenuForm.TypeEx & ",") = -1 Then
             oCreationPackage.Checked = True
         Else
             oCreationPackage.Checked = False
@@ -96,7 +96,7 @@ Partial Public Class SBOHandler
 
     Private Shared Sub HideButtons(ByVal sFormType As String, ByVal bHide As Boolean)
         If bHide Then
-            If sFormsHideButtons.IndexOf(sFormType) = -1 Then
+            If ("," & sFormsHideButtons & ",").IndexOf("," & sFormType & ",") = -1 Then
                 If sFormsHideButtons.Length > 0 Then
                     sFormsHideButtons = sFormsHideButtons & "," & sFormType
                 Else
@@ -460,7 +460,7 @@ Partial Public Class SBOHandler
             Try
                 oCon = New Odbc.OdbcConnection(sConStr)
                 oCon.Open()
-                sSQL = "SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_SCHEMA= " & GetSyletorDBName().ToUpper & " AND TABLE_NAME like N'" & sTableName.ToUpper & "'"
+                sSQL = "SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_SCHEMA= '" & GetSyletorDBName().ToUpper & "' AND TABLE_NAME like N'" & sTableName.ToUpper & "'"
 
                 oCmd = New Odbc.OdbcCommand(sSQL, oCon)
                 oRS = oCmd.ExecuteReader()

@@ -83,6 +83,9 @@ Public Class ScanDocsTests
         ' and on the next invoice opened in the same run
         Assert.Contains("scan_btn: button ""Scan..."" (hidden)", sOut.Substring(sOut.IndexOf("> show F_2")))
         Assert.Equal("133", Query("SELECT FormsHideButtons FROM """ & Syletor & """.""SMADSET_SBODEMO"" WHERE UserName = 'manager'")(0))
+        ' a listed type that only contains 133 leaves the invoice's buttons shown
+        Settings("FormsHideButtons = '1330'")
+        Assert.DoesNotContain("(hidden)", Run(sDir, Invoice & "show F_1" & vbLf))
         Settings("FormsHideButtons = ''")
     End Sub
 
