@@ -369,6 +369,7 @@ Partial Public Class SBOHandler
                 If Err.Number <> 5 Then
                     Globals.LogInfo("Error in sub SBOHandler::CreateDB: " & ex.Message & vbNewLine & "SQL Query : " & sqlstr)
                     App.SetStatusBarMessage("Error : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                    Return False
                 End If
             Finally
                 Globals.Cleanup(SBOReader, SBOCommand, SBOConnection)
@@ -404,6 +405,7 @@ Partial Public Class SBOHandler
                 If Err.Number <> 5 Then
                     Globals.LogInfo("Error in sub SBOHandler::CreateDB: " & ex.Message & vbNewLine & "SQL Query : " & sqlstr)
                     App.SetStatusBarMessage("Error : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                    Return False
                 End If
 
             Finally
