@@ -267,6 +267,7 @@ Partial Public Class SBOHandler
                         If oadminForm.TypeEx = "150" Or oadminForm.TypeEx = "134" Or bDraft Then
                             Dim oFormData As FormData
                             oFormData = FindDataByConfig(oadminForm, bDraft)
+                            If oFormData IsNot Nothing Then
                             sDocNumber = oFormData.DocumentNumber
                             If sDocNumber <> "" Then
                                 Dim sFormTitlePart = oadminForm.Title          '   'Bridge form: Business partner - Contacts'
@@ -290,6 +291,7 @@ Partial Public Class SBOHandler
                                 End If
                             Else
                                 App.SetStatusBarMessage("Error : Missing DocEntry value", BoMessageTime.bmt_Short, True)
+                            End If
                             End If
                         End If
 
