@@ -93,6 +93,7 @@ Partial Public Class SBOHandler
                 ' A zero image count adds no pages, so the print range below starts past the page
                 ' count.
                 For iterator = 1 To nCount
+                    If iterator > 1 Then oPDFLibrary.NewPage()
                     oPDFLibrary.AddImageFromFile(sFileName, iterator)
 
                     imageWidth = oPDFLibrary.ImageWidth()
