@@ -154,7 +154,8 @@ Partial Public Class SBOHandler
             End If
 
 
-            ' Drafts show and enable all five buttons whatever the mode or hide list.
+            ' Drafts show and enable all five buttons whatever the mode or hide list, except the
+            ' indicator when the existence check is off.
             If IsDraft(Form) = True Then
                 oScanButtonItem.Visible = True
                 oScanButtonItem.Enabled = oScanButtonItem.Visible
@@ -162,7 +163,7 @@ Partial Public Class SBOHandler
                 oSendButtonItem.Enabled = oSendButtonItem.Visible
                 oDocsButtonItem.Visible = True
                 oDocsButtonItem.Enabled = oDocsButtonItem.Visible
-                oIndButtonItem.Visible = True
+                oIndButtonItem.Visible = bAllowCheckExist
                 oIndButtonItem.Enabled = oIndButtonItem.Visible
                 oStopButtonItem.Visible = True
                 oStopButtonItem.Enabled = oStopButtonItem.Visible
@@ -174,7 +175,7 @@ Partial Public Class SBOHandler
                 oSendButtonItem.Enabled = oSendButtonItem.Visible
                 oDocsButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0)
                 oDocsButtonItem.Enabled = oDocsButtonItem.Visible
-                oIndButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0)
+                oIndButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0) And bAllowCheckExist
                 oIndButtonItem.Enabled = oIndButtonItem.Visible
                 oStopButtonItem.Visible = ((Form.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE OrElse Form.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE) = False) And (("," & sFormsHideButtons & ",").IndexOf("," & Form.TypeEx & ",") < 0)
                 oStopButtonItem.Enabled = oStopButtonItem.Visible
