@@ -304,16 +304,19 @@ Partial Public Class SBOHandler
     End Sub
 
     ''' <summary>
-    ''' StopScan deletes only the local tracer file, under the fixed name syletor.xml. The per-user
+    ''' StopScan deletes only the local tracer file, resolved as in ClickScan. The per-user
     ''' shared file and both response files are left in place.
     ''' </summary>
     Private Shared Sub StopScan()
         Try
             Dim sXMLPathLoc As String
             sXMLPathLoc = oConfigTable.GetXMLPath(True)
+            If System.IO.Path.GetExtension(sXMLPathLoc) = "" Then
+                sXMLPathLoc = sXMLPathLoc & "\syletor.xml"
+            End If
             ' File.Delete does not throw when the file is absent, but it does throw when the
             ' folder is missing.
-            System.IO.File.Delete(sXMLPathLoc & "\syletor.xml")
+            System.IO.File.Delete(sXMLPathLoc)
             App.SetStatusBarMessage(oLng("lsd", "Link to scan deleted"), SAPbouiCOM.BoMessageTime.bmt_Short, False)
             App.MessageBox(oLng("lsd", "Link to scan deleted"), 1, "Ok", "")
         Catch ex As Exception
