@@ -29,7 +29,7 @@ Partial Public Class SBOHandler
 
             ' The SAP connection is used because the statement also reads the document header
             ' table.
-            Dim oCon As New SqlConnection(sSAPConStr & ";MultipleActiveResultSets=True")
+            Using oCon As New SqlConnection(sSAPConStr & ";MultipleActiveResultSets=True")
             oCon.Open()
             Dim sDocTable As String = ""
 
@@ -61,6 +61,7 @@ Partial Public Class SBOHandler
             Dim oRead As SqlDataReader = oCmd.ExecuteReader()
             oRead.Close()
             SqlConnection.ClearPool(oCon)
+            End Using
         Catch ex As Exception
             App.SetStatusBarMessage("Error : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             Globals.LogInfo("Error in sub SBOHandler::CopyDraftScans : " & ex.Message)
@@ -95,7 +96,7 @@ Partial Public Class SBOHandler
             ' MultipleActiveResultSets=True lets the lookups below open a new reader on oCon while
             ' oRead1 or oRead4 is still reading on it. Without it, each nested ExecuteReader
             ' throws.
-            Dim oCon As New SqlConnection(sSAPConStr & ";MultipleActiveResultSets=True")
+            Using oCon As New SqlConnection(sSAPConStr & ";MultipleActiveResultSets=True")
             oCon.Open()
 
             ' Form type 133 works through INV1 base lines and hands each base document number to
@@ -191,12 +192,13 @@ Partial Public Class SBOHandler
                         Globals.LogInfo("SBOHandler::CopyDeliveryScans Search for DocNum in ORDR by DocEntry : " & sSQL)
                         Dim oCmd6 As New SqlCommand(sSQL, oCon)
                         oCmd6.Parameters.AddWithValue("@DocEntry", sBaseEntry1)
+                        sBaseEntry = ""
                         Dim oRead6 As SqlDataReader = oCmd6.ExecuteReader()
                         While oRead6.Read()
                             sBaseEntry = oRead6("DocNum").ToString()
                         End While
                         oRead6.Close()
-                        InsertBaseDocs(sDocNum, "ORDR", sBaseEntry)
+                        If sBaseEntry <> "" Then InsertBaseDocs(sDocNum, "ORDR", sBaseEntry)
                     End If
                 End While
 
@@ -304,6 +306,7 @@ Partial Public Class SBOHandler
             oRead10.Close()
 
             SqlConnection.ClearPool(oCon)
+            End Using
 
 
         Catch ex As Exception
@@ -522,6 +525,7 @@ Partial Public Class SBOHandler
                 ElseIf oForm.TypeEx = "1250000940" And oDR("RelateTo") = sRelateTo Then
                     oItem.Left = 146
                     oItem.Top = oRelateItem.Top - nDist - oRelateItem.Height
+                    Exit Sub
 
                 End If
                 ' Example: related Left 200, Width 80, gap 5 gives Left 285 on language 1. With
