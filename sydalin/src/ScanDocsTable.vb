@@ -171,9 +171,9 @@ Public Class ScanDocsTable
                 conn.Close()
             Catch ex As Exception
 
-                ' Error number 5 does not report the error. It returns the result of
-                ' FixTableChanges, which is True when not on SQL Server.
-                If Err.Number = 5 Then
+                ' Error number 5 with the table already present does not report the error. It
+                ' returns the result of FixTableChanges, which is True when not on SQL Server.
+                If Err.Number = 5 AndAlso OdbcTableExists(sDBName) Then
                     Return FixTableChanges()
                 End If
 
@@ -189,6 +189,23 @@ Public Class ScanDocsTable
 
 
         Return True
+    End Function
+
+    Private Function OdbcTableExists(ByVal sSchema As String) As Boolean
+        Dim conn As OdbcConnection = Nothing
+        Dim cmd As OdbcCommand = Nothing
+        Dim reader As OdbcDataReader = Nothing
+        Try
+            conn = New OdbcConnection(ConnectionString)
+            conn.Open()
+            cmd = New OdbcCommand("SELECT COUNT(*) FROM """ & sSchema.ToUpper & """.""" & sTableName.ToUpper & """", conn)
+            cmd.ExecuteScalar()
+            Return True
+        Catch
+            Return False
+        Finally
+            Cleanup(reader, cmd, conn)
+        End Try
     End Function
 
     ''' <summary>
