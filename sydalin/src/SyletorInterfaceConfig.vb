@@ -464,9 +464,9 @@ Public Class SyletorInterfaceConfig
             ' results.
             Select Case sCardType
                 Case "C"
-                    sFormType = "פרטי לקוחות"
+                    sFormType = "כרטיס לקוחות\ספקים"
                 Case "S"
-                    sFormType = "פרטי ספקים"
+                    sFormType = "כרטיס לקוחות\ספקים"
                 Case Else
                     Return ""
             End Select
