@@ -121,6 +121,8 @@ errHandler:
             For i = 0 To oAppSBO.Forms.Count - 1
                 If oAppSBO.Forms.Item(i).UniqueID = "TestQuery" Then
                     oForm = oAppSBO.Forms.Item(i)
+                    oGrid = oForm.Items.Item("Grid").Specific
+                    If oForm.DataSources.DataTables.Count > 0 Then oDataTable = oForm.DataSources.DataTables.Item("Grid")
                     Exit Sub
                 End If
             Next
@@ -556,7 +558,8 @@ errHandler:
                         Try
                             oDataTable.Columns.Item(reader.GetName(iCol)).Cells.Item(rowCnt).Value = reader.GetValue(iCol)
                         Catch ex2 As Exception
-
+                            oAppSBO.SetStatusBarMessage("Error : " & ex2.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                            LogInfo("Error in sub TestQueryForm::FillGrid: column " & reader.GetName(iCol) & " row " & rowCnt.ToString & " : " & ex2.Message)
                         End Try
 
                     Next
@@ -569,6 +572,7 @@ errHandler:
                 MsgBox.Show(rowCnt.ToString & " RecordsAffected")
 
             Catch ex As Exception
+                oAppSBO.SetStatusBarMessage("Error : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                 LogInfo("Error in sub TestQueryForm::FillGrid: " & ex.Message & vbNewLine & "SQL Query : " & sQuery)
             Finally
                 Cleanup(reader, cmd, cnAdd)
@@ -630,7 +634,8 @@ errHandler:
                         Try
                             oDataTable.Columns.Item(reader.GetName(iCol)).Cells.Item(rowCnt).Value = reader.GetValue(iCol)
                         Catch ex2 As Exception
-
+                            oAppSBO.SetStatusBarMessage("Error : " & ex2.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                            LogInfo("Error in sub TestQueryForm::FillGrid: column " & reader.GetName(iCol) & " row " & rowCnt.ToString & " : " & ex2.Message)
                         End Try
 
                     Next
@@ -641,6 +646,7 @@ errHandler:
                 MsgBox.Show(rowCnt.ToString & " RecordsAffected")
 
             Catch ex As Exception
+                oAppSBO.SetStatusBarMessage("Error : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                 LogInfo("Error in sub TestQueryForm::FillGrid: " & ex.Message & vbNewLine & "SQL Query : " & sQuery)
             Finally
                 Cleanup(reader, cmd, cnAdd)

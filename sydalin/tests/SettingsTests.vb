@@ -106,7 +106,8 @@ Public Class SettingsTests
         Assert.Matches("> forms\s+> menu TestQuery", sOut)
         Assert.Matches("Grid: grid 1 rows\s+\| UserName\s+0 \| default", sOut)
         Assert.Matches("Grid: grid 1 rows\s+\| src\s+0 \| sap", sOut)
-        ' the bad query is logged beside the add-on
+        ' the bad query is shown on the status bar and logged beside the add-on
+        Assert.Matches("Error : .*nosuch", sOut)
         Assert.Contains("SQL Query : SELECT nosuch", File.ReadAllText(Path.Combine(sDir, "sydalin.exe.log")))
     End Sub
 End Class
