@@ -449,8 +449,10 @@ L0:
                 Dim iRow As Integer = 0
                 Dim bBlank As Boolean = False
 
-                oDataTable.Rows.Clear()
+                If oDataTable IsNot Nothing Then oDataTable.Rows.Clear()
                 Do While oRdr.Read
+                    iRow = iRow + 1
+                    oCombo.ValidValues.Add(oRdr("PROCEDURE_NAME").ToString, iRow.ToString)
                 Loop
                 oRdr.Close()
             Catch ex As Exception
@@ -487,6 +489,7 @@ L0:
             Try
                 oConn = New SqlClient.SqlConnection(ConnectionString)
                 oConn.Open()
+                oConn.ChangeDatabase(m_sSyletorDB)
 
                 sQuery = "SELECT OBJECT_DEFINITION (OBJECT_ID(@name)) text"
                 oCmd = New SqlClient.SqlCommand(sQuery, oConn)
