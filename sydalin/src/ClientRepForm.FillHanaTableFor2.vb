@@ -107,6 +107,8 @@ Partial Friend Class ClientRepForm
                         sQuery = sQuery & ")"
                     End If
                 Next
+            ElseIf oChk.Checked Then
+                sQuery = sQuery & " WHERE 1 = 1"
             End If
 
             If sAddStr <> "" Then
@@ -136,6 +138,10 @@ Partial Friend Class ClientRepForm
                 sQuery = sQuery & " AND (" & strWhereClause & ")"
             End If
             'end
+
+            If sDocStatus <> "0" Then
+                sQuery = sQuery & " AND ""DocStatus"" like '" & Replace(sDocStatus, "'", "''") & "'"
+            End If
 
             sQuery = sQuery & " UNION ALL "
 
@@ -188,6 +194,8 @@ Partial Friend Class ClientRepForm
                     End If
 
                 Next
+            ElseIf oChk.Checked Then
+                sQuery = sQuery & " WHERE 1 = 1"
             End If
 
             If sAddStr <> "" Then
