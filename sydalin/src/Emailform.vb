@@ -471,9 +471,9 @@ Catcher:
             For i = 0 To oDataTable.Rows.Count - 1 Step 1
                 ' Only "Y" counts as ticked. A contact ticked in more than one box
                 ' is added once for each box.
-                addTo = IIf(oDataTable.GetValue(0, i) = "Y", True, False)   'To
-                addCC = IIf(oDataTable.GetValue(1, i) = "Y", True, False)   'CC
-                addBCC = IIf(oDataTable.GetValue(2, i) = "Y", True, False)   'BCC
+                addTo = (oDataTable.GetValue(0, i) = "Y")   'To
+                addCC = (oDataTable.GetValue(1, i) = "Y")   'CC
+                addBCC = (oDataTable.GetValue(2, i) = "Y")   'BCC
                 sDest = oDataTable.GetValue(4, i)                           'Email
 
                 If addTo = True Then
