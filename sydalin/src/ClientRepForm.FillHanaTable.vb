@@ -164,19 +164,20 @@ Namespace sydalin
 
                 End If
 
+                ' The right-join queries start their WHERE here, so the conditions added below do
+                ' not land in the join's ON clause.
+                If oChkWithoutFiles.Checked Then
+                    If sTableName = "OJDT" Then
+                        sHanaQry = sHanaQry + " WHERE ""CardCode"" = ""ShortName"""
+                    Else
+                        sHanaQry = sHanaQry + " WHERE 1 = 1"
+                    End If
+                End If
+
                 oChkAllClients = oForm.Items.Item("Check2").Specific
 
                 If oChkAllClients.Checked = False And oForm.Items.Item("Check2").Enabled = True Then
-                    If oChkWithoutFiles.Checked Then
-                        If sTableName = "OJDT" Then
-                            sHanaQry = sHanaQry + " WHERE ""CardCode"" = ""ShortName"" AND ("
-                        Else
-                            sHanaQry = sHanaQry + " WHERE ("
-                        End If
-
-                    Else
-                        sHanaQry = sHanaQry & " AND ("
-                    End If
+                    sHanaQry = sHanaQry & " AND ("
 
                     For l As Long = 0 To aClientCode.Length - 1
                         Dim sTmpClientCode As String = aClientCode(l)
@@ -189,12 +190,6 @@ Namespace sydalin
                         End If
                     Next
 
-                ElseIf oChkWithoutFiles.Checked Then
-                    If sTableName = "OJDT" Then
-                        sHanaQry = sHanaQry + " WHERE ""CardCode"" = ""ShortName"""
-                    Else
-                        sHanaQry = sHanaQry + " WHERE 1 = 1"
-                    End If
                 End If
 
                 If sAddStr <> "" Then

@@ -90,12 +90,13 @@ Partial Friend Class ClientRepForm
 
             Dim oChk2 As SAPbouiCOM.CheckBox
             oChk2 = oForm.Items.Item("Check2").Specific
+            ' The right-join query starts its WHERE here, so the conditions added below do not land
+            ' in the join's ON clause.
+            If oChk.Checked Then
+                sQuery = sQuery & " WHERE 1 = 1"
+            End If
             If Not oChk2.Checked Then
-                If oChk.Checked Then
-                    sQuery = sQuery & " WHERE ("
-                Else
-                    sQuery = sQuery & " AND ("
-                End If
+                sQuery = sQuery & " AND ("
                 Dim i As Int64
                 For i = 0 To aClientCode.Length - 1
                     Dim sClient As String = aClientCode(i)
@@ -107,8 +108,6 @@ Partial Friend Class ClientRepForm
                         sQuery = sQuery & ")"
                     End If
                 Next
-            ElseIf oChk.Checked Then
-                sQuery = sQuery & " WHERE 1 = 1"
             End If
 
             If sAddStr <> "" Then
@@ -176,12 +175,13 @@ Partial Friend Class ClientRepForm
                           & " WHERE DocNumber LIKE " & oConfig.TableNameToItemName(sTable) & " And DocTable LIKE N'" & sTable & "'"
             End If
 
+            ' The right-join query starts its WHERE here, so the conditions added below do not land
+            ' in the join's ON clause.
+            If oChk.Checked Then
+                sQuery = sQuery & " WHERE 1 = 1"
+            End If
             If Not oChk2.Checked Then
-                If oChk.Checked Then
-                    sQuery = sQuery & " WHERE ("
-                Else
-                    sQuery = sQuery & " AND ("
-                End If
+                sQuery = sQuery & " AND ("
                 Dim i As Int64
                 For i = 0 To aClientCode.Length - 1
                     Dim sClient As String = aClientCode(i)
@@ -194,8 +194,6 @@ Partial Friend Class ClientRepForm
                     End If
 
                 Next
-            ElseIf oChk.Checked Then
-                sQuery = sQuery & " WHERE 1 = 1"
             End If
 
             If sAddStr <> "" Then

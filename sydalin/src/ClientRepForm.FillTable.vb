@@ -191,21 +191,21 @@ Partial Friend Class ClientRepForm
                 End If
             End If
 
+            ' The right-join queries have no WHERE yet, so they start one here, and the conditions
+            ' added below do not land in the join's ON clause. The inner-join ones already have a
+            ' WHERE, so every condition continues it with AND.
+            If oChkWithoutFiles.Checked Then
+                If sTableName = "OJDT" Then
+                    sSQL = sSQL & " WHERE ref.CardCode =  sap.ShortName"
+                Else
+                    sSQL = sSQL & " WHERE 1 = 1"
+                End If
+            End If
+
             Dim oChkAllClients As SAPbouiCOM.CheckBox = oForm.Items.Item("Check2").Specific
             ' The client filter is used only when Check2 is unchecked and enabled.
             If oChkAllClients.Checked = False And oForm.Items.Item("Check2").Enabled = True Then
-                ' The right-join queries have no WHERE yet, so they start one. The inner-join ones
-                ' already have a WHERE, so they continue it with AND.
-                If oChkWithoutFiles.Checked Then
-                    If sTableName = "OJDT" Then
-                        sSQL = sSQL & " WHERE ref.CardCode =  sap.ShortName AND ("
-                    Else
-                        sSQL = sSQL & " WHERE ("
-                    End If
-
-                Else
-                    sSQL = sSQL & " AND ("
-                End If
+                sSQL = sSQL & " AND ("
 
                 For i As Long = 0 To aClientCode.Length - 1
                     Dim str As String = aClientCode(i)
@@ -219,14 +219,6 @@ Partial Friend Class ClientRepForm
                         sSQL = sSQL & ")"
                     End If
                 Next
-            ElseIf oChkWithoutFiles.Checked Then
-                ' Without the client filter the right-join queries still need a WHERE, so the
-                ' conditions added below do not land in the join's ON clause.
-                If sTableName = "OJDT" Then
-                    sSQL = sSQL & " WHERE ref.CardCode =  sap.ShortName"
-                Else
-                    sSQL = sSQL & " WHERE 1 = 1"
-                End If
             End If
 
             ' The inner-join queries do not use sJoinStr, so this is the only place they get the

@@ -95,12 +95,13 @@ Partial Friend Class ClientRepForm
                 End If
 
                 oChkAllClients = oForm.Items.Item("Check2").Specific
+                ' The right-join query starts its WHERE here, so the conditions added below do not
+                ' land in the join's ON clause.
+                If oChkWithoutFiles.Checked Then
+                    sQuery &= " WHERE 1 = 1"
+                End If
                 If Not oChkAllClients.Checked Then
-                    If oChkWithoutFiles.Checked Then
-                        sQuery &= " WHERE ("
-                    Else
-                        sQuery &= " AND ("
-                    End If
+                    sQuery &= " AND ("
                     For iIdx = 0 To aClientCode.Length - 1
                         sClient = aClientCode(iIdx)
                         sClient = sClient.Replace("'", "''")
@@ -111,8 +112,6 @@ Partial Friend Class ClientRepForm
                             sQuery &= ")"
                         End If
                     Next
-                ElseIf oChkWithoutFiles.Checked Then
-                    sQuery &= " WHERE 1 = 1"
                 End If
                 If sAddStr <> "" Then
                     sQuery = sQuery & " AND " & sAddStr
@@ -160,12 +159,13 @@ Partial Friend Class ClientRepForm
                              m_sSyletorDB & "[" & m_sTableName & "] as syletor, " & sDBPrefix & sTable & " as sap WHERE syletor.DocNumber LIKE " & oConfig.TableNameToItemName(sTable) & " And syletor.DocTable LIKE N'" & sTable & "'"
                 End If
 
+                ' The right-join query starts its WHERE here, so the conditions added below do not
+                ' land in the join's ON clause.
+                If oChkWithoutFiles.Checked Then
+                    sQuery &= " WHERE 1 = 1"
+                End If
                 If Not oChkAllClients.Checked Then
-                    If oChkWithoutFiles.Checked Then
-                        sQuery &= " WHERE ("
-                    Else
-                        sQuery &= " AND ("
-                    End If
+                    sQuery &= " AND ("
                     For iIdx2 = 0 To aClientCode.Length - 1
                         sClient2 = aClientCode(iIdx2)
                         sClient2 = sClient2.Replace("'", "''")
@@ -176,8 +176,6 @@ Partial Friend Class ClientRepForm
                             sQuery &= ")"
                         End If
                     Next
-                ElseIf oChkWithoutFiles.Checked Then
-                    sQuery &= " WHERE 1 = 1"
                 End If
                 If sAddStr <> "" Then
                     sQuery = sQuery & " AND " & sAddStr
