@@ -421,14 +421,9 @@ L0:
                 Cmd.Parameters.AddWithValue("DocNum", If(sDocNum, ""))
                 rec = Cmd.ExecuteReader(CommandBehavior.CloseConnection)
                 Dim nRows As Long = 1
+                ' Each query above selects only the key column.
                 While rec.Read
-                    If SBOHandler.IsTableA1(sTabName) Then
-                        sDocEntry = rec("U_Z_Code")
-                    ElseIf sTabName = "OJDT" Then
-                        sDocEntry = rec("TransId")
-                    Else
-                        sDocEntry = rec("DocEntry")
-                    End If
+                    sDocEntry = rec(0)
                 End While
                 rec.Close()
             Catch Ex As Exception
