@@ -110,13 +110,13 @@ Partial Friend Class DocsForm
                     ' calls alternate ascending, descending, ascending. An empty sSortBy leaves
                     ' the flag unchanged.
                     If sSortBy = "" Then
-                        sSQL &= " ORDER BY 'Date' DESC,'Time' DESC"
+                        sSQL &= " ORDER BY [Date] DESC,[Time] DESC"
                     Else
                         If bOrderDesc = True Then
-                            sSQL &= " ORDER BY '" & sSortBy.Replace("'", "''") & "' DESC"
+                            sSQL &= " ORDER BY [" & sSortBy.Replace("]", "]]") & "] DESC"
                             bOrderDesc = False
                         Else
-                            sSQL &= " ORDER BY '" & sSortBy.Replace("'", "''") & "'"
+                            sSQL &= " ORDER BY [" & sSortBy.Replace("]", "]]") & "]"
                             bOrderDesc = True
                         End If
                     End If

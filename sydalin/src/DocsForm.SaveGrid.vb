@@ -8,8 +8,7 @@ Partial Friend Class DocsForm
     'FlushToDataSource('Assuming column, row and line('grid.DataTable.Rows(pVal.Row)) where updated.
     Private Sub FlushToDataSource(ByVal nRow As Integer, ByVal colname As String)
         ' Writes one grid row, nRow as an index into oDataTable, back to the table row with the
-        ' same Code. Errors are logged and not rethrown, so the caller cannot tell whether the row
-        ' was saved.
+        ' same Code. An error is logged and shown on the status bar.
         Dim sSQL As String = ""
         Dim oSQLReader As SqlDataReader = Nothing
         Dim oSQLCommand As SqlCommand = Nothing
@@ -144,9 +143,9 @@ Partial Friend Class DocsForm
                     ' physical connection. The ODBC branch does not do this.
                     SqlConnection.ClearPool(oSQLConnection)
                 Catch ex As Exception
-                    ' Errors caught here are only logged. The status bar message is set only by
-                    ' the outer Catch, which sees errors raised outside this Try.
+                    ' Rethrown so that the outer Catch shows the error on the status bar.
                     LogInfo("Error in sub DocsForm::FlushToDataSource: " + ex.Message + vbNewLine + "SQL Query : " + sSQL)
+                    Throw
                 Finally
                     Cleanup(oSQLReader, oSQLCommand, oSQLConnection)
                 End Try
@@ -233,6 +232,7 @@ Partial Friend Class DocsForm
                     oODBCConnection.Close()
                 Catch ex As Exception
                     LogInfo("Error in sub DocsForm::FlushToDataSource: " + ex.Message + vbNewLine + "SQL Query : " + sSQL)
+                    Throw
                 Finally
                     Cleanup(oODBCReader, oODBCCommand, oODBCConnection)
                 End Try
@@ -244,9 +244,9 @@ Partial Friend Class DocsForm
     End Sub
 
     ''' <summary>
-    ''' Writes every grid row over one connection, one UPDATE per row. There is no DocTable branch
-    ''' here, so DocTable is saved as the trimmed grid text. An exception ends the loop: earlier
-    ''' rows stay written, later rows are skipped, and the error is only logged.
+    ''' Writes every grid row over one connection, one UPDATE per row. An exception ends the loop:
+    ''' earlier rows stay written, later rows are skipped, and the error is logged and shown on the
+    ''' status bar.
     ''' </summary>
     Private Sub FlushToDataSource()
         Dim sSQL As String = ""
@@ -290,6 +290,11 @@ Partial Friend Class DocsForm
                                     'Do Nothing
                                     Continue For
 
+                                ElseIf oColumn.Name = "DocTable" Then
+                                    sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
+                                    sDocTable = CType(Me.oDataTable.GetValue(i, j), String).Trim(" ")
+                                    If Not SBOHandler.IsTableA1(sDocTable) Then sDocTable = oConfig.FormNameToTableName(sDocTable)
+                                    sSQLStatment(0) = sSQLStatment(0) & AddSqlValue(oSQLCommand, sDocTable) & ", "
                                 ElseIf oColumn.Name = "Path" And oConfigTable.HiddenPath = "Y" Then
                                     'NewPath
                                     sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
@@ -330,6 +335,7 @@ Partial Friend Class DocsForm
                     SqlConnection.ClearPool(oSQLConnection)
                 Catch ex As Exception
                     LogInfo("Error in sub DocsForm::FlushToDataSource: " + ex.Message + vbNewLine + "SQL Query : " + sSQL)
+                    Throw
                 Finally
                     Cleanup(oSQLReader, oSQLCommand, oSQLConnection)
                 End Try
@@ -370,6 +376,10 @@ Partial Friend Class DocsForm
                                     'Do Nothing
                                     Continue For
 
+                                ElseIf oColumn.Name = "DocTable" Then
+                                    sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
+                                    sCellValue = CType(Me.oDataTable.GetValue(i, j), String).Trim(" ")
+                                    sSQLStatment(0) = sSQLStatment(0) & AddOdbcValue(oODBCCommand, oConfig.FormNameToTableName(sCellValue)) & ", "
                                 ElseIf oColumn.Name = "Path" And oConfigTable.HiddenPath = "Y" Then
                                     'NewPath
                                     sSQLStatment(0) = sSQLStatment(0) & oColumn.Name & " = "
@@ -409,6 +419,7 @@ Partial Friend Class DocsForm
                     oODBCConnection.Close()
                 Catch ex As Exception
                     LogInfo("Error in sub DocsForm::FlushToDataSource: " + ex.Message + vbNewLine + "SQL Query : " + sSQL)
+                    Throw
                 Finally
                     Cleanup(oODBCReader, oODBCCommand, oODBCConnection)
                 End Try

@@ -1934,7 +1934,7 @@ SubExit:
 
             Dim sCompCode As String = "[" & oAppSBO.Company.DatabaseName & "].dbo."
             Dim sDocNum, sSortBy As String
-            sDocNum = "Src." & oLng("docnum", "Document Number")
+            sDocNum = "Src.[" & oLng("docnum", "Document Number") & "]"
             sSortBy = ""
             ' With no sort key yet, results sort by document number ascending.
             If m_sSortBy = "" Then
@@ -1947,13 +1947,13 @@ SubExit:
                 ' matches no case and falls back to document number.
                 Select Case m_sSortBy
                     Case "נתיב"
-                        m_sSortBy = "Src." & oLng("Path", "Path")
+                        m_sSortBy = "Src.[" & oLng("Path", "Path") & "]"
                     Case "תאריך"
-                        m_sSortBy = "Src." & oLng("Date", "Date")
+                        m_sSortBy = "Src.[" & oLng("Date", "Date") & "]"
                     Case "תיאור"
-                        m_sSortBy = "Src." & oLng("Description", "Description")
+                        m_sSortBy = "Src.[" & oLng("Description", "Description") & "]"
                     Case "הערות"
-                        m_sSortBy = "Src." & oLng("Remarks", "Remarks")
+                        m_sSortBy = "Src.[" & oLng("Remarks", "Remarks") & "]"
                     Case "מספר"
                         m_sSortBy = sDocNum
                     Case Else

@@ -304,20 +304,18 @@ Partial Friend Class RepForm
                             Exit Sub
 
                         Case "Delete"
-                            Dim aSelectedRows(0) As Integer
+                            Dim aSelectedRows(-1) As Integer
                             Dim selrows As Integer
                             For selrows = 0 To oGrid.Rows.Count - 1
                                 If oGrid.Rows.IsSelected(selrows) Then
-                                    If UBound(aSelectedRows) = 0 Then
-                                        aSelectedRows(UBound(aSelectedRows)) = selrows
-                                    Else
-                                        ReDim Preserve aSelectedRows(UBound(aSelectedRows) + 1)
-                                        aSelectedRows(UBound(aSelectedRows)) = selrows
-                                    End If
+                                    ReDim Preserve aSelectedRows(UBound(aSelectedRows) + 1)
+                                    aSelectedRows(UBound(aSelectedRows)) = selrows
                                 End If
                             Next selrows
 
-                            For selrows = 0 To UBound(aSelectedRows)
+                            ' Removed from the last selected row back, so the indexes still to
+                            ' remove do not move.
+                            For selrows = UBound(aSelectedRows) To 0 Step -1
                                 oDataTable.Rows.Remove(aSelectedRows(selrows))
                             Next
 
@@ -726,8 +724,8 @@ Partial Friend Class RepForm
                                         SqlConn.Close()
                                         oForm.Freeze(False)
                                     Catch ex2 As Exception
-                                        rs.Close()
-                                        SqlConn.Close()
+                                        If rs IsNot Nothing Then rs.Close()
+                                        If SqlConn IsNot Nothing Then SqlConn.Close()
                                         oForm.Freeze(False)
                                         Try
                                             If Not IsNothing(progress) Then

@@ -32,11 +32,11 @@ Public Class DocsRepTests
         Assert.Contains("| 2002 |", lst(0)) : Assert.Contains("| 2001 |", lst(1))
     End Sub
 
-    ' Orders (row 0) with the deliveries; a number opens its order; Delete drops the row; OK keeps
-    ' both types as the defaults.
+    ' Orders (row 0) with the deliveries; Delete with no row selected drops none; a number opens its
+    ' order; Delete drops the selected row; OK keeps both types as the defaults.
     <Fact>
     Public Sub SeveralTypesAreListedTogetherOpenDeleteAndOKSavesTheDefaults()
-        Dim sOut As String = Run(sDir, "menu DocsRep" & vbLf & "click DocsRep gridTypes[Check,0]" & vbLf & "click DocsRep Perform" & vbLf & "show DocsRep" & vbLf &
+        Dim sOut As String = Run(sDir, "menu DocsRep" & vbLf & "click DocsRep gridTypes[Check,0]" & vbLf & "click DocsRep Perform" & vbLf & "click DocsRep Delete" & vbLf & "show DocsRep" & vbLf &
                                  "menuform 2050 139" & vbLf & "dblclick DocsRep doc_grid[DocNum,1]" & vbLf & "show" & vbLf &
                                  "click DocsRep doc_grid[DocNum,1]" & vbLf & "click DocsRep Delete" & vbLf & "show DocsRep" & vbLf & "click DocsRep OK" & vbLf)
         Dim sFirst As String = sOut.Substring(0, sOut.IndexOf("> menuform"))

@@ -112,6 +112,10 @@ Public Class ScanDocsTests
         Assert.Matches("0 \| \S*dln2001.pdf[^\n]*\n\s*1 \| \S*inv3001.pdf \| חשבוניות מס \| new remark \| new desc", parts(2).Replace(vbCr, ""))
         Assert.Contains("QuickPDF not licensed", sOut)
         Assert.Equal("new remark", Query("SELECT Remarks FROM """ & Syletor & """.""SCANDOCS_SBODEMO"" WHERE DocNumber = '3001'")(0))
+        ' A file added at midnight (Time 0) shows no time, so its row cannot be saved: the error shows.
+        Query("UPDATE """ & Syletor & """.""SCANDOCS_SBODEMO"" SET Time = 0 WHERE DocNumber = '3001'")
+        sOut = Run(sDir, Invoice & "click F_1 docs_btn" & vbLf & "type ScanDocs doc_grid[Description,0] ""midnight""" & vbLf)
+        Assert.Contains("[SAP status error] Error: Input string was not in a correct format", sOut)
     End Sub
 
     <Fact>
