@@ -82,23 +82,23 @@ Namespace sydalin
                     sOrderBy = m_sSortBy & " " & m_sOrderBy
                 Else
                     Select Case m_sSortBy
-                        Case "נתיב"
-                            m_sSortBy = "Path"
-                        Case "תאריך"
+                        Case "נתיב", oLng("Path", "Path")
+                            m_sSortBy = "PATH"
+                        Case "תאריך", oLng("Date", "Date")
                             m_sSortBy = DocDateCol
-                        Case "תיאור"
-                            m_sSortBy = "Description"
-                        Case "הערות"
-                            m_sSortBy = "Remarks"
-                        Case "מספר"
+                        Case "תיאור", oLng("Description", "Description")
+                            m_sSortBy = "DESCRIPTION"
+                        Case "הערות", oLng("Remarks", "Remarks")
+                            m_sSortBy = "REMARKS"
+                        Case "מספר", oLng("docnum", "Document Number")
                             m_sSortBy = DocNumCol
-                        Case "לקוח"
+                        Case "לקוח", oLng("client", "Client Number")
                             If sTableName = "OJDT" Then
                                 m_sSortBy = DocNumCol
                             Else
                                 m_sSortBy = CardCodeCol
                             End If
-                        Case "שם לקוח"
+                        Case "שם לקוח", oLng("clname", "Client Name")
                             If sTableName = "OJDT" Then
                                 m_sSortBy = DocNumCol
                             Else

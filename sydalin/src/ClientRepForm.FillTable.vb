@@ -104,20 +104,20 @@ Partial Friend Class ClientRepForm
                 sOrderByStr = m_sSortBy & " " & m_sOrderBy
             Else
 
-                ' Each case must match a sort combo caption exactly. A caption that matches
-                ' nothing sorts by client code, or by document number for OJDT.
+                ' Each case matches a grid column title, in Hebrew or as oLng gives it. A title that
+                ' matches nothing sorts by client code, or by document number for OJDT.
                 Select Case m_sSortBy
-                    Case "נתיב"
+                    Case "נתיב", oLng("Path", "Path")
                         m_sSortBy = "syletor.[Path]"
-                    Case "תאריך"
+                    Case "תאריך", oLng("Date", "Date")
                         m_sSortBy = sDocDate
-                    Case "תיאור"
+                    Case "תיאור", oLng("Description", "Description")
                         m_sSortBy = "syletor.[Description]"
-                    Case "הערות"
+                    Case "הערות", oLng("Remarks", "Remarks")
                         m_sSortBy = "syletor.[Remarks]"
-                    Case "מספר"
+                    Case "מספר", oLng("docnum", "Document Number")
                         m_sSortBy = sDocNum
-                    Case "לקוח"
+                    Case "לקוח", oLng("client", "Client Number")
                         ' Journal lines take their client name from the joined OCRD, so both
                         ' client sorts fall back to document number there.
                         If sTableName = "OJDT" Then
@@ -125,7 +125,7 @@ Partial Friend Class ClientRepForm
                         Else
                             m_sSortBy = sCardCode
                         End If
-                    Case "שם לקוח"
+                    Case "שם לקוח", oLng("clname", "Client Name")
                         If sTableName = "OJDT" Then
                             m_sSortBy = sDocNum
                         Else

@@ -50,19 +50,19 @@ Partial Friend Class ClientRepForm
                     sOrderClause = m_sSortBy & " " & m_sOrderBy
                 Else
                     Select Case m_sSortBy
-                        Case "נתיב"
+                        Case "נתיב", oLng("Path", "Path")
                             m_sSortBy = "syletor.[Path]"
-                        Case "תאריך"
+                        Case "תאריך", oLng("Date", "Date")
                             m_sSortBy = sDateCol
-                        Case "תיאור"
+                        Case "תיאור", oLng("Description", "Description")
                             m_sSortBy = "syletor.[Description]"
-                        Case "הערות"
+                        Case "הערות", oLng("Remarks", "Remarks")
                             m_sSortBy = "syletor.[Remarks]"
-                        Case "מספר"
+                        Case "מספר", oLng("docnum", "Document Number")
                             m_sSortBy = sDocNumCol
-                        Case "לקוח"
+                        Case "לקוח", oLng("client", "Client Number")
                             m_sSortBy = sCardCodeCol
-                        Case "שם לקוח"
+                        Case "שם לקוח", oLng("clname", "Client Name")
                             m_sSortBy = sCardNameCol
                         Case Else
                             m_sSortBy = sCardCodeCol

@@ -40,9 +40,13 @@ Partial Friend Class DocsForm
             'Make sure his request is duplicate of Docs Form
             Dim configForm As DataRow = oConfig.Form2Data(oRelatedForm.TypeEx, False)
 
-            ' The table and document number come from row 0 only, so every selected row is deleted
-            ' under them.
-            Dim RelativeTable As String = oDataTable.GetValue("DocTable", 0).Trim(" ")
+            ' The table and document number come from the first selected row, and every selected
+            ' row is deleted under them.
+            Dim iFirst As Integer = 0
+            Do While oGrid.Rows.IsSelected(iFirst) = False
+                iFirst += 1
+            Loop
+            Dim RelativeTable As String = oDataTable.GetValue("DocTable", iFirst).Trim(" ")
             RelativeTable = oConfig.FormNameToTableName(RelativeTable)
             Dim CurrentTable As Object = oConfig.FormTypeToTableName(oRelatedForm.TypeEx)
             ' Only button 1 (Yes) goes on when the row's table differs from the open form's table.
@@ -52,7 +56,7 @@ Partial Friend Class DocsForm
                 End If
             End If
 
-            Dim DOCNUM As String = oDataTable.GetValue("DocNumber", 0).Trim(" ")
+            Dim DOCNUM As String = oDataTable.GetValue("DocNumber", iFirst).Trim(" ")
 
             sSQL = BuildDeleteQuery(DOCNUM, RelativeTable)
 
@@ -66,6 +70,8 @@ Partial Friend Class DocsForm
             FirstTime = True
             For j As Integer = 0 To oGrid.Rows.Count - 1
                 If oGrid.Rows.IsSelected(j) = False Then Continue For
+                ' A row of another document is left out, as the query matches only this one.
+                If oDataTable.GetValue("DocNumber", j).Trim(" ") <> DOCNUM Or oConfig.FormNameToTableName(oDataTable.GetValue("DocTable", j).Trim(" ")) <> RelativeTable Then Continue For
 
                 Dim sPath As String = ""
                 ' A HiddenPath setting of "Y" reads the HiddenPath column instead of Path.

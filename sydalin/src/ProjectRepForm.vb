@@ -1126,6 +1126,8 @@ ERROR_HANDLER:
                     Else
                         sValue = oDataTable.GetValue(iIndex, i).ToString.Replace(vbCr, "")
                     End If
+                    ' A value holding a comma, a quote or a line feed is quoted, with its quotes doubled.
+                    If sValue.IndexOfAny(New Char() {","c, """"c, ControlChars.Lf}) >= 0 Then sValue = """" & sValue.Replace("""", """""") & """"
 
                     sLine = sLine & sValue & ","
                 Next
@@ -1842,14 +1844,14 @@ SubExit:
                 ' As in FillTable, grid titles are mapped to column names, and anything unmatched
                 ' sorts by the document number column.
                 Select Case m_sSortBy
-                    Case "נתיב"
-                        m_sSortBy = "Path"
-                    Case "תאריך"
+                    Case "נתיב", oLng("Path", "Path")
+                        m_sSortBy = "PATH"
+                    Case "תאריך", oLng("Date", "Date")
                         m_sSortBy = sDocDate
-                    Case "תיאור"
-                        m_sSortBy = "Description"
-                    Case "הערות"
-                        m_sSortBy = "Remarks"
+                    Case "תיאור", oLng("Description", "Description")
+                        m_sSortBy = "DESCRIPTION"
+                    Case "הערות", oLng("Remarks", "Remarks")
+                        m_sSortBy = "REMARKS"
                     Case "מספר"
                         m_sSortBy = sDocNum
                     Case "לקוח"
@@ -1946,13 +1948,13 @@ SubExit:
                 ' mapped to an alias of the derived table. A key already mapped on an earlier run
                 ' matches no case and falls back to document number.
                 Select Case m_sSortBy
-                    Case "נתיב"
+                    Case "נתיב", oLng("Path", "Path")
                         m_sSortBy = "Src.[" & oLng("Path", "Path") & "]"
-                    Case "תאריך"
+                    Case "תאריך", oLng("Date", "Date")
                         m_sSortBy = "Src.[" & oLng("Date", "Date") & "]"
-                    Case "תיאור"
+                    Case "תיאור", oLng("Description", "Description")
                         m_sSortBy = "Src.[" & oLng("Description", "Description") & "]"
-                    Case "הערות"
+                    Case "הערות", oLng("Remarks", "Remarks")
                         m_sSortBy = "Src.[" & oLng("Remarks", "Remarks") & "]"
                     Case "מספר"
                         m_sSortBy = sDocNum

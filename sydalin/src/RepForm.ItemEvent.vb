@@ -567,11 +567,11 @@ Partial Friend Class RepForm
 
                                         Dim aWorCols() As String = {"DocNum", "JrnlMemo", "CreateDate"}
                                         UnionQuery &= BuildUnionSelect("OWOR", aWorCols, oQueryString, "", sSelUsr, "0")
-                                    ElseIf Table = "OORP" Then
+                                    ElseIf Table = "OOPR" Then
                                         oQueryString = BuildAddQueryString("OpprId", "OpenDate")
 
                                         Dim aOrpCols() As String = {"OpprId", "Memo", "OpenDate"}
-                                        UnionQuery &= BuildUnionSelect("OORP", aOrpCols, oQueryString, "", sSelUsr, "0")
+                                        UnionQuery &= BuildUnionSelect("OOPR", aOrpCols, oQueryString, "", sSelUsr, "0")
                                     ElseIf Table = "OBTD" Then
                                         oQueryString = BuildAddQueryString("BatchNum", "DateID")
 
@@ -1071,7 +1071,12 @@ Partial Friend Class RepForm
         Catch ex As Exception
             oAppSBO.SetStatusBarMessage("Error: " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             LogInfo("Error in sub RepForm::App_ItemEvent: " & sProc & " : " & ex.Message)
-            ' Unfreezes after any error in the handler so the form stays usable.
+            ' Stops a Perform's progress bar and unfreezes after any error in the handler so the
+            ' form stays usable.
+            Try
+                If Not IsNothing(progress) Then progress.Stop()
+            Catch
+            End Try
             oForm.Freeze(False)
         End Try
     End Sub

@@ -20,9 +20,11 @@ Public Class ClientRepTests
     Private Const Invoices As String = "menu ClientRep" & vbLf & "combo ClientRep cmbType 133" & vbLf & "click ClientRep cmbType" & vbLf &
         "cfl ClientRep grClients[CardCode,0] C30000 C40000" & vbLf & "click ClientRep Perform" & vbLf
 
+    ' The Path title sorts by path (DESC), where the client code would put 3003 first.
     <Fact>
     Public Sub ChosenClientsInvoicesAreListedAndSortedByAColumnTitle()
-        Dim sOut As String = Run(sDir, Invoices & "show ClientRep" & vbLf & "dblclick ClientRep ""doc_grid[Document Number,-1]""" & vbLf & "show ClientRep" & vbLf)
+        Query("UPDATE " & Syletor & ".SCANDOCS_" & Company & " SET Path = ? WHERE DocNumber = '3003'", Path.Combine(sDir, "a-inv3003.txt"))
+        Dim sOut As String = Run(sDir, Invoices & "show ClientRep" & vbLf & "dblclick ClientRep doc_grid[Path,-1]" & vbLf & "show ClientRep" & vbLf)
         Dim sFirst As String = sOut.Substring(0, sOut.IndexOf("> dblclick"))
         Assert.Contains("Found 2 Documents", sFirst)
         Dim lst = Rows(sFirst, "ClientRep")
@@ -30,8 +32,8 @@ Public Class ClientRepTests
         Assert.Contains("inv3002.pdf", lst(0)) : Assert.Contains("| 3002 |", lst(0)) : Assert.Contains("C30000", lst(0))
         Assert.Contains("| 3003 |", lst(1))
         lst = Rows(sOut, "ClientRep")
-        Assert.Contains("| 3003 |", lst(0))
-        Assert.Contains("| 3002 |", lst(1))
+        Assert.Contains("| 3002 |", lst(0))
+        Assert.Contains("| 3003 |", lst(1))
     End Sub
 
     <Fact>
@@ -111,6 +113,16 @@ Public Class ClientRepTests
         Assert.Contains("QuickPDF not licensed", sOut)
         Dim sMail As String = File.ReadAllText(Directory.GetFiles(Path.Combine(sDir, "outbox")).Single())
         Assert.Contains("Attachment: " & Path.Combine(sDir, "jdt1.pdf"), sMail)
+        ' With journal entry 2's file, the Path title sorts by path (DESC), not by number, and a
+        ' description with a comma is exported quoted.
+        Query("UPDATE " & Syletor & ".SCANDOCS_" & Company & " SET Description = 'one, two' WHERE DocTable = 'OJDT'")
+        Query("INSERT INTO " & Syletor & ".SCANDOCS_" & Company & " (DocNumber, DocTable, Remarks, Description, Path, Signs) VALUES ('2', 'OJDT', 'r', 'd', ?, 0)", Path.Combine(sDir, "a-jdt2.pdf"))
+        Dim sCsv As String = Path.Combine(sDir, "proj.csv")
+        sOut = RunAnswering(sDir, "menu ProjectRep" & vbLf & "click ProjectRep Perform" & vbLf & "dblclick ProjectRep doc_grid[Path,-1]" & vbLf &
+                            "show ProjectRep" & vbLf & "click ProjectRep Export" & vbLf, "Save", sCsv)
+        lst = Rows(sOut, "ProjectRep")
+        Assert.Contains("jdt1.pdf", lst(0)) : Assert.Contains("a-jdt2.pdf", lst(1))
+        Assert.StartsWith(Path.Combine(sDir, "jdt1.pdf") & ",20/03/2024,""one, two"",r,1,", File.ReadAllLines(sCsv)(1))
     End Sub
 
     ' The collection's outer query names its columns in Hebrew, as the Hebrew client's captions are.

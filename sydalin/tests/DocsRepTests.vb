@@ -32,26 +32,28 @@ Public Class DocsRepTests
         Assert.Contains("| 2002 |", lst(0)) : Assert.Contains("| 2001 |", lst(1))
     End Sub
 
-    ' Orders (row 0) with the deliveries; Delete with no row selected drops none; a number opens its
-    ' order; Delete drops the selected row; OK keeps both types as the defaults.
+    ' Orders (row 0) and opportunities (row 27) with the deliveries; Delete with no row selected
+    ' drops none; a number opens its order; Delete drops the selected row; OK keeps the types as the
+    ' defaults.
     <Fact>
     Public Sub SeveralTypesAreListedTogetherOpenDeleteAndOKSavesTheDefaults()
-        Dim sOut As String = Run(sDir, "menu DocsRep" & vbLf & "click DocsRep gridTypes[Check,0]" & vbLf & "click DocsRep Perform" & vbLf & "click DocsRep Delete" & vbLf & "show DocsRep" & vbLf &
+        Dim sOut As String = Run(sDir, "menu DocsRep" & vbLf & "click DocsRep gridTypes[Check,0]" & vbLf & "click DocsRep gridTypes[Check,27]" & vbLf & "click DocsRep Perform" & vbLf & "click DocsRep Delete" & vbLf & "show DocsRep" & vbLf &
                                  "menuform 2050 139" & vbLf & "dblclick DocsRep doc_grid[DocNum,1]" & vbLf & "show" & vbLf &
                                  "click DocsRep doc_grid[DocNum,1]" & vbLf & "click DocsRep Delete" & vbLf & "show DocsRep" & vbLf & "click DocsRep OK" & vbLf)
         Dim sFirst As String = sOut.Substring(0, sOut.IndexOf("> menuform"))
         Dim lst = Rows(sFirst, "DocsRep")
-        Assert.Equal(4, lst.Count)
+        Assert.Equal(5, lst.Count)
         Assert.Contains("| 1001 |", lst(0)) : Assert.Contains("| הזמנות", lst(0))
         Assert.Contains("| 1002 |", lst(1)) : Assert.Contains("| 2001 |", lst(2)) : Assert.Contains("| תעודות משלוח", lst(3))
+        Assert.Contains("| 1 | Furniture for the second branch |", lst(4)) : Assert.Contains("| הזדמנות מכירה", lst(4))
         Dim sForm As String = sOut.Substring(sOut.IndexOf("[form ", sOut.IndexOf("> dblclick")))
         Assert.StartsWith("[form F_1] type=139", sForm)
         Assert.Contains("mode=fm_FIND_MODE", sForm.Substring(0, sForm.IndexOf(vbLf)))
         Assert.Contains("8: edit ""1002""", sForm)
         lst = Rows(sOut, "DocsRep")
-        Assert.Equal(3, lst.Count)
+        Assert.Equal(4, lst.Count)
         Assert.DoesNotContain(lst, Function(l) l.Contains("| 1002 |"))
-        Assert.Equal("הזמנות|תעודות משלוח", Query("SELECT RepDocType FROM " & Syletor & ".SMADSET_" & Company & " WHERE UserName = 'manager'").Single())
+        Assert.Equal("הזמנות|תעודות משלוח|הזדמנות מכירה", Query("SELECT RepDocType FROM " & Syletor & ".SMADSET_" & Company & " WHERE UserName = 'manager'").Single())
     End Sub
 
     ' Deliveries with the vendor invoices (row 12, whose columns the query names with their table),
