@@ -1126,10 +1126,9 @@ ERROR_HANDLER:
                     Else
                         sValue = oDataTable.GetValue(iIndex, i).ToString.Replace(vbCr, "")
                     End If
-                    ' A value holding a comma, a quote or a line feed is quoted, with its quotes doubled.
-                    If sValue.IndexOfAny(New Char() {","c, """"c, ControlChars.Lf}) >= 0 Then sValue = """" & sValue.Replace("""", """""") & """"
 
-                    sLine = sLine & sValue & ","
+                    ' A value holding a comma, a quote or a line break is quoted, as in the Documents Report.
+                    sLine = sLine & RepForm.CsvField(sValue) & ","
                 Next
                 sw.WriteLine(sLine)
             Next

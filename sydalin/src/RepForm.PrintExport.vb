@@ -267,7 +267,7 @@ Partial Class RepForm
         End Try
     End Sub
 
-    Private Function CsvField(ByVal sValue As String) As String
+    Friend Shared Function CsvField(ByVal sValue As String) As String
         If sValue.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
             Return """" & sValue.Replace("""", """""") & """"
         End If
